@@ -465,4 +465,38 @@ Partial Friend NotInheritable Class AddressBookForm
 
     End Sub
 
+    ''' <summary>
+    ''' The header and the five rows share one height; Back, Close and Next share the bottom line.
+    ''' </summary>
+    Private Shared Sub CalculateAreas()
+        Dim rowHeight As Integer = (DisplayHeight - 50 * ScaleFactor) \ 6
+        For i As Integer = 0 To 5
+            areas(i) = New Rectangle(0, i * rowHeight, DisplayWidth, rowHeight)
+        Next
+        For i As Integer = 0 To 2
+            areas(6 + i) = New Rectangle(i * (DisplayWidth \ 3), 6 * rowHeight, DisplayWidth \ 3, DisplayHeight - 6 * rowHeight)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Picks the row or button under the finger and shows it pressed. Holding Close starts the
+    ''' paging timer, whose second step (ListOffset 1) makes Close restore the main screen too.
+    ''' </summary>
+    Private Sub AddressBookForm_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+        ListOffset = 0
+        pressedButton = 0
+        For i As Integer = 1 To 8
+            If areas(i).Contains(e.X, e.Y) Then
+                ButtonStyle = 1
+                pressedButton = i
+                pressedArea = areas(i)
+                DrawPressedArea(i)
+                Win32.NativeMethods.PlayAppClick(False)
+                MainForm._paintHandler = Sub() DrawPressedArea(pressedButton)
+                If i = 7 Then MainForm.SetTimerState(TimerAction.PagingMain, ExtendedHeight, 1, True)
+                Return
+            End If
+        Next
+    End Sub
+
 End Class

@@ -844,6 +844,88 @@ Module AppState
         LoadCharSet(DefaultCharSet, False)
     End Sub
 
+    ''' <summary>
+    ''' Checks the screen against the supported sizes, 240x320, 480x640, 240x400 and 480x800 in
+    ''' either orientation, and lays out the main screen for it: the keypad in the lower half; above
+    ''' it the top line, the clock and Numbers buttons with Hide and Messaging beside them; the
+    ''' big-letter box.
+    ''' </summary>
+    Friend Function cd66() As Boolean
+        Dim screenSize As Rectangle = Screen.PrimaryScreen.Bounds
+        Dim shortSide As Integer = Math.Min(screenSize.Width, screenSize.Height)
+        Dim longSide As Integer = Math.Max(screenSize.Width, screenSize.Height)
+        If Not ((shortSide = 240 OrElse shortSide = 480) AndAlso (longSide * 3 = shortSide * 4 OrElse longSide * 3 = shortSide * 5)) Then Return False
+        ScaleFactor = shortSide \ 240
+        DisplayWidth = shortSide
+        DisplayHeight = Math.Max(Screen.PrimaryScreen.WorkingArea.Width, Screen.PrimaryScreen.WorkingArea.Height)
+        ActiveKeyIndex = DisplayHeight \ 2
+        Dim topHeight As Integer = DisplayHeight - ActiveKeyIndex
+        Dim keyHeight As Integer = ActiveKeyIndex \ 4
+        Dim keyWidth As Integer = DisplayWidth \ 3
+        For i As Integer = 0 To 11
+            KeyRectangles(i) = New Rectangle((i Mod 3) * keyWidth, topHeight + (i \ 3) * keyHeight, keyWidth, keyHeight)
+        Next
+        Dim rowHeight As Integer = topHeight * 3 \ 8
+        Dim lineHeight As Integer = topHeight - 2 * rowHeight
+        Dim names() As MainRectangleName = {MainRectangleName.TopPanel, MainRectangleName.Options, MainRectangleName.Hide, MainRectangleName.LastCalls, MainRectangleName.Keyboard}
+        Dim areas() As Rectangle = {New Rectangle(0, 0, DisplayWidth, lineHeight), New Rectangle(0, lineHeight, 2 * keyWidth, rowHeight), New Rectangle(2 * keyWidth, lineHeight, DisplayWidth - 2 * keyWidth, rowHeight), New Rectangle(2 * keyWidth, lineHeight + rowHeight, DisplayWidth - 2 * keyWidth, rowHeight), New Rectangle(0, lineHeight + rowHeight, 2 * keyWidth, rowHeight)}
+        For i As Integer = 0 To 4
+            ButtonRectangles(i).Rectangle = areas(i)
+            ButtonRectangles(i).Name = names(i).ToString()
+        Next
+        ScreenBounds = New Rectangle(DisplayWidth \ 2 - 40 * ScaleFactor, lineHeight, 80 * ScaleFactor, 80 * ScaleFactor)
+        TextBounds = ScreenBounds
+        InitializeFormats()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The day (column 0) and night (column 1) colour of every AppColor, and the pens: A thin, B
+    ''' thick, C the screen frame.
+    ''' </summary>
+    Private Sub InitializeColors()
+        Dim day() As Integer = {&HC8D7EB, &HD7E6D2, &HE6E1CD, &HDCE1F0, &HEBD7C8, &HF0EBD2, &HD7DCE6, &HC8E6C8, &HEBE1B4, &HEBC8C8, &HB4C8E6, &HB4D2B4, &HBEBED2, &HDCBEAA, &HFAFAF0, &HD2C8E6, &HC8D2E1, &HDCD2AA, &HB4BED2, &HBEBED2, &HDC7878, &HF0C896, &HC8E6F0, &H0, &H0C0C23, &H8B0000, &H6400, &H808080, &HC0C0C0, &HA9A9A9}
+        Dim night() As Integer = {&H28324B, &H284128, &H3C372D, &H2D3246, &H46372D, &H41412D, &H32373C, &H285028, &H504B23, &H502828, &H1E2D4B, &H1E3C1E, &H2D2D41, &H4B3223, &H141414, &H372D4B, &H2D3746, &H463C1E, &H232D41, &H2D2D41, &H641E1E, &H5A3C14, &H1E4650, &HFFFFFF, &HB0C4DE, &HF5DEB3, &H90EE90, &H808080, &H696969, &HA9A9A9}
+        For i As Integer = 0 To 29
+            AppColors(i, 0) = Color.FromArgb(255, Color.FromArgb(day(i)))
+            AppColors(i, 1) = Color.FromArgb(255, Color.FromArgb(night(i)))
+        Next
+        pen_dayA = New Pen(Color.Black)
+        pen_NightA = New Pen(Color.White)
+        pen_dayB = New Pen(Color.DimGray, 2)
+        pen_NightB = New Pen(Color.LightGray, 2)
+        pen_dayC = New Pen(Color.Gray)
+        pen_NightC = New Pen(Color.DimGray)
+    End Sub
+
+    ''' <summary>
+    ''' The logo images (day, night and the About screen) and the fonts that painting needs before
+    ''' the settings are loaded.
+    ''' </summary>
+    Private Sub InitializeGraphics()
+        WhiteButtonImage = My.Resources.LogoDay
+        BlackButtonImage = My.Resources.LogoNight
+        LargeButtonImage = My.Resources.AboutLogo
+        DefaultFont = New Font(FontTypeName, KeyBoardFontSize, FontTypestayle)
+        TopLineFont = New Font(FontTypeName, TopLineFontSize, FontTypestayle)
+        freeTextFont = New Font(FontTypeName, TextFontSize, FontStyle.Regular)
+    End Sub
+
+    ''' <summary>
+    ''' Closes every open panel and shows the main screen with a cleared search.
+    ''' </summary>
+    Friend Sub RestoreMainScreen()
+        With My.Forms.MainForm
+            For i As Integer = .Controls.Count - 1 To 0 Step -1
+                .Controls(i).Dispose()
+            Next
+            ButtonStyle = 0
+            ResetSearchResults()
+            LoadCharSet(DefaultCharSet, False)
+            .Refresh()
+        End With
+    End Sub
+
     Friend Function ContainsSearchNumber(ByVal phonesStrings() As String) As Boolean
         Dim candidate As String, searchText As String
         For i As Integer = 0 To phonesStrings.Length - 1

@@ -105,7 +105,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                 If SearchNumber.Length = 1 AndAlso IsNumeric(SearchNumber) Then
                     MainForm.ContactPanelView.Dispose()
                     MainForm.ContactPanelView = Nothing
-                    cd39()
+                    ResetSearchResults()
                 Else
                     MainForm.ContactPanelView.Dispose()
                     MainForm.ContactPanelView = Nothing
@@ -113,12 +113,12 @@ Partial Friend NotInheritable Class ContactInfoForm
             Else
                 MainForm.ContactPanelView.Dispose()
                 MainForm.ContactPanelView = Nothing
-                cd39()
+                ResetSearchResults()
             End If
         Else
             Select Case _selectedType
                 Case AppState.ContactDataType.Name
-                    cd61(AddressOf NameMenuResult, 10, AppState.HjResult.Note, AppState.HjResult.Copy, AppState.HjResult.Edit, AppState.HjResult.Delete, AppState.HjResult.Cancel, ActiveContact.FullName)
+                    ShowMessageDialog(AddressOf NameMenuResult, 10, AppState.HjResult.Note, AppState.HjResult.Copy, AppState.HjResult.Edit, AppState.HjResult.Delete, AppState.HjResult.Cancel, ActiveContact.FullName)
                 Case AppState.ContactDataType.Mobile
                     If ListOffset = 0 Then
                         If ActiveContact.Mobile = String.Empty Then
@@ -127,7 +127,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                             Try
                                 StartCall(ActiveContact.Mobile, ActiveContact.FullName)
                             Catch ex As Exception
-                                cd61(AddressOf SetResultOk, 15, AppState.HjResult.Close, ActiveContact.FullName, ActiveContact.Mobile)
+                                ShowMessageDialog(AddressOf SetResultOk, 15, AppState.HjResult.Close, ActiveContact.FullName, ActiveContact.Mobile)
                                 Throw
                             End Try
                         End If
@@ -142,7 +142,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                             Try
                                 StartCall(ActiveContact.Work, ActiveContact.FullName)
                             Catch ex As Exception
-                                cd61(AddressOf SetResultOk, 15, AppState.HjResult.Close, ActiveContact.FullName, ActiveContact.Work)
+                                ShowMessageDialog(AddressOf SetResultOk, 15, AppState.HjResult.Close, ActiveContact.FullName, ActiveContact.Work)
                                 Throw
                             End Try
                         End If
@@ -157,7 +157,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                             Try
                                 StartCall(ActiveContact.Home, ActiveContact.FullName)
                             Catch ex As Exception
-                                cd61(AddressOf SetResultOk, 15, AppState.HjResult.Close, ActiveContact.FullName, ActiveContact.Home)
+                                ShowMessageDialog(AddressOf SetResultOk, 15, AppState.HjResult.Close, ActiveContact.FullName, ActiveContact.Home)
                                 Throw
                             End Try
                         End If
@@ -172,7 +172,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                             ShowTextEntry(TextFor.Sms)
                         End If
                     Else
-                        cd61(AddressOf SetResultOk, 1, AppState.HjResult.Close, "First add mobile phone number")
+                        ShowMessageDialog(AddressOf SetResultOk, 1, AppState.HjResult.Close, "First add mobile phone number")
                     End If
                 Case AppState.ContactDataType.Email
                     If ListOffset = 0 Then
@@ -220,19 +220,19 @@ Partial Friend NotInheritable Class ContactInfoForm
         Select Case dataType
             Case AppState.ContactDataType.Mobile
                 If ActiveContact.Mobile <> String.Empty Then
-                    cd61(AddressOf ReplaceNumberResult, 16, AppState.HjResult.Yes, AppState.HjResult.Cancel, "Mobile")
+                    ShowMessageDialog(AddressOf ReplaceNumberResult, 16, AppState.HjResult.Yes, AppState.HjResult.Cancel, "Mobile")
                 Else
                     ReplaceNumberResult(AppState.HjResult.Yes)
                 End If
             Case AppState.ContactDataType.Work
                 If ActiveContact.Work <> String.Empty Then
-                    cd61(AddressOf ReplaceNumberResult, 16, AppState.HjResult.Yes, AppState.HjResult.Cancel, "Work")
+                    ShowMessageDialog(AddressOf ReplaceNumberResult, 16, AppState.HjResult.Yes, AppState.HjResult.Cancel, "Work")
                 Else
                     ReplaceNumberResult(AppState.HjResult.Yes)
                 End If
             Case AppState.ContactDataType.Home
                 If ActiveContact.Home <> String.Empty Then
-                    cd61(AddressOf ReplaceNumberResult, 16, AppState.HjResult.Yes, AppState.HjResult.Cancel, "Home")
+                    ShowMessageDialog(AddressOf ReplaceNumberResult, 16, AppState.HjResult.Yes, AppState.HjResult.Cancel, "Home")
                 Else
                     ReplaceNumberResult(AppState.HjResult.Yes)
                 End If
@@ -245,7 +245,7 @@ Partial Friend NotInheritable Class ContactInfoForm
 
     Private Sub NameMenuResult(ByVal result As AppState.HjResult)
         If result = AppState.HjResult.Delete Then
-            cd61(AddressOf DeleteContactResult, 13, AppState.HjResult.Delete, AppState.HjResult.Cancel, ActiveContact.FullName)
+            ShowMessageDialog(AddressOf DeleteContactResult, 13, AppState.HjResult.Delete, AppState.HjResult.Cancel, ActiveContact.FullName)
         ElseIf result = AppState.HjResult.Edit Then
             ShowTextEntry(ActiveContact.FullName, _selectedType, "Edit Name", ActiveContact.FullName)
         ElseIf result = AppState.HjResult.Note Then
@@ -262,9 +262,9 @@ Partial Friend NotInheritable Class ContactInfoForm
                 CachedTextC = ActiveContact.Work
             End If
             If NumavaleToSms = False Then
-                cd61(AddressOf SetResultOk, 1, AppState.HjResult.Close, "Contact dose not have a work or Mobile phone Number")
+                ShowMessageDialog(AddressOf SetResultOk, 1, AppState.HjResult.Close, "Contact dose not have a work or Mobile phone Number")
             Else
-                cd39()
+                ResetSearchResults()
             End If
 
         End If
@@ -276,7 +276,7 @@ Partial Friend NotInheritable Class ContactInfoForm
             Dim CId As Integer = ActiveContact.Id
             Dim DeleteResult As Boolean
             If Not RemoveContactFromList() Then
-                cd61(AddressOf CloseAfterMessage, 0, AppState.HjResult.Close, "Fail deleting contact")
+                ShowMessageDialog(AddressOf CloseAfterMessage, 0, AppState.HjResult.Close, "Fail deleting contact")
             Else
                 Using OlSession As New Microsoft.WindowsMobile.PocketOutlook.OutlookSession
                     Dim OlContact As Microsoft.WindowsMobile.PocketOutlook.Contact
@@ -289,7 +289,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                                     DeleteResult = True
                                 Catch ex As ComponentModel.Win32Exception
                                     DeleteResult = False
-                                    cd61(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, ActiveContact.FullName)
+                                    ShowMessageDialog(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, ActiveContact.FullName)
                                 End Try
                                 Exit For
                             End If
@@ -298,9 +298,9 @@ Partial Friend NotInheritable Class ContactInfoForm
                 End Using
                 If DeleteResult Then
                     Dispose()
-                    cd39()
+                    ResetSearchResults()
                 Else
-                    cd61(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, ActiveContact.FullName)
+                    ShowMessageDialog(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, ActiveContact.FullName)
                 End If
 
             End If
@@ -324,10 +324,10 @@ Partial Friend NotInheritable Class ContactInfoForm
     Private Sub CloseAfterMessage(ByVal result As AppState.HjResult)
         If result = AppState.HjResult.Close Then
             Dispose()
-            cd39()
+            ResetSearchResults()
         Else
             Dispose()
-            cd39()
+            ResetSearchResults()
         End If
     End Sub
 
@@ -355,7 +355,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                     ShowWaitMessage(Me, Color.DarkGreen)
 
                     If Not UpdateOutlookContact() Then
-                        cd61(AddressOf SetResultOk, 18, AppState.HjResult.Close, "Fail updating data to " & vbCrLf, ActiveContact.FullName)
+                        ShowMessageDialog(AddressOf SetResultOk, 18, AppState.HjResult.Close, "Fail updating data to " & vbCrLf, ActiveContact.FullName)
                     End If
                     ButtonStyle = 0
                     Using G1 As Graphics = CreateGraphics
@@ -391,21 +391,21 @@ Partial Friend NotInheritable Class ContactInfoForm
             BringToFront()
             ResetToClock()
         ElseIf SaveNewDataResults = NewDataCheckResults.Contact_name_Too_small OrElse SaveNewDataResults = NewDataCheckResults.Can_not_save_empty_name Then
-            cd61(AddressOf SetResultOk, 0, AppState.HjResult.Close, SaveNewDataResults.ToString.Replace("_", " "))
+            ShowMessageDialog(AddressOf SetResultOk, 0, AppState.HjResult.Close, SaveNewDataResults.ToString.Replace("_", " "))
         ElseIf SaveNewDataResults = NewDataCheckResults.Confirm_editing_data Then
             _pendingValue = value
             _pendingType = DataType
-            cd61(AddressOf ConfirmSaveResult, 31, AppState.HjResult.Update, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName & vbCrLf & DataType.ToString & vbCrLf & "New data: " & value & vbCrLf & vbCrLf & SaveNewDataResults.ToString.Replace("_", " "))
+            ShowMessageDialog(AddressOf ConfirmSaveResult, 31, AppState.HjResult.Update, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName & vbCrLf & DataType.ToString & vbCrLf & "New data: " & value & vbCrLf & vbCrLf & SaveNewDataResults.ToString.Replace("_", " "))
         ElseIf SaveNewDataResults = NewDataCheckResults.Confirm_deleting_data Then
             _pendingValue = value
             _pendingType = DataType
-            cd61(AddressOf ConfirmSaveResult, 26, AppState.HjResult.Delete, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName & vbCrLf & DataType.ToString & vbCrLf & vbCrLf & SaveNewDataResults.ToString.Replace("_", " "))
+            ShowMessageDialog(AddressOf ConfirmSaveResult, 26, AppState.HjResult.Delete, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName & vbCrLf & DataType.ToString & vbCrLf & vbCrLf & SaveNewDataResults.ToString.Replace("_", " "))
         Else
             Dim Msg2 As String = "The new data:" & vbCrLf & """" & value & """" & " (" & DataType.ToString & ") " & vbCrLf & "for " & vbCrLf & MainForm.ContactPanelView.ActiveContact.FullName & vbCrLf
             Dim Msg3 As String = "generate the follow worning: " & vbCrLf & SaveNewDataResults.ToString.Replace("_", " ") & """"
             _pendingValue = value
             _pendingType = DataType
-            cd61(AddressOf ConfirmSaveResult, 0, AppState.HjResult.Update, AppState.HjResult.Cancel, Msg2 & Msg3)
+            ShowMessageDialog(AddressOf ConfirmSaveResult, 0, AppState.HjResult.Update, AppState.HjResult.Cancel, Msg2 & Msg3)
 
         End If
     End Sub
@@ -506,7 +506,7 @@ Partial Friend NotInheritable Class ContactInfoForm
             ActiveContact = contact
         End With
         If Not UpdateOutlookContact() Then
-            cd61(AddressOf SetResultOk, 18, AppState.HjResult.Close, ActiveContact.FullName & vbCrLf & "Fail saveing data")
+            ShowMessageDialog(AddressOf SetResultOk, 18, AppState.HjResult.Close, ActiveContact.FullName & vbCrLf & "Fail saveing data")
         Else
             Refresh()
         End If
@@ -609,17 +609,17 @@ Partial Friend NotInheritable Class ContactInfoForm
                 End If
             Next
         End Using
-        If Match = False Then cd61(AddressOf SetResultOk, 18, AppState.HjResult.Close, ActiveContact.FullName)
+        If Match = False Then ShowMessageDialog(AddressOf SetResultOk, 18, AppState.HjResult.Close, ActiveContact.FullName)
 
     End Sub
 
     Private Sub ToggleFastDial()
         If _fastDialNumber > 0 Then
-            cd61(AddressOf RemoveFastDialResult, 14, AppState.HjResult.Delete, AppState.HjResult.Cancel, ActiveContact.FullName)
+            ShowMessageDialog(AddressOf RemoveFastDialResult, 14, AppState.HjResult.Delete, AppState.HjResult.Cancel, ActiveContact.FullName)
             Exit Sub
         End If
         If ActiveContact.Mobile = String.Empty AndAlso ActiveContact.Work = String.Empty AndAlso ActiveContact.Home = String.Empty Then
-            cd61(AddressOf SetResultOk, 1, AppState.HjResult.Close, ActiveContact.FullName & " dose not have any phone number!")
+            ShowMessageDialog(AddressOf SetResultOk, 1, AppState.HjResult.Close, ActiveContact.FullName & " dose not have any phone number!")
         Else
             MainForm.FastDialView = New FastDialForm(ActiveContact.Id)
             MainForm.Controls.Add(MainForm.FastDialView)
@@ -645,13 +645,13 @@ Partial Friend NotInheritable Class ContactInfoForm
                 xmlSpeedDial.Save(FastDialFilePath)
                 xmlSpeedDial = Nothing
             Catch ex As IO.FileNotFoundException
-                cd61(AddressOf SetResultOk, 29, AppState.HjResult.Close, "co550" & vbCrLf, ex.Message)
+                ShowMessageDialog(AddressOf SetResultOk, 29, AppState.HjResult.Close, "co550" & vbCrLf, ex.Message)
                 Exit Sub
             Catch ex As Xml.XmlException
-                cd61(AddressOf SetResultOk, 29, AppState.HjResult.Close, "co556" & vbCrLf, ex.Message)
+                ShowMessageDialog(AddressOf SetResultOk, 29, AppState.HjResult.Close, "co556" & vbCrLf, ex.Message)
                 Exit Sub
             Catch ex As Exception
-                cd61(AddressOf SetResultOk, 29, AppState.HjResult.Close, "co567" & vbCrLf, ex.Message)
+                ShowMessageDialog(AddressOf SetResultOk, 29, AppState.HjResult.Close, "co567" & vbCrLf, ex.Message)
                 Throw
 
             End Try
@@ -823,5 +823,23 @@ Partial Friend NotInheritable Class ContactInfoForm
         Return buttonsImage
 
     End Function
+
+    ''' <summary>
+    ''' The buttons by ContactDataType: the name and the three numbers full width, e-mail and SMS
+    ''' side by side, then Close, fast dial and Outlook along the bottom.
+    ''' </summary>
+    Private Sub LayoutButtons()
+        Dim rowHeight As Integer = Height \ 6
+        Dim halfWidth As Integer = Width \ 2
+        Dim thirdWidth As Integer = Width \ 3
+        For i As Integer = 0 To 3
+            _buttonRects(i).Rectangle = New Rectangle(0, i * rowHeight, Width, rowHeight)
+        Next
+        _buttonRects(AppState.ContactDataType.Email).Rectangle = New Rectangle(0, 4 * rowHeight, halfWidth, rowHeight)
+        _buttonRects(AppState.ContactDataType.Sms).Rectangle = New Rectangle(halfWidth, 4 * rowHeight, Width - halfWidth, rowHeight)
+        For i As Integer = 6 To 8
+            _buttonRects(i).Rectangle = New Rectangle((i - 6) * thirdWidth, 5 * rowHeight, thirdWidth, Height - 5 * rowHeight)
+        Next
+    End Sub
 
 End Class

@@ -96,7 +96,7 @@ Partial Friend NotInheritable Class FastDialForm
             Dispose()
             ' Cleared so MainForm no longer holds the disposed view.
             MainForm.FastDialView = Nothing
-            cd39()
+            ResetSearchResults()
         ElseIf pressedIndex = 12 Then
             ChangePage(False)
             Refresh()
@@ -120,7 +120,7 @@ Partial Friend NotInheritable Class FastDialForm
                     If idLabel IsNot Nothing AndAlso idLabel <> String.Empty Then
                         CallContact(CInt(idLabel))
                     Else
-                        cd39()
+                        ResetSearchResults()
                     End If
 
                 End If
@@ -160,8 +160,8 @@ Partial Friend NotInheritable Class FastDialForm
     Private Function SaveSlot(ByVal position As Integer) As Boolean
 
         RecentNumbers(position) = CStr(assignContactId)
-        ' Requires MainForm.ContactPanelView to exist. gf63 takes the 1-based slot number.
-        MainForm.ContactPanelView.gf63(position + 1)
+        ' Requires MainForm.ContactPanelView to exist. SetFastDialNumber takes the 1-based slot number.
+        MainForm.ContactPanelView.SetFastDialNumber(position + 1)
         Try
             Dim doc As New XmlDocument()
             doc.Load(FastDialFilePath)
@@ -171,13 +171,13 @@ Partial Friend NotInheritable Class FastDialForm
         Catch ex As FileNotFoundException
             ' A missing file or bad XML shows a message and returns without True. Any other
             ' exception shows the message and is rethrown.
-            cd61(AddressOf SetResultOk, 29, HjResult.Close, ex.Message)
+            ShowMessageDialog(AddressOf SetResultOk, 29, HjResult.Close, ex.Message)
             Return Nothing
         Catch ex As XmlException
-            cd61(AddressOf SetResultOk, 29, HjResult.Close, ex.Message)
+            ShowMessageDialog(AddressOf SetResultOk, 29, HjResult.Close, ex.Message)
             Return Nothing
         Catch ex As Exception
-            cd61(AddressOf SetResultOk, 29, HjResult.Close, ex.Message)
+            ShowMessageDialog(AddressOf SetResultOk, 29, HjResult.Close, ex.Message)
             Throw
         End Try
 
@@ -392,5 +392,20 @@ Partial Friend NotInheritable Class FastDialForm
     End Sub
 
 #End Region
+
+    ''' <summary>
+    ''' Ten equal slots in two columns and five rows, then Left, Close and Right along the bottom.
+    ''' </summary>
+    Private Shared Sub rt54()
+        Dim slotHeight As Integer = (DisplayHeight - 40 * ScaleFactor) \ 5
+        Dim slotWidth As Integer = DisplayWidth \ 2
+        slotRectangles = New Rectangle(12) {}
+        For i As Integer = 0 To 9
+            slotRectangles(i) = New Rectangle((i Mod 2) * slotWidth, (i \ 2) * slotHeight, slotWidth, slotHeight)
+        Next
+        For i As Integer = 0 To 2
+            slotRectangles(10 + i) = New Rectangle(i * (DisplayWidth \ 3), 5 * slotHeight, DisplayWidth \ 3, DisplayHeight - 5 * slotHeight)
+        Next
+    End Sub
 
 End Class

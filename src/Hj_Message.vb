@@ -295,4 +295,25 @@ Partial Friend NotInheritable Class Hj_Message
     End Sub
 
 
+    ''' <summary>
+    ''' One button per result below the texts, two to a row; an odd last button takes the whole row.
+    ''' </summary>
+    Private Function CalculateButtonAreas(ByVal count As Integer) As Rectangle()
+        Dim buttons(count - 1) As Rectangle
+        Dim columns As Integer = Math.Min(count, 2)
+        Dim rows As Integer = (count + 1) \ 2
+        Gap = 5 * ScaleFactor
+        TextLeft = Gap
+        TextTop = 150 * ScaleFactor
+        ButtonWidth = (Width - Gap * (columns + 1)) \ columns
+        ButtonHeight = Math.Min(50 * ScaleFactor, (Height - TextTop - Gap * rows) \ rows)
+        RowSpacing = ButtonHeight + Gap
+        ColumnSpacing = ButtonWidth + Gap
+        For i As Integer = 0 To count - 1
+            buttons(i) = New Rectangle(TextLeft + (i Mod 2) * ColumnSpacing, TextTop + (i \ 2) * RowSpacing, ButtonWidth, ButtonHeight)
+        Next
+        If count Mod 2 = 1 Then buttons(count - 1).Width = Width - 2 * Gap
+        Return buttons
+    End Function
+
 End Class 'Hj_Message

@@ -57,7 +57,7 @@ Friend NotInheritable Class Len2CharSettings
 #End Region
 #Region "Cancel_button"
     ''' <summary>
-    ''' The input panel is disposed and this control is removed from o3546.nn36 before Me.Dispose,
+    ''' The input panel is disposed and this control is removed from MainForm.SettingsPanelView before Me.Dispose,
     ''' so the host no longer holds a disposed child.
     ''' </summary>
     Private Sub Cancel_buttonCanceled()
@@ -65,9 +65,9 @@ Friend NotInheritable Class Len2CharSettings
         If Not _inputPanel Is Nothing Then
             _inputPanel.Dispose()
         End If
-        o3546.nn36.BringToFront()
-        o3546.nn36.Controls.Remove(Me)
-        o3546.nn36.s91()
+        MainForm.SettingsPanelView.BringToFront()
+        MainForm.SettingsPanelView.Controls.Remove(Me)
+        MainForm.SettingsPanelView.RefreshScreen()
         Me.Dispose()
     End Sub
     Private Sub Cancel_Button(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
@@ -138,7 +138,7 @@ Friend NotInheritable Class Len2CharSettings
             ' On a load error this reports through cd61 and leaves the config file untouched.
             xmlError = AppState.LoadXmlDocument(XmlDoc, AppState.ConfigFilePath, True)
             If xmlError <> AppState.XmlErrors.ok Then
-                AppState.cd61(AddressOf AppState.SetResultOk, 0, AppState.HjResult.Close, xmlError.ToString.Replace("_", " "))
+                AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 0, AppState.HjResult.Close, xmlError.ToString.Replace("_", " "))
                 Exit Sub
             End If
         Else
@@ -222,7 +222,7 @@ Friend NotInheritable Class Len2CharSettings
     End Function
 #End Region
 #Region "ReadSpSings -Len2 FromFile"
-    Private Shared Function ReadLen2CharsFile() As AppState.XmlErrors
+    Friend Shared Function ReadLen2CharsFile() As AppState.XmlErrors
         If Not File.Exists(AppState.LengthFilePath) Then Return AppState.XmlErrors.Error_reading_file
         Dim XmlDoc As New System.Xml.XmlDocument
         Dim result As AppState.XmlErrors = AppState.LoadXmlDocument(XmlDoc, AppState.LengthFilePath, True)
@@ -265,7 +265,7 @@ Friend NotInheritable Class Len2CharSettings
         XmlDoc = Nothing
         Return AppState.XmlErrors.ok
     End Function
-    Private Shared Function ReadSpSingsFile() As AppState.XmlErrors
+    Friend Shared Function ReadSpSingsFile() As AppState.XmlErrors
         If Not File.Exists(AppState.SpeedSingFilePath) Then Return AppState.XmlErrors.Error_reading_file
         Dim XmlDoc As New System.Xml.XmlDocument
         Dim result As AppState.XmlErrors = AppState.LoadXmlDocument(XmlDoc, AppState.SpeedSingFilePath, True)

@@ -53,6 +53,9 @@ Friend NotInheritable Class MainForm
             Me.Close()
             Return
         End If
+        FormBorderStyle = Windows.Forms.FormBorderStyle.None
+        StartPosition = FormStartPosition.Manual
+        Bounds = Screen.PrimaryScreen.WorkingArea
 
         CurrentTimerAction = TimerAction.ApplicationStart
         ClockTick = AddressOf OnTimerCallback
@@ -480,18 +483,18 @@ Friend NotInheritable Class MainForm
                             If ListOffset = 0 Then
                                 ShowActionMenu(True)
                             Else
-                                cd61(AddressOf TopPanelClickPath6, 20, HjResult.Sms, HjResult.Dial, HjResult.Cancel, SearchNumber)
+                                ShowMessageDialog(AddressOf TopPanelClickPath6, 20, HjResult.Sms, HjResult.Dial, HjResult.Cancel, SearchNumber)
                             End If
                         Else
                             If ListOffset = 0 Then
                                 If IsBackButtonEnabled Then
-                                    cd61(AddressOf TopPanelClickPath6, 6, HjResult.Dial, HjResult.Cancel, SearchNumber)
+                                    ShowMessageDialog(AddressOf TopPanelClickPath6, 6, HjResult.Dial, HjResult.Cancel, SearchNumber)
                                 Else
                                     TopPanelClickPath6(HjResult.Dial)
                                 End If
                             Else
                                 If IsBackButtonEnabled Then
-                                    cd61(AddressOf TopPanelClickPath6, 35, HjResult.Sms, HjResult.Cancel, SearchNumber)
+                                    ShowMessageDialog(AddressOf TopPanelClickPath6, 35, HjResult.Sms, HjResult.Cancel, SearchNumber)
                                 Else
                                     TopPanelClickPath6(HjResult.Sms)
                                 End If
@@ -502,7 +505,7 @@ Friend NotInheritable Class MainForm
                             If ListOffset = 0 Then
                                 ShowActionMenu(False)
                             Else
-                                cd61(AddressOf TopPanelClickPath10, 33, HjResult.Add, HjResult.Close, vbCrLf & SearchNumber)
+                                ShowMessageDialog(AddressOf TopPanelClickPath10, 33, HjResult.Add, HjResult.Close, vbCrLf & SearchNumber)
                             End If
                         End If
 
@@ -515,7 +518,7 @@ Friend NotInheritable Class MainForm
                 ElseIf ListOffset = 1 Then
                     'Orginal phone application
                     If StartProcess("Cprog.exe", String.Empty) = False Then
-                        cd61(AddressOf SetResultOk, 0, HjResult.Close, "Error opening ""phone application""")
+                        ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opening ""phone application""")
                     End If
                 Else
                     'Swich Skins
@@ -532,13 +535,13 @@ Friend NotInheritable Class MainForm
                     'Proccess
                     ShowWaitMessage(Me, Color.DarkBlue)
                     If StartProcess(ProssesName, ProssesArgs) = False Then
-                        cd61(AddressOf SetResultOk, 0, HjResult.Close, "Error opening """ & ProssesDisplayName & """")
+                        ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opening """ & ProssesDisplayName & """")
                     End If
                 ElseIf ListOffset = 1 Then
                     'Calllog
                     ShowWaitMessage(Me, Color.DarkBlue)
                     If Win32.NativeMethods.ShowCallLog(Win32.NativeMethods.CALLLOGFILTER.CALLLOGFILTER_ALL_CALLS) = False Then
-                        cd61(AddressOf SetResultOk, 0, HjResult.Close, "Error opning ""CallLog""")
+                        ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opning ""CallLog""")
                     End If
                 Else
                     If IsInitialized Then
@@ -556,9 +559,9 @@ Friend NotInheritable Class MainForm
             Case "Options"
                 If ListOffset = 0 Then
                     If IsPhoneNumber(DialNumber) Then
-                        cd61(AddressOf OnLastCallResult, 34, HjResult.Dial, HjResult.Sms, HjResult.Open, HjResult.Cancel, DialName & vbCrLf & DialNumber)
+                        ShowMessageDialog(AddressOf OnLastCallResult, 34, HjResult.Dial, HjResult.Sms, HjResult.Open, HjResult.Cancel, DialName & vbCrLf & DialNumber)
                     Else
-                        cd61(AddressOf SetResultOk, 1, HjResult.Close, "Make a call first")
+                        ShowMessageDialog(AddressOf SetResultOk, 1, HjResult.Close, "Make a call first")
                     End If
 
                 ElseIf ListOffset = 1 Then
@@ -593,9 +596,9 @@ Friend NotInheritable Class MainForm
             Case "AddNew"
                 If ListOffset = 0 Then
                     If IsBusy Then
-                        cd61(AddressOf OnNewNumberResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
+                        ShowMessageDialog(AddressOf OnNewNumberResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
                     ElseIf IsReady Then
-                        cd61(AddressOf OnAddNewResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
+                        ShowMessageDialog(AddressOf OnAddNewResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
                     Else
                         AddContact(SearchNumber, IsPhoneNumber(SearchNumber))
                     End If
@@ -614,7 +617,7 @@ Friend NotInheritable Class MainForm
                 If ListOffset = 0 Then
 
                     If IsBusy OrElse IsReady Then
-                        cd61(AddressOf PagingResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
+                        ShowMessageDialog(AddressOf PagingResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
                     ElseIf _resultIndexes(_pressedButton.NumberOnscreen) <> -1 Then
                         OpenContact(_resultIndexes(_pressedButton.NumberOnscreen))
                     End If
@@ -648,7 +651,7 @@ Friend NotInheritable Class MainForm
             resultChar = CChar(String.Empty)
             Return resultChar
         Catch ex As IndexOutOfRangeException
-            cd39()
+            ResetSearchResults()
         End Try
 
         Select Case RowCount
@@ -831,7 +834,7 @@ Friend NotInheritable Class MainForm
             End If
             If LastKeyPressType = KeyPressType.EraseAll OrElse SearchNumber = String.Empty Then
                 Dim previousCharSet As CharSet = ActiveCharSet
-                cd39()
+                ResetSearchResults()
                 ButtonStyle = 0
                 isUpdate = False
                 Using topImage As Image = BuildTopAreaImage()
@@ -874,10 +877,32 @@ Friend NotInheritable Class MainForm
                 End Using
             End Using
         Else
-            cd39()
+            ResetSearchResults()
             Me.Refresh()
         End If
     End Sub
+
+    ''' <summary>
+    ''' The touch areas of the search screen: 0 the top line, then one full-width row per result
+    ''' (Result1 to Result4, showing result slot 0 to 3), or one AddNew area when nothing matched.
+    ''' </summary>
+    Private Shared Function cd37(ByVal count As Integer) As StructureRectangle()
+        Dim areas(Math.Max(count, 1)) As StructureRectangle
+        areas(0) = ButtonRectangles(0)
+        Dim top As Integer = ButtonRectangles(0).Rectangle.Bottom
+        Dim height As Integer = DisplayHeight - ActiveKeyIndex - top
+        If count = 0 Then
+            areas(1).Rectangle = New Rectangle(0, top, DisplayWidth, height)
+            areas(1).Name = MainRectangleName.AddNew.ToString()
+            Return areas
+        End If
+        For i As Integer = 1 To count
+            areas(i).Rectangle = New Rectangle(0, top + (i - 1) * (height \ count), DisplayWidth, height \ count)
+            areas(i).Name = CType(MainRectangleName.Result1 + i - 1, MainRectangleName).ToString()
+            areas(i).NumberOnscreen = i - 1
+        Next
+        Return areas
+    End Function
 
     Private Sub AddToResults(ByVal isTimeout As Boolean)
         If isTimeout Then
@@ -970,7 +995,7 @@ Friend NotInheritable Class MainForm
             If Not IsPhoneNumber(SearchNumber) Then
                 AddContact(SearchNumber, False)
             Else
-                cd61(AddressOf SetResultOk, 4, HjResult.Close, "can not add number from search line")
+                ShowMessageDialog(AddressOf SetResultOk, 4, HjResult.Close, "can not add number from search line")
             End If
         End If
     End Sub
@@ -997,9 +1022,9 @@ Friend NotInheritable Class MainForm
             Me.Controls.Add(ActionMenuView)
             ActionMenuView.BringToFront()
         ElseIf _isAllResults Then
-            cd61(AddressOf SetResultOk, 27, HjResult.Ok, SearchNumber)
+            ShowMessageDialog(AddressOf SetResultOk, 27, HjResult.Ok, SearchNumber)
         ElseIf CurrentResultIndex = 0 Then
-            cd61(AddressOf SetResultOk, 28, HjResult.Ok, SearchNumber)
+            ShowMessageDialog(AddressOf SetResultOk, 28, HjResult.Ok, SearchNumber)
         End If
     End Sub
 
@@ -1040,10 +1065,10 @@ Friend NotInheritable Class MainForm
                     ContactPanelView.Location = New Point(0, 0)
                     ContactPanelView.BringToFront()
                 Else
-                    cd61(AddressOf SetResultOk, 1, HjResult.Close, "Can not find contact for last outgiong call")
+                    ShowMessageDialog(AddressOf SetResultOk, 1, HjResult.Close, "Can not find contact for last outgiong call")
                 End If
             Else
-                cd61(AddressOf SetResultOk, 1, HjResult.Close, "Can not find contact for last outgiong call")
+                ShowMessageDialog(AddressOf SetResultOk, 1, HjResult.Close, "Can not find contact for last outgiong call")
             End If
         End If
     End Sub
@@ -1070,7 +1095,7 @@ Friend NotInheritable Class MainForm
                 End If
             Next
         Catch ex As IndexOutOfRangeException
-            cd39()
+            ResetSearchResults()
         End Try
     End Sub
 
@@ -1126,7 +1151,7 @@ Friend NotInheritable Class MainForm
                     Continue For
                 End If
             Catch ex As IndexOutOfRangeException
-                cd39()
+                ResetSearchResults()
                 Return _resultIndexes
             End Try
             candidate = Contacts(l)
@@ -1251,7 +1276,7 @@ Friend NotInheritable Class MainForm
     Private Sub CheckFormPosition()
         IsMessageReceiving = False
         IsMessageQueued = True
-        cd61(AddressOf OnMinimizeResult, 1, HjResult.Close, "O3Touch will minimize itself." & vbCrLf & "Limited support for incoming SMS is active in horizontal screen mode." & vbCrLf & "O3Touch will automaticlly switch to full backround functionality when you switch back to vertical mode" & vbLf & "To open o3Touch, first switch to vertical screen")
+        ShowMessageDialog(AddressOf OnMinimizeResult, 1, HjResult.Close, "O3Touch will minimize itself." & vbCrLf & "Limited support for incoming SMS is active in horizontal screen mode." & vbCrLf & "O3Touch will automaticlly switch to full backround functionality when you switch back to vertical mode" & vbLf & "To open o3Touch, first switch to vertical screen")
     End Sub
 
     Private Sub OnMinimizeResult(ByVal result As HjResult)
@@ -1284,7 +1309,7 @@ Friend NotInheritable Class MainForm
                 If _isUnknownCaller Then
                     Me.Activate()
                     Me.BringToFront()
-                    cd61(AddressOf OnAddCallerResult, 23, HjResult.Add, HjResult.Skip, LastInputText)
+                    ShowMessageDialog(AddressOf OnAddCallerResult, 23, HjResult.Add, HjResult.Skip, LastInputText)
                 End If
             End If
             _isUnknownCaller = False
@@ -1293,8 +1318,8 @@ Friend NotInheritable Class MainForm
 
     Private Sub OnAddCallerResult(ByVal R As HjResult)
         If R = HjResult.Add Then
-            cd39()
-            cd61(AddressOf OnSelectContactResult, 25, HjResult.[Select], HjResult.Cancel, LastInputText)
+            ResetSearchResults()
+            ShowMessageDialog(AddressOf OnSelectContactResult, 25, HjResult.[Select], HjResult.Cancel, LastInputText)
         End If
     End Sub
 
@@ -1781,23 +1806,23 @@ Friend NotInheritable Class MainForm
         If isNumber = False Then
             Dim anewContact As New StructureContact
             If anewContact.NewName(TextString) = False Then
-                cd61(AddressOf SetResultOk, 0, HjResult.Close, "Error with contact name")
+                ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error with contact name")
                 anewContact = Nothing
                 Return
             End If
             anewContact = CreateNewContactItem(anewContact)
             If anewContact.Id = 0 Then
-                cd61(AddressOf SetResultOk, 0, HjResult.Close, "Error creating Outlook contact")
+                ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error creating Outlook contact")
                 anewContact = Nothing
                 Return
             End If
             Dim NewDisplaySelection As Integer = ContactListAdd(anewContact)
             If NewDisplaySelection = -1 Then
-                cd61(AddressOf SetResultOk, 0, HjResult.Close, "Error adding contact to list")
+                ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error adding contact to list")
                 anewContact = Nothing
                 Return
             End If
-            cd39()
+            ResetSearchResults()
             ContactPanelView = New ContactInfoForm(NewDisplaySelection)
             Controls.Add(ContactPanelView)
             ContactPanelView.Location = New Point(0, 0)
@@ -1806,7 +1831,7 @@ Friend NotInheritable Class MainForm
         Else
             LastInputText = SearchNumber
             IsReady = True
-            cd61(AddressOf NewNumberRutine, 25, HjResult.[Continue], HjResult.Cancel, LastInputText)
+            ShowMessageDialog(AddressOf NewNumberRutine, 25, HjResult.[Continue], HjResult.Cancel, LastInputText)
 
         End If
 
@@ -1859,13 +1884,13 @@ Friend NotInheritable Class MainForm
     Private Sub NewNumberRutine(ByVal R As HjResult)
 
         If R = HjResult.[Continue] Then
-            cd39()
+            ResetSearchResults()
             IsReady = True
             IsBusy = True
         Else
             IsBusy = False
             IsReady = False
-            cd39()
+            ResetSearchResults()
         End If
     End Sub
 
@@ -1878,7 +1903,7 @@ Friend NotInheritable Class MainForm
             If IsPhoneNumber(SearchNumber) = False Then
                 AddContact(SearchNumber, False)
             Else
-                cd61(AddressOf SetResultOk, 19, HjResult.Ok)
+                ShowMessageDialog(AddressOf SetResultOk, 19, HjResult.Ok)
             End If
         Else
             IsBusy = False
@@ -1893,7 +1918,7 @@ Friend NotInheritable Class MainForm
             If IsPhoneNumber(SearchNumber) = False Then
                 AddContact(SearchNumber, False)
             Else
-                cd61(AddressOf SetResultOk, 0, HjResult.Ok, "Not a phone number")
+                ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Ok, "Not a phone number")
             End If
         Else
             IsBusy = False

@@ -143,9 +143,9 @@ Friend NotInheritable Class MessagePanel
             _inputPanel.Dispose()
         End If
 
-        ' This panel must be the one held in MainForm.CurrentMessagePanel, because that reference
+        ' This panel must be the one held in MainForm.DialogView, because that reference
         ' is what gets disposed and cleared.
-        MainForm.CurrentMessagePanel.Dispose() : MainForm.CurrentMessagePanel = Nothing
+        MainForm.DialogView.Dispose() : MainForm.DialogView = Nothing
     End Sub
 
     Private Shared Function SaveMessages() As Boolean
@@ -208,9 +208,9 @@ Friend NotInheritable Class MessagePanel
                             Else
                                 ' In reply mode, Close opens a blank text entry addressed to the
                                 ' sender instead of only closing the panel.
-                                MainForm.CurrentTextEntry = New TextEntryControl(SenderDisplayName, SenderAddress, False)
-                                MainForm.Controls.Add(MainForm.CurrentTextEntry)
-                                MainForm.CurrentTextEntry.BringToFront()
+                                MainForm.SmsPanelView = New TextEntryControl(SenderDisplayName, SenderAddress, False)
+                                MainForm.Controls.Add(MainForm.SmsPanelView)
+                                MainForm.SmsPanelView.BringToFront()
                                 ClosePanel()
 
                             End If
@@ -230,20 +230,20 @@ Friend NotInheritable Class MessagePanel
 
 
                             ' Outside reply mode, the template is written into the existing
-                            ' MainForm.CurrentTextEntry, which must already be set.
+                            ' MainForm.SmsPanelView, which must already be set.
                             If Not _isForAnswerSms Then
-                                MainForm.CurrentTextEntry._composedText = templateText
+                                MainForm.SmsPanelView._composedText = templateText
                                 SearchNumber = templateText
 
                             Else 'sms Reply
                                 ' In reply mode, the template either prefills a new text entry or
                                 ' is sent at once as the reply, depending on IsTextEntryMode.
                                 If IsTextEntryMode Then
-                                    MainForm.CurrentTextEntry = New TextEntryControl(SenderDisplayName, SenderAddress, False)
-                                    MainForm.Controls.Add(MainForm.CurrentTextEntry)
-                                    MainForm.CurrentTextEntry._composedText = templateText
+                                    MainForm.SmsPanelView = New TextEntryControl(SenderDisplayName, SenderAddress, False)
+                                    MainForm.Controls.Add(MainForm.SmsPanelView)
+                                    MainForm.SmsPanelView._composedText = templateText
                                     SearchNumber = templateText
-                                    MainForm.CurrentTextEntry.BringToFront()
+                                    MainForm.SmsPanelView.BringToFront()
                                 Else
                                     ShowWaitMessage(Me, Color.DarkBlue)
                                     SendReplySms(templateText)
@@ -370,5 +370,19 @@ Friend NotInheritable Class MessagePanel
         Refresh()
 
     End Sub
+
+    ''' <summary>
+    ''' Five equal template rows, then Close and More side by side along the bottom.
+    ''' </summary>
+    Private Function GetButtonRectangles() As Rectangle()
+        Dim rects(6) As Rectangle
+        Dim rowHeight As Integer = (Height - 45 * ScaleFactor) \ 5
+        For i As Integer = 0 To 4
+            rects(i) = New Rectangle(0, i * rowHeight, Width, rowHeight)
+        Next
+        rects(5) = New Rectangle(0, 5 * rowHeight, Width \ 2, Height - 5 * rowHeight)
+        rects(6) = New Rectangle(Width \ 2, 5 * rowHeight, Width - Width \ 2, Height - 5 * rowHeight)
+        Return rects
+    End Function
 
 End Class

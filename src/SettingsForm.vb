@@ -151,7 +151,7 @@ Friend NotInheritable Class SettingsForm
         If IO.File.Exists(ConfigFilePath) Then
             Dim XmlError As XmlErrors = LoadXmlDocument(xml, ConfigFilePath, True)
             If XmlError <> XmlErrors.ok Then
-                ShowMessage(AddressOf SetResultOk, 0, HjResult.Close, XmlError.ToString.Replace("_", " "))
+                ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, XmlError.ToString.Replace("_", " "))
             End If
         Else
             MessageBox.Show("Xml config file not found")
@@ -258,14 +258,15 @@ Friend NotInheritable Class SettingsForm
             Case 30
                 ' The second argument picks the list: True for reply messages, False for start
                 ' text messages, matching the two row labels.
-                MainForm.MessageView = New MessagePanel(True, True, String.Empty)
-                MainForm.Controls.Add(MainForm.MessageView)
-                MainForm.MessageView.BringToFront()
+                MainForm.DialogView = New MessagePanel(True, True, String.Empty)
+                MainForm.Controls.Add(MainForm.DialogView)
+                MainForm.DialogView.BringToFront()
             Case 31
-                MainForm.MessageView = New MessagePanel(True, False, String.Empty)
-                MainForm.Controls.Add(MainForm.MessageView)
-                MainForm.MessageView.BringToFront()
+                MainForm.DialogView = New MessagePanel(True, False, String.Empty)
+                MainForm.Controls.Add(MainForm.DialogView)
+                MainForm.DialogView.BringToFront()
             Case 32
+                ToggleEditAutoReply(pressedIndex)
                 '5th page
             Case 37
                 ToggleFontName(pressedIndex)
@@ -293,7 +294,7 @@ Friend NotInheritable Class SettingsForm
                 ' The wait message is drawn before the load because the load runs on this thread
                 ' and the screen does not repaint until it ends.
                 ShowWaitMessage(Me, Color.Yellow)
-                LoadContactsFromOutlook()
+                If LoadContactsFromOutlook() Then ShowMessageDialog(AddressOf SetResultOk, 1, HjResult.Close, "Total of " & Contacts.Count.ToString(My.Resources.Culture) & " loaded from outlook")
             Case 56
                 CycleEmailAccount(pressedIndex)
             Case 57
@@ -309,8 +310,8 @@ Friend NotInheritable Class SettingsForm
             Case 7, 16, 25, 34, 43, 52, 61
                 ' Close removes the whole settings screen through MainForm, which then holds no
                 ' settings view.
-                MainForm.SettingsView.Dispose()
-                MainForm.SettingsView = Nothing
+                MainForm.SettingsPanelView.Dispose()
+                MainForm.SettingsPanelView = Nothing
             ' Next wraps from the last page to the first, so page 6 goes to page 0.
             Case 8, 17, 26, 35, 44, 53, 62
                 If pageIndex = 6 Then pageIndex = 0 Else pageIndex += 1
@@ -702,7 +703,7 @@ Friend NotInheritable Class SettingsForm
         SaveSetting("FontTypeStyle", tempv.ToString(System.Globalization.CultureInfo.CurrentCulture))
         RedrawOption(position, "Font style: " & temp)
     End Sub
-    Private Function LoadContactsFromOutlook() As Boolean
+    Friend Function LoadContactsFromOutlook() As Boolean
         ' The old list is cleared before Outlook is opened, so a failed or empty load leaves
         ' Contacts empty.
         Contacts.Clear()
@@ -758,7 +759,6 @@ Friend NotInheritable Class SettingsForm
         ' searches never see a partial list.
         Contacts.Sort()
         ResetSearchResults()
-        ShowMessage(AddressOf SetResultOk, 1, HjResult.Close, "Total of " & intI.ToString(My.Resources.Culture) & " loaded from outlook")
         Return True
     End Function
 #End Region
@@ -1062,7 +1062,7 @@ Friend NotInheritable Class SettingsForm
         NativeMethods.PlayAppClick(False)
         ' StartProcess returns "ok" on success, and any other string is a message to show.
         Dim temp As String = StartProcess(processNameTextBox.Text, processArgsTextBox.Text)
-        If temp <> "ok" Then ShowMessage(AddressOf OnProcessMessageResult, 0, HjResult.Close, temp)
+        If temp <> "ok" Then ShowMessageDialog(AddressOf OnProcessMessageResult, 0, HjResult.Close, temp)
     End Sub
     Private Sub OnProcessMessageResult(ByVal result As HjResult)
         If result = HjResult.Close Then
@@ -1227,4 +1227,16 @@ Friend NotInheritable Class SettingsForm
         softInputPanel.Enabled = True
     End Sub
 #End Region
+    ''' <summary>
+    ''' The title and the five option rows one under the other, Back, Close and Next along the bottom.
+    ''' </summary>
+    Private Sub CalculateButtonBounds()
+        Dim rowHeight As Integer = controlHeight \ 7
+        For i As Integer = 0 To 5
+            buttonBounds(i) = New Rectangle(0, i * rowHeight, controlWidth, rowHeight)
+        Next
+        For i As Integer = 0 To 2
+            buttonBounds(6 + i) = New Rectangle(i * (controlWidth \ 3), 6 * rowHeight, controlWidth \ 3, controlHeight - 6 * rowHeight)
+        Next
+    End Sub
 End Class

@@ -59,6 +59,85 @@ Partial Friend NotInheritable Class TextEntryControl
     Private _lastFontSize As Single
 #End Region 'declare  
 
+#Region "New"
+    ''' <summary>
+    ''' An SMS to a number typed on the keypad, to the last called number, or a reply to a sender.
+    ''' </summary>
+    Friend Sub New(ByVal recipientName As String, ByVal recipientAddress As String, ByVal isFromKeyboard As Boolean)
+        _textFor = AppState.TextFor.ReplySms
+        _contactDataType = AppState.ContactDataType.Sms
+        _usePlaceholder = True
+        _isNamePainted = isFromKeyboard
+        _recipientName = recipientName
+        _recipientAddress = recipientAddress
+        Initialize("Sms", recipientName & " " & recipientAddress, AppState.DefaultCharSet, String.Empty)
+    End Sub
+
+    ''' <summary>
+    ''' Edits one field of the open contact. The numbers open on the numbers keypad.
+    ''' </summary>
+    Friend Sub New(ByVal data As String, ByVal helpText As String, ByVal oldText As String, ByVal dataType As AppState.ContactDataType)
+        _textFor = AppState.TextFor.EditData
+        _contactDataType = dataType
+        Dim charSet As AppState.CharSet = AppState.DefaultCharSet
+        If dataType = AppState.ContactDataType.Home OrElse dataType = AppState.ContactDataType.Work OrElse dataType = AppState.ContactDataType.Mobile Then charSet = AppState.CharSet.numbers
+        Initialize(helpText, oldText, charSet, data)
+    End Sub
+
+    ''' <summary>
+    ''' An SMS, an e-mail or a note (Memo) to the contact open in the contact card.
+    ''' </summary>
+    Friend Sub New(ByVal textFor As AppState.TextFor)
+        Dim contact As StructureContact = MainForm.ContactPanelView.ActiveContact
+        _textFor = textFor
+        _recipientName = contact.FullName
+        Select Case textFor
+            Case AppState.TextFor.Email
+                _contactDataType = AppState.ContactDataType.Email
+                _recipientAddress = contact.Email
+                Initialize("Email", contact.FullName & " " & contact.Email, AppState.DefaultCharSet, String.Empty)
+            Case AppState.TextFor.Memo
+                _contactDataType = AppState.ContactDataType.Note
+                Initialize("Note", contact.FullName, AppState.DefaultCharSet, String.Empty)
+            Case Else
+                _contactDataType = AppState.ContactDataType.Sms
+                _recipientAddress = contact.Mobile
+                Initialize("Sms", contact.FullName & " " & contact.Mobile, AppState.DefaultCharSet, String.Empty)
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Lays out the areas (0 to 2 the buttons above the keypad, 3 the text area holding the
+    ''' placeholder 4, the info line 5, the text 6 and the word-edit buttons 7 to 9), keeps the
+    ''' search for ResetToClock and starts from the given text.
+    ''' </summary>
+    Private Sub Initialize(ByVal placeholderText As String, ByVal infoText As String, ByVal charSet As AppState.CharSet, ByVal text As String)
+        InitializeComponent()
+        Size = New Size(AppState.DisplayWidth, AppState.DisplayHeight)
+        Dim scale As Integer = AppState.ScaleFactor
+        Dim buttonWidth As Integer = AppState.DisplayWidth \ 3
+        Dim mainHeight As Integer = AppState.DisplayHeight - AppState.ActiveKeyIndex - 40 * scale
+        ReDim _areas(9)
+        For i As Integer = 0 To 2
+            _areas(i).Rectangle = New Rectangle(i * buttonWidth, mainHeight, buttonWidth, 40 * scale)
+            _areas(7 + i).Rectangle = New Rectangle(i * buttonWidth, 45 * scale, buttonWidth, mainHeight - 47 * scale)
+        Next
+        _areas(3).Rectangle = New Rectangle(0, 0, AppState.DisplayWidth, mainHeight)
+        _areas(4).Rectangle = New Rectangle(0, 30 * scale, AppState.DisplayWidth, 35 * scale)
+        _areas(5).Rectangle = New Rectangle(0, mainHeight - 25 * scale, AppState.DisplayWidth, 22 * scale)
+        _areas(6).Rectangle = New Rectangle(5 * scale, 5 * scale, AppState.DisplayWidth - 10 * scale, mainHeight - 10 * scale)
+        _placeholderText = placeholderText
+        _infoText = infoText
+        _placeholderBrush = New SolidBrush(AppState.GetThemeBrush(AppState.BrushesColor.DarkGray_LightGray).Color)
+        AppState.ButtonStyle = 0
+        AppState.LoadCharSet(charSet, True)
+        AppState.PreviousSearchNumber = AppState.SearchNumber
+        AppState.SearchNumber = text
+        _composedText = text
+        MainForm.Text = placeholderText
+    End Sub
+#End Region
+
 #Region "Mouse down"
 
     Private Sub TextEntryControl_MouseDown(ByVal sender As Object, ByVal E As MouseEventArgs) Handles MyClass.MouseDown
@@ -160,30 +239,30 @@ Partial Friend NotInheritable Class TextEntryControl
                             If _textFor = AppState.TextFor.Sms OrElse _textFor = AppState.TextFor.ReplySms Then
                                 ConfirmSendSms()
                             Else
-                                MainForm.ContactPanelView.ApplyContactData(AppState.SearchNumber, _contactDataType)
+                                MainForm.ContactPanelView.SaveNewData(AppState.SearchNumber, _contactDataType)
                             End If
                         ElseIf _contactDataType = AppState.ContactDataType.Email Then
                             If AppState.SearchNumber = String.Empty Then Exit Sub
                             If _textFor = AppState.TextFor.Email Then
                                 ConfirmSendEmail()
                             Else
-                                MainForm.ContactPanelView.ApplyContactData(AppState.SearchNumber, _contactDataType)
+                                MainForm.ContactPanelView.SaveNewData(AppState.SearchNumber, _contactDataType)
                             End If
                         ElseIf _contactDataType = AppState.ContactDataType.Note Then
                             If AppState.SearchNumber = String.Empty Then Exit Sub
                             AppState.ShowWaitMessage(Me, Color.DarkBlue)
                             ' On success and on failure alike, SearchNumber is replaced by the
                             ' contact's full name and the clock is shown.
-                            If Not MainForm.ContactPanelView.SaveNote(AppState.SearchNumber) Then
-                                AppState.SearchNumber = MainForm.ContactPanelView.SelectedContact.FullName
-                                AppState.ShowMessage(AddressOf AppState.SetResultOk, 0, AppState.HjResult.Close, "Fail saving note")
+                            If Not MainForm.ContactPanelView.AppendNote(AppState.SearchNumber) Then
+                                AppState.SearchNumber = MainForm.ContactPanelView.ActiveContact.FullName
+                                AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 0, AppState.HjResult.Close, "Fail saving note")
                                 AppState.ResetToClock()
                             Else
-                                AppState.SearchNumber = MainForm.ContactPanelView.SelectedContact.FullName
+                                AppState.SearchNumber = MainForm.ContactPanelView.ActiveContact.FullName
                                 AppState.ResetToClock()
                             End If
                         Else    ' contact
-                            MainForm.ContactPanelView.ApplyContactData(AppState.SearchNumber, _contactDataType)
+                            MainForm.ContactPanelView.SaveNewData(AppState.SearchNumber, _contactDataType)
                         End If
                     Else
                         If _textFor = AppState.TextFor.EditData Then
@@ -234,7 +313,7 @@ Partial Friend NotInheritable Class TextEntryControl
                                     MainForm.DialogView = New MessagePanel(False, False, AppState.SenderFirstName)
                                 End If
                             Else
-                                namePart = MainForm.ContactPanelView.SelectedContact.FirstName
+                                namePart = MainForm.ContactPanelView.ActiveContact.FirstName
                                 If namePart IsNot Nothing AndAlso namePart <> String.Empty Then
                                     ' Keeps the first name only up to the first space, comma or
                                     ' hyphen: "Anne-Marie" gives "Anne". Index 0 always exists,
@@ -325,7 +404,7 @@ Partial Friend NotInheritable Class TextEntryControl
                             _placeholderBrush = Nothing
                         End If
                         AppState.ResetToClock()
-                        AppState.ReturnToMainScreen()
+                        AppState.RestoreMainScreen()
                     End If
                 End If
 
@@ -702,7 +781,7 @@ Partial Friend NotInheritable Class TextEntryControl
         ' At least two words are needed, because navigation reads _words(1) and _words(Length -
         ' 2).
         If _words.Length < 2 Then
-            AppState.ShowMessage(AddressOf AppState.SetResultOk, 1, AppState.HjResult.Close, "first write 3 words or more")
+            AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 1, AppState.HjResult.Close, "first write 3 words or more")
             Exit Sub
         End If
 
@@ -1321,10 +1400,10 @@ Partial Friend NotInheritable Class TextEntryControl
         If AppState.IsBackButtonEnabled Then
             If _textFor = AppState.TextFor.ReplySms Then
                 Dim f1 As New AppState.RoutMessage(AddressOf OnSmsConfirmed)
-                AppState.ShowMessage(f1, 22, AppState.HjResult.SendSms, AppState.HjResult.Cancel, _recipientName + vbCrLf, vbCrLf + AppState.SearchNumber)
+                AppState.ShowMessageDialog(f1, 22, AppState.HjResult.SendSms, AppState.HjResult.Cancel, _recipientName + vbCrLf, vbCrLf + AppState.SearchNumber)
             Else
                 Dim f1 As New AppState.RoutMessage(AddressOf OnSmsConfirmed)
-                AppState.ShowMessage(f1, 22, AppState.HjResult.SendSms, AppState.HjResult.Cancel, MainForm.ContactPanelView.SelectedContact.FullName + vbCrLf, vbCrLf + AppState.SearchNumber)
+                AppState.ShowMessageDialog(f1, 22, AppState.HjResult.SendSms, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName + vbCrLf, vbCrLf + AppState.SearchNumber)
             End If
         Else
             OnSmsConfirmed(AppState.HjResult.SendSms)
@@ -1342,7 +1421,7 @@ Partial Friend NotInheritable Class TextEntryControl
     Private Sub ConfirmSendEmail()  ' ask before sending the e-mail
         If AppState.IsBackButtonEnabled Then
             Dim f2 As New AppState.RoutMessage(AddressOf OnEmailConfirmed)
-            AppState.ShowMessage(f2, 21, AppState.HjResult.SendEmail, AppState.HjResult.Cancel, MainForm.ContactPanelView.SelectedContact.FullName, AppState.SearchNumber)
+            AppState.ShowMessageDialog(f2, 21, AppState.HjResult.SendEmail, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName, AppState.SearchNumber)
         Else
             OnEmailConfirmed(AppState.HjResult.SendEmail)
         End If
@@ -1355,18 +1434,18 @@ Partial Friend NotInheritable Class TextEntryControl
         ' StatusText is passed to EmailMessage.Send as the account to send from, so it is checked
         ' before the body.
         If AppState.StatusText Is Nothing OrElse AppState.StatusText = String.Empty Then
-            AppState.ShowMessage(AddressOf AppState.SetResultOk, 11, AppState.HjResult.Close)
+            AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 11, AppState.HjResult.Close)
             Exit Sub
         End If
         If AppState.SearchNumber = String.Empty Then
-            AppState.ShowMessage(AddressOf AppState.SetResultOk, 4, AppState.HjResult.Close)
+            AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 4, AppState.HjResult.Close)
             Exit Sub
         End If
         AppState.ShowWaitMessage(MainForm.SmsPanelView, Color.Yellow)
         Dim email As New EmailMessage()
         email.BodyText = AppState.SearchNumber
         email.Subject = ("From: " + Microsoft.WindowsMobile.Status.SystemState.OwnerName)
-        email.[To].Add(New Recipient(MainForm.ContactPanelView.SelectedContact.FullName, MainForm.ContactPanelView.SelectedContact.Email))
+        email.[To].Add(New Recipient(MainForm.ContactPanelView.ActiveContact.FullName, MainForm.ContactPanelView.ActiveContact.Email))
         ' SendSmsDirectly also chooses between sending the e-mail directly and opening the compose
         ' form. ResetToClock runs whether or not sending failed.
         Try
@@ -1376,7 +1455,7 @@ Partial Friend NotInheritable Class TextEntryControl
                 MessagingApplication.DisplayComposeForm(email)
             End If
         Catch objEx As PocketOutlookException
-            AppState.ShowMessage(AddressOf AppState.SetResultOk, 4, AppState.HjResult.Close, "Error sending email")
+            AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 4, AppState.HjResult.Close, "Error sending email")
         End Try
         AppState.ResetToClock()
 
@@ -1401,7 +1480,7 @@ Partial Friend NotInheritable Class TextEntryControl
             End If
         End Using
 
-        AppState.ReturnToMainScreen()
+        AppState.RestoreMainScreen()
     End Sub
 
 #End Region
