@@ -1,0 +1,15 @@
+Public Class StartTests
+    <Fact>
+    Public Sub StartShowsLicenceThenLoadsTheMainScreen()
+        Dim form As MainForm = TestHost.Form
+        Assert.True(LicenceFirstPage)
+        Assert.True(LicenceSecondPage)
+        Assert.True(File.Exists(EulaFilePath))
+        Assert.Equal(12, OnUi(Function() Contacts.Count))
+        Assert.Equal(New Rectangle(0, 0, 240, 320), OnUi(Function() form.Bounds))
+        Assert.Equal("Main Menu", OnUi(Function() form.Text))
+        Assert.Equal(5, ButtonRectangles.Length)
+        Assert.Equal("a b c", KeyLabels(1))
+        Assert.Equal("Hi ?$?, I can't answer right now, I will call you later", SmsTemplates(0))
+    End Sub
+End Class
