@@ -9,7 +9,7 @@ Public Class StartTests
         Assert.Equal(New Rectangle(0, 0, 240, 320), OnUi(Function() form.Bounds))
         Assert.Equal("Main Menu", OnUi(Function() form.Text))
         Assert.Equal(5, ButtonRectangles.Length)
-        Assert.Equal("a b c", KeyLabels(1))
+        Assert.Equal("ד ה ו", Language2Labels(0))
         Assert.Equal("Hi ?$?, I can't answer right now, I will call you later", SmsTemplates(0))
     End Sub
 End Class

@@ -68,7 +68,7 @@ Friend Module TestHost
     End Sub
 
     Friend Function Field(ByVal owner As Object, ByVal name As String) As Object
-        Return owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).GetValue(owner)
+        Return owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public).GetValue(owner)
     End Function
 
     ''' <summary>A touch at the centre of the area: the finger goes down and up; held (holdSteps above 0) the press reaches that ListOffset first.</summary>
@@ -110,17 +110,54 @@ Friend Module TestHost
              End Sub)
     End Sub
 
-    ''' <summary>Types on the main screen's keypad: each character's key, tapped as many times as its place on the key.</summary>
-    Friend Sub TypeOnKeypad(ByVal text As String)
+    ''' <summary>
+    ''' Types on the keypad of the screen: in touch mode a character is the key held for as many timer
+    ''' steps as its place on the key; in cell mode the key is tapped that many times, and the cell
+    ''' timer then ends the character. A space is the star key, a line feed the star key held.
+    ''' </summary>
+    Friend Sub TypeOnKeypad(ByVal target As Control, ByVal text As String)
         For Each ch As Char In text
-            Dim key As Integer = OnUi(Function() KeyLabelChars.FindIndex(Function(chars) Array.IndexOf(chars, ch) >= 0))
-            Dim presses As Integer = OnUi(Function() Array.IndexOf(KeyLabelChars(key), ch)) + 1
-            For i As Integer = 1 To presses
-                Tap(Form, KeyRectangles(key))
-            Next
-            OnUi(Sub() Form.OnTimerTick())
+            Dim key As Integer = 11, place As Integer = If(ch = vbLf, 1, 0)
+            If ch <> " "c AndAlso ch <> vbLf Then
+                key = OnUi(Function() KeyLabelChars.FindIndex(Function(chars) Array.IndexOf(chars, ch) >= 0))
+                place = OnUi(Function() Array.IndexOf(KeyLabelChars(key), ch))
+            End If
+            Dim area As Rectangle = KeyRectangles(key)
+            Dim x As Integer = area.X + area.Width \ 2, y As Integer = area.Y + area.Height \ 2
+            OnUi(Sub()
+                     If IsAutoCapitalize Then
+                         Raise(target, "OnMouseDown", x, y)
+                         For i As Integer = 1 To place
+                             Form.OnTimerTick()
+                         Next
+                         Raise(target, "OnMouseUp", x, y)
+                     Else
+                         For i As Integer = 0 To place
+                             Raise(target, "OnMouseDown", x, y)
+                             Raise(target, "OnMouseUp", x, y)
+                         Next
+                         Form.OnTimerTick()
+                     End If
+                 End Sub)
         Next
     End Sub
+
+    ''' <summary>Opens the contact card of that contact as a search result does.</summary>
+    Friend Function OpenCard(ByVal fullName As String) As ContactInfoForm
+        Home()
+        OnUi(Sub() GetType(MainForm).GetMethod("OpenContact", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, New Object() {Contacts.FindIndex(Function(c) c.FullName = fullName)}))
+        Return OnUi(Function() Form.ContactPanelView)
+    End Function
+
+    ''' <summary>The card's button of that kind.</summary>
+    Friend Function CardButton(ByVal card As ContactInfoForm, ByVal kind As ContactDataType) As Rectangle
+        Return CType(Field(card, "_buttonRects"), StructureRectangle())(kind).Rectangle
+    End Function
+
+    ''' <summary>The text entry's area: 0 Close/Edit, 1 Numbers, 2 language, 3 the text, 7 to 9 the word-edit buttons.</summary>
+    Friend Function EntryArea(ByVal index As Integer) As Rectangle
+        Return CType(Field(OnUi(Function() Form.SmsPanelView), "_areas"), StructureRectangle())(index).Rectangle
+    End Function
 
     Friend Function PhoneFile(ByVal name As String) As String
         Dim filePath As String = Path.Combine(PhoneFolder, name)
