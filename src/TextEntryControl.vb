@@ -134,6 +134,7 @@ Partial Friend NotInheritable Class TextEntryControl
         AppState.PreviousSearchNumber = AppState.SearchNumber
         AppState.SearchNumber = text
         _composedText = text
+        _lastFontSize = AppState.freeTextFont.Size
         MainForm.Text = placeholderText
     End Sub
 #End Region
