@@ -113,12 +113,14 @@ Friend Module TestHost
     ''' <summary>
     ''' Types on the keypad of the screen: in touch mode a character is the key held for as many timer
     ''' steps as its place on the key; in cell mode the key is tapped that many times, and the cell
-    ''' timer then ends the character. A space is the star key, a line feed the star key held.
+    ''' timer then ends the character. A space is the star key, a line feed the star key held,
+    ''' ChrW(8) the clear key and ChrW(24) the clear key held.
     ''' </summary>
     Friend Sub TypeOnKeypad(ByVal target As Control, ByVal text As String)
         For Each ch As Char In text
-            Dim key As Integer = 11, place As Integer = If(ch = vbLf, 1, 0)
-            If ch <> " "c AndAlso ch <> vbLf Then
+            Dim key As Integer = 11, place As Integer = If(ch = vbLf OrElse ch = ChrW(24), 1, 0)
+            If ch = ChrW(8) OrElse ch = ChrW(24) Then key = 9
+            If key = 11 AndAlso ch <> " "c AndAlso ch <> vbLf Then
                 key = OnUi(Function() KeyLabelChars.FindIndex(Function(chars) Array.IndexOf(chars, ch) >= 0))
                 place = OnUi(Function() Array.IndexOf(KeyLabelChars(key), ch))
             End If
@@ -158,6 +160,14 @@ Friend Module TestHost
     Friend Function EntryArea(ByVal index As Integer) As Rectangle
         Return CType(Field(OnUi(Function() Form.SmsPanelView), "_areas"), StructureRectangle())(index).Rectangle
     End Function
+
+    ''' <summary>Sets one line of the stand-in phone's state file, as the phone does when a call comes or goes.</summary>
+    Friend Sub SetPhoneState(ByVal name As String, ByVal value As String)
+        Dim statePath As String = Path.Combine(PhoneFolder, "state.txt")
+        Dim lines As List(Of String) = File.ReadAllLines(statePath).Where(Function(line) Not line.StartsWith(name & "=")).ToList()
+        lines.Add(name & "=" & value)
+        File.WriteAllLines(statePath, lines)
+    End Sub
 
     Friend Function PhoneFile(ByVal name As String) As String
         Dim filePath As String = Path.Combine(PhoneFolder, name)
