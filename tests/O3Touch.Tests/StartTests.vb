@@ -7,7 +7,7 @@ Public Class StartTests
         Assert.True(File.Exists(EulaFilePath))
         Assert.Equal(12, OnUi(Function() Contacts.Count))
         Assert.Equal(New Rectangle(0, 0, 240, 320), OnUi(Function() form.Bounds))
-        Assert.Equal("Main Menu", OnUi(Function() form.Text))
+        Assert.True(OnUi(Function() IsSearchMode AndAlso form.Visible))
         Assert.Equal(5, ButtonRectangles.Length)
         Assert.Equal("ד ה ו", Language2Labels(0))
         Assert.Equal("Hi ?$?, I can't answer right now, I will call you later", SmsTemplates(0))
