@@ -26,9 +26,8 @@ Public Class MainButtonTests
         Assert.True(OnUi(Function() about.IsDisposed))
 
         Tap(TestHost.Form, ButtonRectangles(2).Rectangle)
-        ' The state the program asked of the window manager (Mono reads back only the states it names).
-        Assert.Equal(FormWindowState.Minimized, OnUi(Function() GetType(Form).GetField("window_state", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(TestHost.Form)))
-        OnUi(Sub() TestHost.Form.WindowState = FormWindowState.Normal)
+        WaitFor(Function() IsMinimised())
+        Restore()
         Dim dayMode As Boolean = IsDayMode
         Tap(TestHost.Form, ButtonRectangles(2).Rectangle, 2)
         Assert.NotEqual(dayMode, OnUi(Function() IsDayMode))

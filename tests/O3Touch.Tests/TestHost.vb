@@ -68,7 +68,10 @@ Friend Module TestHost
     End Sub
 
     Friend Function Field(ByVal owner As Object, ByVal name As String) As Object
-        Return owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public).GetValue(owner)
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public
+        Dim backing As FieldInfo = owner.GetType().GetField(name, flags)
+        If backing IsNot Nothing Then Return backing.GetValue(owner)
+        Return owner.GetType().GetProperty(name, flags).GetValue(owner, Nothing)
     End Function
 
     ''' <summary>A touch at the centre of the area: the finger goes down and up; held (holdSteps above 0) the press reaches that ListOffset first.</summary>
@@ -168,6 +171,24 @@ Friend Module TestHost
         lines.Add(name & "=" & value)
         File.WriteAllLines(statePath, lines)
     End Sub
+
+    ''' <summary>Whether the window manager shows the main window minimised (xwininfo: its frame is unmapped).</summary>
+    Friend Function IsMinimised() As Boolean
+        Return XTool("xwininfo", "-id " & OnUi(Function() Form.Handle.ToInt64())).Contains("IsUnviewable")
+    End Function
+
+    ''' <summary>Brings the minimised program back, as the user does from the window manager (which knows the top window).</summary>
+    Friend Sub Restore()
+        Dim tree As String = XTool("xwininfo", "-tree -id " & OnUi(Function() Form.Handle.ToInt64()))
+        XTool("xdotool", "windowactivate " & Text.RegularExpressions.Regex.Match(tree, "Parent window id: (0x[0-9a-f]+)").Groups(1).Value)
+        WaitFor(Function() Not IsMinimised())
+    End Sub
+
+    Private Function XTool(ByVal command As String, ByVal arguments As String) As String
+        Using tool As Process = Process.Start(New ProcessStartInfo(command, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return tool.StandardOutput.ReadToEnd()
+        End Using
+    End Function
 
     Friend Function PhoneFile(ByVal name As String) As String
         Dim filePath As String = Path.Combine(PhoneFolder, name)
