@@ -1,8 +1,7 @@
 #!/usr/bin/env bash
 # Starts O3Touch as on the phone: builds if needed, lays the run folder (kept between starts:
 # O3Touch/XmlData with the program's data, Phone with the stand-in phone's data), and runs the
-# program with Mono on $DISPLAY, or on a new Xvfb display of 240x320 with a small window manager
-# (the phone's shell: Hide minimises the program) when none is given.
+# program with Mono on $DISPLAY, or on a new Xvfb display of 240x320 when none is given.
 set -e
 root=$(cd "$(dirname "$0")" && pwd)
 run=${O3TOUCH_RUN:-$root/run}
@@ -18,9 +17,8 @@ cp "$root"/stubs/Cprog/bin/Release/net48/Cprog.exe "$root"/stubs/tmail/bin/Relea
 if [ -z "$DISPLAY" ]; then
   export DISPLAY=:${O3TOUCH_DISPLAY:-42}
   Xvfb "$DISPLAY" -screen 0 240x320x24 -nolisten tcp >/dev/null 2>&1 &
-  trap 'kill $(jobs -p)' EXIT
+  trap 'kill $!' EXIT
   sleep 1
-  matchbox-window-manager -use_titlebar no >/dev/null 2>&1 &
 fi
 cd "$run"
 MONO_IOMAP=all O3TOUCH_PHONE="$run/Phone" mono O3Touch.exe

@@ -25,9 +25,7 @@ Public Class MainButtonTests
         Tap(about, New Rectangle(0, 0, 240, 320))
         Assert.True(OnUi(Function() about.IsDisposed))
 
-        Tap(TestHost.Form, ButtonRectangles(2).Rectangle)
-        WaitFor(Function() IsMinimised())
-        Restore()
+        Assert.Equal(FormWindowState.Minimized, AskedWindowState(Sub() Tap(TestHost.Form, ButtonRectangles(2).Rectangle)))
         Dim dayMode As Boolean = IsDayMode
         Tap(TestHost.Form, ButtonRectangles(2).Rectangle, 2)
         Assert.NotEqual(dayMode, OnUi(Function() IsDayMode))

@@ -75,14 +75,13 @@ Public Class PhoneEventTests
     Public Sub LandscapeScreenSaysItMinimisesAndHides()
         Home()
         ' Answered before the dialog paints: painted in portrait, a queued landscape message is dropped.
-        Dim texts() As String = OnUi(Function()
-                                         GetType(MainForm).GetMethod("CheckFormPosition", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(TestHost.Form, Nothing)
-                                         Dim shown() As String = DialogTexts()
-                                         Answer(HjResult.Close)
-                                         Return shown
-                                     End Function)
+        Dim texts() As String = Nothing
+        Dim asked As FormWindowState = AskedWindowState(Sub()
+                                                            GetType(MainForm).GetMethod("CheckFormPosition", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(TestHost.Form, Nothing)
+                                                            texts = DialogTexts()
+                                                            Answer(HjResult.Close)
+                                                        End Sub)
         Assert.StartsWith("O3Touch will minimize itself.", texts(1))
-        WaitFor(Function() IsMinimised())
-        Restore()
+        Assert.Equal(FormWindowState.Minimized, asked)
     End Sub
 End Class

@@ -172,22 +172,17 @@ Friend Module TestHost
         File.WriteAllLines(statePath, lines)
     End Sub
 
-    ''' <summary>Whether the window manager shows the main window minimised (xwininfo: its frame is unmapped).</summary>
-    Friend Function IsMinimised() As Boolean
-        Return XTool("xwininfo", "-id " & OnUi(Function() Form.Handle.ToInt64())).Contains("IsUnviewable")
-    End Function
-
-    ''' <summary>Brings the minimised program back, as the user does from the window manager (which knows the top window).</summary>
-    Friend Sub Restore()
-        Dim tree As String = XTool("xwininfo", "-tree -id " & OnUi(Function() Form.Handle.ToInt64()))
-        XTool("xdotool", "windowactivate " & Text.RegularExpressions.Regex.Match(tree, "Parent window id: (0x[0-9a-f]+)").Groups(1).Value)
-        WaitFor(Function() Not IsMinimised())
-    End Sub
-
-    Private Function XTool(ByVal command As String, ByVal arguments As String) As String
-        Using tool As Process = Process.Start(New ProcessStartInfo(command, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Return tool.StandardOutput.ReadToEnd()
-        End Using
+    ''' <summary>
+    ''' The window state that the action asks of the window system. Mono keeps the asked state until
+    ''' it reads the window back, and bare Xvfb has no window manager to minimise a window.
+    ''' </summary>
+    Friend Function AskedWindowState(ByVal action As Action) As FormWindowState
+        Return OnUi(Function()
+                        action()
+                        Dim asked As Object = GetType(Form).GetField("window_state", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form)
+                        Form.WindowState = FormWindowState.Normal
+                        Return CType(asked, FormWindowState)
+                    End Function)
     End Function
 
     Friend Function PhoneFile(ByVal name As String) As String
