@@ -17,7 +17,7 @@ Namespace Win32
         ''' without "Use application beep"; nothing when muted or with Beep off.
         ''' </summary>
         Friend Shared Sub PlayAppClick(ByVal isMute As Boolean)
-            If isMute OrElse Not IsToBeep Then Return
+            If isMute OrElse Not IsToBeep OrElse Not HasSoundDevice Then Return
             If IsUseAppBeep Then
                 PlaySound(BinaryAssetA)
             Else
@@ -29,8 +29,14 @@ Namespace Win32
         ''' The tone of a number key: the program's keypad sound, with Beep on.
         ''' </summary>
         Friend Shared Sub PlayKeboardNumber(ByVal key As Integer)
-            If IsToBeep Then PlaySound(BinaryAssetB)
+            If IsToBeep AndAlso HasSoundDevice Then PlaySound(BinaryAssetB)
         End Sub
+
+        ''' <summary>
+        ''' Under Mono a machine without a sound device (no /dev/snd) plays no sound: Mono's player
+        ''' would spin there for ever.
+        ''' </summary>
+        Private Shared ReadOnly HasSoundDevice As Boolean = Environment.OSVersion.Platform <> PlatformID.Unix OrElse IO.Directory.Exists("/dev/snd")
 
         Private Shared Sub PlaySound(ByVal wave As Byte())
             Using player As New System.Media.SoundPlayer(New IO.MemoryStream(wave))

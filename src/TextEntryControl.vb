@@ -120,7 +120,7 @@ Partial Friend NotInheritable Class TextEntryControl
         ReDim _areas(9)
         For i As Integer = 0 To 2
             _areas(i).Rectangle = New Rectangle(i * buttonWidth, mainHeight, buttonWidth, 40 * scale)
-            _areas(7 + i).Rectangle = New Rectangle(i * buttonWidth, 45 * scale, buttonWidth, mainHeight - 47 * scale)
+            _areas(7 + i).Rectangle = New Rectangle(i * buttonWidth, 43 * scale, buttonWidth, mainHeight - 43 * scale)
         Next
         _areas(3).Rectangle = New Rectangle(0, 0, AppState.DisplayWidth, mainHeight)
         _areas(4).Rectangle = New Rectangle(0, 30 * scale, AppState.DisplayWidth, 35 * scale)
