@@ -135,7 +135,7 @@ Friend NotInheritable Class Len2CharSettings
         Dim XmlDoc As New System.Xml.XmlDocument
         Dim xmlError As AppState.XmlErrors
         If System.IO.File.Exists(AppState.ConfigFilePath) Then
-            ' On a load error this reports through cd61 and leaves the config file untouched.
+            ' On a load error this reports through ShowMessageDialog and leaves the config file untouched.
             xmlError = AppState.LoadXmlDocument(XmlDoc, AppState.ConfigFilePath, True)
             If xmlError <> AppState.XmlErrors.ok Then
                 AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 0, AppState.HjResult.Close, xmlError.ToString.Replace("_", " "))
