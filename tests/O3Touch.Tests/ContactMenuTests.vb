@@ -118,4 +118,15 @@ Public Class ContactMenuTests
         Assert.Null(RecentNumbers(13))
         Assert.DoesNotContain("<Slot>" & id & "</Slot>", File.ReadAllText(FastDialFilePath))
     End Sub
+    <Fact>
+    Public Sub OutlookShowsThePhonesContactScreen()
+        Dim card As ContactInfoForm = OpenCard("Ann Smith")
+        Dim more As Rectangle = CardButton(card, ContactDataType.More)
+        TestHost.Form.BeginInvoke(New Action(Sub() Tap(card, more)))
+        WaitFor(Function() Application.OpenForms.OfType(Of Form)().Any(Function(f) f.Text = "Smith, Ann"))
+        Dim screen As Form = OnUi(Function() Application.OpenForms.OfType(Of Form)().First(Function(f) f.Text = "Smith, Ann"))
+        Assert.Contains("MobileTelephoneNumber: 052-1234567", OnUi(Function() screen.Controls(0).Text))
+        OnUi(Sub() screen.Close())
+        WaitFor(Function() Not Application.OpenForms.OfType(Of Form)().Any(Function(f) f.Text = "Smith, Ann"))
+    End Sub
 End Class

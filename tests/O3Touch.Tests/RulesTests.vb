@@ -62,6 +62,7 @@ Public Class RulesTests
 
     <Fact>
     Public Sub XmlReadersReportTheirErrors()
+        Home()
         Dim doc As New Xml.XmlDocument()
         Assert.Equal(XmlErrors.load_or_parse_error, LoadXmlDocument(doc, "<a>", False))
         Assert.Equal(XmlErrors.File_not_found, LoadXmlDocument(doc, Path.Combine(RunFolder, "none.xml"), True))
@@ -84,6 +85,7 @@ Public Class RulesTests
 
     <Fact>
     Public Sub TrialEndsThirtyDaysAfterTheLicenceWasAccepted()
+        Home()
         Dim accepted As Date = File.GetLastWriteTime(EulaFilePath)
         Try
             Assert.Equal("OK", LicenseChecker.l30())

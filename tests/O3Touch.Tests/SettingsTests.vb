@@ -134,4 +134,24 @@ Public Class SettingsTests
         Assert.Equal("Total of 12 loaded from outlook", DialogTexts()(1))
         Assert.Equal(12, OnUi(Function() Contacts.Count))
     End Sub
+    <Fact>
+    Public Sub SettingsFileIsInForceAfterAStart()
+        Dim original As String = File.ReadAllText(ConfigFilePath)
+        Dim load As Reflection.MethodInfo = GetType(LicenseChecker).GetMethod("LoadSettings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Try
+            File.WriteAllText(ConfigFilePath, original.Replace("<IsTouchMode>1<", "<IsTouchMode>0<").Replace("<Touch_Interval>300<", "<Touch_Interval>500<").Replace("<DefualtLanguage>1<", "<DefualtLanguage>2<").Replace("<BeepLevel>1<", "<BeepLevel>3<").Replace("<FontTypeName>Arial<", "<FontTypeName>Tahoma<").Replace("<FirstClickOn0>0<", "<FirstClickOn0>7<").Replace("Value=""1""", "Value=""0"""))
+            OnUi(Sub() load.Invoke(Nothing, Nothing))
+            Assert.False(IsAutoCapitalize)
+            Assert.Equal(500, BaseHeight)
+            Assert.Equal(CharSet.language2, DefaultCharSet)
+            Assert.Equal(3, CInt(SkinIndex))
+            Assert.Equal("Tahoma", FontTypeName)
+            Assert.Equal("7", SpecialKeyLabel)
+            Assert.False(IsAlertEnabled)
+        Finally
+            File.WriteAllText(ConfigFilePath, original)
+            OnUi(Sub() load.Invoke(Nothing, Nothing))
+        End Try
+        Assert.True(IsAutoCapitalize AndAlso IsAlertEnabled AndAlso DefaultCharSet = CharSet.english)
+    End Sub
 End Class
