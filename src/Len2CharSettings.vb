@@ -57,8 +57,8 @@ Friend NotInheritable Class Len2CharSettings
 #End Region
 #Region "Cancel_button"
     ''' <summary>
-    ''' The input panel is disposed and this control is removed from MainForm.SettingsPanelView before Me.Dispose,
-    ''' so the host no longer holds a disposed child.
+    ''' The input panel is disposed and this control is removed from the hosting settings screen,
+    ''' MainForm.SettingsPanelView, before Me.Dispose, so the host no longer holds a disposed child.
     ''' </summary>
     Private Sub Cancel_buttonCanceled()
         NativeMethods.PlayAppClick(False)
