@@ -109,7 +109,6 @@ Friend Module TestHost
                  RestoreMainScreen()
                  IsBusy = False
                  IsReady = False
-                 LoadCharSet(DefaultCharSet, False)
              End Sub)
     End Sub
 
