@@ -37,7 +37,8 @@ Friend NotInheritable Class MainForm
     Friend _paintHandler As PaintGreenAndRed_D = New PaintGreenAndRed_D(AddressOf RedrawPressedArea)
 
     Public Shared Sub Main()
-        System.Windows.Forms.Application.Run(My.Forms.MainForm)
+        Dim startForm As MainForm = My.Forms.MainForm
+        If Not startForm.IsDisposed Then System.Windows.Forms.Application.Run(startForm)
     End Sub
 
     Public Sub New()
