@@ -6,7 +6,7 @@ set -e
 root=$(cd "$(dirname "$0")" && pwd)
 run=${O3TOUCH_RUN:-$root/run}
 exe=$root/src/bin/Release/net48/O3Touch.exe
-if [ ! -f "$exe" ] || [ -n "$(find "$root/src" "$root/stubs" -name '*.vb*' -newer "$exe" -print -quit)" ]; then
+if [ ! -f "$exe" ] || [ -n "$(find "$root/src" "$root/stubs" \( -name bin -o -name obj \) -prune -o \( -name '*.vb' -o -name '*.vbproj' -o -name '*.resx' -o -path "$root/src/Resources/*" \) -newer "$exe" -print -quit)" ]; then
   dotnet build "$root/O3Touch.slnx" -c Release -nologo -v q
 fi
 mkdir -p "$run/O3Touch/XmlData" "$run/Phone"
