@@ -1266,7 +1266,7 @@ Friend NotInheritable Class MainForm
                 PaintMainForm()
             Else
                 e.Graphics.Clear(Color.Black)
-                CheckFormPosition()
+                If Not IsMessageQueued Then CheckFormPosition()
             End If
         End If
     End Sub
