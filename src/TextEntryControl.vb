@@ -848,15 +848,9 @@ Partial Friend NotInheritable Class TextEntryControl
                     Dim joined As String
                     joined = String.Empty
 
-                    If AppState.IsAlertEnabled Then
-                        For x As Integer = 0 To _originalWords.Length - 1
-                            joined += (_originalWords(_originalWords.Length - 1 - x) + " ")
-                        Next
-                    Else
-                        For Each word As String In _originalWords
-                            joined += (word + " ")
-                        Next
-                    End If
+                    For Each word As String In _originalWords
+                        joined += (word + " ")
+                    Next
                     AppState.SearchNumber = Trim(joined)
                     _isWordEditMode = False
                     _composedText = AppState.SearchNumber

@@ -51,6 +51,17 @@ Public Class TextEntryTests
     End Sub
 
     <Fact>
+    Public Sub HeldSaveDropsTheWordEditsAndKeepsTheWordOrder()
+        OpenSmsTo("Ann Smith")
+        OnUi(Sub() IsAlertEnabled = True)
+        TypeOnKeypad(Entry(), "jam at gap")
+        Tap(Entry(), EntryArea(0))
+        TypeOnKeypad(Entry(), ChrW(8) & "x")
+        Tap(Entry(), EntryArea(8), 1)
+        Assert.Equal("jam at gap", OnUi(Function() SearchNumber))
+    End Sub
+
+    <Fact>
     Public Sub TemplateLandsInTheTextWithTheFirstName()
         OpenSmsTo("Ann Smith")
         Tap(Entry(), EntryArea(3), 1)
