@@ -107,6 +107,7 @@ Module AppState
     Friend CachedTextC As String
     Friend SearchNumber As String = String.Empty
     Friend PreviousSearchNumber As String
+    Friend PreviousCharSet As CharSet = CharSet.english
     Friend SearchResultIndex As Integer
     Friend HasSearchResults As Boolean
     Friend CurrentResultIndex As Integer
@@ -265,9 +266,10 @@ Module AppState
     End Function
 
     Friend Sub ResetToClock()
-        ' Restores the previous search, switches the timer back to the clock and discards any open
-        ' SMS panel.
+        ' Restores the previous search and keypad, switches the timer back to the clock and
+        ' discards any open SMS panel.
         SearchNumber = PreviousSearchNumber
+        LoadCharSet(PreviousCharSet, False)
         MainForm.SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, True)
         If My.Forms.MainForm.SmsPanelView IsNot Nothing Then
             My.Forms.MainForm.SmsPanelView.Dispose()

@@ -109,7 +109,7 @@ Partial Friend NotInheritable Class TextEntryControl
     ''' <summary>
     ''' Lays out the areas (0 to 2 the buttons above the keypad, 3 the text area holding the
     ''' placeholder 4, the info line 5, the text 6 and the word-edit buttons 7 to 9), keeps the
-    ''' search for ResetToClock and starts from the given text.
+    ''' search and keypad for ResetToClock and starts from the given text.
     ''' </summary>
     Private Sub Initialize(ByVal placeholderText As String, ByVal infoText As String, ByVal charSet As AppState.CharSet, ByVal text As String)
         InitializeComponent()
@@ -130,6 +130,7 @@ Partial Friend NotInheritable Class TextEntryControl
         _infoText = infoText
         _placeholderBrush = New SolidBrush(AppState.GetThemeBrush(AppState.BrushesColor.DarkGray_LightGray).Color)
         AppState.ButtonStyle = 0
+        AppState.PreviousCharSet = AppState.ActiveCharSet
         AppState.LoadCharSet(charSet, True)
         AppState.PreviousSearchNumber = AppState.SearchNumber
         AppState.SearchNumber = text
