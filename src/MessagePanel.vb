@@ -37,7 +37,7 @@ Friend NotInheritable Class MessagePanel
             _buttonRects = GetButtonRectangles()
 
             Refresh()
-            RenderButtons()
+            RenderButtons().Dispose()
         End If
     End Sub
 
@@ -151,21 +151,26 @@ Friend NotInheritable Class MessagePanel
     Private Shared Function SaveMessages() As Boolean
         Dim FilePath As String = MessagesFilePath
         Dim rootName As String = "Messages"
-        ' XmlTextWriter writes XML to a file specified when constructing the instance.
-        Dim writer As New XmlTextWriter(FilePath, System.Text.Encoding.UTF8)
-        ' XmlTextWriter inherits WriteStartDocument from XmlWriter.
-        With writer
-            .WriteStartDocument()
-            .WriteStartElement(rootName)
-            ' All ten slots are written as m0..m9, so saving one set also keeps the other set
-            ' unchanged.
-            For ix As Integer = 0 To 9
-                .WriteElementString("m" + ix.ToString(My.Resources.Culture), SmsTemplates(ix))
-            Next
-            .WriteEndElement()
-            .WriteEndDocument()
-            .Close()
-        End With
+        Try
+            ' XmlTextWriter writes XML to a file specified when constructing the instance.
+            Using writer As New XmlTextWriter(FilePath, System.Text.Encoding.UTF8)
+                ' XmlTextWriter inherits WriteStartDocument from XmlWriter.
+                With writer
+                    .WriteStartDocument()
+                    .WriteStartElement(rootName)
+                    ' All ten slots are written as m0..m9, so saving one set also keeps the other set
+                    ' unchanged.
+                    For ix As Integer = 0 To 9
+                        .WriteElementString("m" + ix.ToString(My.Resources.Culture), SmsTemplates(ix))
+                    Next
+                    .WriteEndElement()
+                    .WriteEndDocument()
+                    .Close()
+                End With
+            End Using
+        Catch ex As IO.IOException
+            Return False
+        End Try
 
         Return True
     End Function

@@ -152,9 +152,11 @@ Friend NotInheritable Class SettingsForm
             Dim XmlError As XmlErrors = LoadXmlDocument(xml, ConfigFilePath, True)
             If XmlError <> XmlErrors.ok Then
                 ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, XmlError.ToString.Replace("_", " "))
+                Return
             End If
         Else
             MessageBox.Show("Xml config file not found")
+            Return
         End If
         Dim nod As Xml.XmlNode
         ' Only direct children of the root are searched, so nested elements with the same name are
@@ -1012,6 +1014,7 @@ Friend NotInheritable Class SettingsForm
         softInputPanel.Enabled = False
         If softInputPanel IsNot Nothing Then
             softInputPanel.Dispose()
+            softInputPanel = Nothing
         End If
 
         If processCloseButton IsNot Nothing Then
@@ -1170,6 +1173,7 @@ Friend NotInheritable Class SettingsForm
         softInputPanel.Enabled = False
         If softInputPanel IsNot Nothing Then
             softInputPanel.Dispose()
+            softInputPanel = Nothing
         End If
         If specialKeyCloseButton IsNot Nothing Then
             specialKeyCloseButton.Dispose()

@@ -129,11 +129,43 @@ Public Class SettingsTests
              End Sub)
         Assert.Equal("Mail", Setting("ProcessDisplayName"))
         Assert.Equal("Mail", OnUi(Function() ProssesDisplayName))
+        Tap(settings, Row(settings, 4))
+        OnUi(Sub() CType(Field(settings, "processCloseButton"), Button).PerformClick())
 
         Tap(settings, Row(settings, 1))
         Assert.Equal("Total of 12 loaded from outlook", DialogTexts()(1))
         Assert.Equal(12, OnUi(Function() Contacts.Count))
     End Sub
+    <Fact>
+    Public Sub ASettingChangedWhileTheSettingsFileIsBrokenShowsWhy()
+        Dim original As String = File.ReadAllText(ConfigFilePath)
+        Dim settings As SettingsForm = OpenSettings()
+        Try
+            File.WriteAllText(ConfigFilePath, "<Settings>")
+            Tap(settings, Row(settings, 5))
+            Assert.Contains("load or parse error", DialogTexts()(1))
+            Answer(HjResult.Close)
+        Finally
+            File.WriteAllText(ConfigFilePath, original)
+        End Try
+        Tap(settings, Row(settings, 5))
+        Assert.Equal(original, File.ReadAllText(ConfigFilePath))
+    End Sub
+
+    <Fact>
+    Public Sub MessageEditorSaveThatCannotWriteSaysSoAndCloses()
+        Dim settings As SettingsForm = OpenSettings()
+        GoToPage(settings, 3)
+        Tap(settings, Row(settings, 3))
+        Dim panel As MessagePanel = OnUi(Function() TestHost.Form.DialogView)
+        Using held As New FileStream(MessagesFilePath, FileMode.Open, FileAccess.Read, FileShare.None)
+            TestHost.Form.BeginInvoke(New Action(Sub() CType(Field(panel, "_saveButton"), Button).PerformClick()))
+            WaitFor(Function() Application.OpenForms.OfType(Of Form)().Any(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso CStr(Field(f, "msgbox_text")) = "Error saving"))
+            OnUi(Sub() Application.OpenForms.OfType(Of Form)().Last().Close())
+        End Using
+        WaitFor(Function() TestHost.Form.DialogView Is Nothing)
+    End Sub
+
     <Fact>
     Public Sub SettingsFileIsInForceAfterAStart()
         Dim original As String = File.ReadAllText(ConfigFilePath)
