@@ -58,11 +58,12 @@ Partial Friend NotInheritable Class FastDialForm
 
     ''' <summary>
     ''' The indexes are 0 to 9 for the slots, 10 for Left, 11 for Close and 12 for Right. Only the
-    ''' first matching rectangle is handled. A tap that misses every rectangle leaves pressedIndex
-    ''' as it was.
+    ''' first matching rectangle is handled. A tap that misses every rectangle sets pressedIndex
+    ''' to -1, and its release does nothing.
     ''' </summary>
     Private Sub FastDialForm_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles MyBase.MouseDown
         ListOffset = 0
+        pressedIndex = -1
         For i As Integer = 0 To slotRectangles.Length - 1
             If slotRectangles(i).Contains(e.X, e.Y) Then
                 ButtonStyle = 1
@@ -85,6 +86,7 @@ Partial Friend NotInheritable Class FastDialForm
     Private Sub FastDialForm_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles MyBase.MouseUp
         ' On every release the timer goes back to ClockTimer, whichever button was pressed.
         MainForm.SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
+        If pressedIndex = -1 Then Return
         ButtonStyle = 0
         RedrawPressedSlot()
 
@@ -246,7 +248,9 @@ Partial Friend NotInheritable Class FastDialForm
         ' Registered again on each paint so MainForm's handler points at the instance being
         ' painted.
         MainForm._paintHandler = AddressOf RedrawPressedSlot
-        e.Graphics.DrawImage(CreateImage(), 0, 0)
+        Using im As Image = CreateImage()
+            e.Graphics.DrawImage(im, 0, 0)
+        End Using
     End Sub
 
     Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
@@ -327,6 +331,7 @@ Partial Friend NotInheritable Class FastDialForm
                         End If
                     End If
                     gr334.ResetClip()
+                    reg.Dispose()
                 Next
 
 
