@@ -50,7 +50,7 @@ Module AppState
     Friend Arial12Regular As New Font("Arial", 12, FontStyle.Regular)
     Friend Font_12b As New Font("Arial", 12, FontStyle.Bold)
     Friend Arial13Regular As New Font("Arial", 13, FontStyle.Regular)
-    Friend Font_13b As New Font("Arial", 13, FontStyle.Regular)
+    Friend Font_13b As New Font("Arial", 13, FontStyle.Bold)
     Friend Font_14b As New Font("Arial", 14, FontStyle.Bold)
     Friend Arial14Regular As New Font("Arial", 14, FontStyle.Regular)
     Friend Font_15b As New Font("Arial", 16, FontStyle.Bold)
@@ -263,6 +263,7 @@ Module AppState
         DialName = name
         DialNumber = number
         Phone.Talk(number)
+        Return True
     End Function
 
     Friend Sub ResetToClock()
@@ -586,12 +587,12 @@ Module AppState
         BottomPoints(3).X = width
         BottomPoints(3).Y = height
 
-        Using g As Graphics = Graphics.FromImage(bmp)
-            g.FillRectangle(New SolidBrush(MainColor), ofs, ofs, width - 2 * ofs, height - 2 * ofs)
-            g.FillPolygon(New SolidBrush(leftColor), LeftPoints)
-            g.FillPolygon(New SolidBrush(TopColor), TopPoints)
-            g.FillPolygon(New SolidBrush(RightColor), RightPoints)
-            g.FillPolygon(New SolidBrush(BottomShadeColor), BottomPoints)
+        Using g As Graphics = Graphics.FromImage(bmp), mainBrush As New SolidBrush(MainColor), leftBrush As New SolidBrush(leftColor), topBrush As New SolidBrush(TopColor), rightBrush As New SolidBrush(RightColor), bottomBrush As New SolidBrush(BottomShadeColor)
+            g.FillRectangle(mainBrush, ofs, ofs, width - 2 * ofs, height - 2 * ofs)
+            g.FillPolygon(leftBrush, LeftPoints)
+            g.FillPolygon(topBrush, TopPoints)
+            g.FillPolygon(rightBrush, RightPoints)
+            g.FillPolygon(bottomBrush, BottomPoints)
             If IsDayMode Then
                 g.DrawRectangle(pen_dayC, 0, 0, width, height)
             Else

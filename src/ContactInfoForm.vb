@@ -274,6 +274,7 @@ Partial Friend NotInheritable Class ContactInfoForm
         If result = AppState.HjResult.Delete Then
             ShowWaitMessage(Me, Color.DarkRed)
             Dim CId As Integer = ActiveContact.Id
+            Dim CName As String = ActiveContact.FullName
             Dim DeleteResult As Boolean
             If Not RemoveContactFromList() Then
                 ShowMessageDialog(AddressOf CloseAfterMessage, 0, AppState.HjResult.Close, "Fail deleting contact")
@@ -289,7 +290,8 @@ Partial Friend NotInheritable Class ContactInfoForm
                                     DeleteResult = True
                                 Catch ex As ComponentModel.Win32Exception
                                     DeleteResult = False
-                                    ShowMessageDialog(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, ActiveContact.FullName)
+                                    ShowMessageDialog(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, CName)
+                                    Return
                                 End Try
                                 Exit For
                             End If
@@ -300,7 +302,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                     Dispose()
                     ResetSearchResults()
                 Else
-                    ShowMessageDialog(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, ActiveContact.FullName)
+                    ShowMessageDialog(AddressOf CloseAfterMessage, 18, AppState.HjResult.Close, CName)
                 End If
 
             End If

@@ -76,6 +76,7 @@ Partial Friend NotInheritable Class Hj_Message
                 End If
             Next i
             'not match any button
+            pressedIndex = -1
             Win32.NativeMethods.PlayAppClick(False)
 
         End If

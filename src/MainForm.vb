@@ -1585,7 +1585,9 @@ Friend NotInheritable Class MainForm
                 If Fix(gr.MeasureString(textToMesure, newFont).Width) <= RectangleFToFitTo.Width - 8 Then
                     Exit Do
                 Else
-                    newFont = New Font(newFont.Name, newFont.Size - 1, FontStyle.Regular)
+                    Dim smallerFont As New Font(newFont.Name, newFont.Size - 1, FontStyle.Regular)
+                    newFont.Dispose()
+                    newFont = smallerFont
                 End If
             Loop
         End Using

@@ -1124,7 +1124,9 @@ Partial Friend NotInheritable Class TextEntryControl
                 ElseIf f1.Size < 6 Then
                     Exit While
                 Else
-                    f1 = New Font(f1.Name, (f1.Size - 1), FontStyle.Regular)
+                    Dim smallerFont As New Font(f1.Name, (f1.Size - 1), FontStyle.Regular)
+                    f1.Dispose()
+                    f1 = smallerFont
                 End If
             End While
         Finally
@@ -1299,8 +1301,8 @@ Partial Friend NotInheritable Class TextEntryControl
 
                 End If
             ElseIf ue > 6 AndAlso ue < 10 Then
-                Using bm58 As Image = AppState.CreateButtonImage(_clickedRectangle.Rectangle, AppState.AppColor.TextEditControls, 4)
-                    g2.DrawImage(bm58, _clickedRectangle.Rectangle.X, _areas(ue).Rectangle.Y)
+                Using bm58 As Image = AppState.CreateButtonImage(_areas(ue).Rectangle, AppState.AppColor.TextEditControls, 4)
+                    g2.DrawImage(bm58, _areas(ue).Rectangle.X, _areas(ue).Rectangle.Y)
                 End Using
                 If ue = RecsNames.edit Then
                     g2.DrawString(str0(ue - 7), AppState.Font_12b, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), _areas(ue).RectangleF, AppState.CenterStringFormat)
