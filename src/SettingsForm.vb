@@ -178,6 +178,7 @@ Friend NotInheritable Class SettingsForm
     ''' </summary>
     Private Sub SettingsForm_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         Dim i As Integer = 0
+        pressedIndex = 0
         Do Until i > 8
             If buttonBounds(i).Contains(e.X, e.Y) Then
                 If i = 0 Then Return
