@@ -112,7 +112,7 @@ Partial Friend NotInheritable Class AddressBookForm
 
 
     ''' <summary>
-    ''' With IsRedrawNeeded, a contact matches if the whole search text occurs anywhere in FullName,
+    ''' With IsContain, a contact matches if the whole search text occurs anywhere in FullName,
     ''' ignoring case. Otherwise the text is split on spaces into words, and each word is tried as a
     ''' prefix of first, then last, then middle name. Consecutive spaces give empty words, and an
     ''' empty word is a prefix of every name.
@@ -125,7 +125,7 @@ Partial Friend NotInheritable Class AddressBookForm
 
         For i = 0 To Contacts.Count - 1
             Dim contact = Contacts(i)
-            If IsRedrawNeeded Then
+            If IsContain Then
                 'all text
                 If contact.FullName.IndexOf(SearchNumber, System.StringComparison.CurrentCultureIgnoreCase) <> -1 Then
                     matchIndexes.Add(i)
@@ -317,7 +317,7 @@ Partial Friend NotInheritable Class AddressBookForm
                             Else
                                 H1 = matchCount.ToString(CultureInfo.CurrentCulture) & " contacts Contain " & Chr(34) & SearchNumber & Chr(34)
                             End If
-                        ElseIf IsRedrawNeeded Then
+                        ElseIf IsContain Then
                             H1 = matchCount.ToString(CultureInfo.CurrentCulture) & " contacts Contain " & Chr(34) & SearchNumber & Chr(34)
                         Else
                             H1 = matchCount.ToString(CultureInfo.CurrentCulture) & " contacts start with " & Chr(34) & SearchNumber & Chr(34)
@@ -493,7 +493,7 @@ Partial Friend NotInheritable Class AddressBookForm
                 DrawPressedArea(i)
                 Win32.NativeMethods.PlayAppClick(False)
                 MainForm._paintHandler = Sub() DrawPressedArea(pressedButton)
-                If i = 7 Then MainForm.SetTimerState(TimerAction.PagingMain, ExtendedHeight, 1, True)
+                If i = 7 Then MainForm.SetTimerState(TimerAction.PagingMain, LongTouchInterval, 1, True)
                 Return
             End If
         Next

@@ -117,43 +117,43 @@ Module AppState
     Friend RandomGenerator As New Random()
     Friend ListOffset As Integer
     Friend ListSelectionIndex As Integer
-    Friend StatusText As String = String.Empty
-    Friend IsTouchEnabled As Boolean = True
-    Friend IsKeyboardVisible As Boolean
+    Friend EmailAccount As String = String.Empty
+    Friend IsToShowBigLetter As Boolean = True
+    Friend LookForPhone As Boolean
     Friend IsToBeep As Boolean = True
     Friend IsUseAppBeep As Boolean = True
-    Friend IsAlertEnabled As Boolean
+    Friend IsLen2LeftToRight As Boolean
     Friend SendSmsDirectly As Boolean
-    Friend IsSoundEnabled As Boolean = True
-    Friend IsClockVisible As Boolean = True
+    Friend AskToAddPhone As Boolean = True
+    Friend ReplaceLastLetters As Boolean = True
     Friend IsFastDialEnabled As Boolean = True
-    Friend SkinIndex As Byte = 1
-    Friend IsLandscapeLayout As Boolean
+    Friend BeepLevel As Byte = 1
+    Friend IsStartHide As Boolean
     Friend UseMessageForm As Boolean
-    Friend IsScreenOn As Boolean
-    Friend IsBackButtonEnabled As Boolean
-    Friend IsAutoCapitalize As Boolean = True
-    Friend BaseHeight As Integer = 300
+    Friend ShowIncomingCallMessage As Boolean
+    Friend ConfirmSendAndDial As Boolean
+    Friend IsTouchMode As Boolean = True
+    Friend TouchInterval As Integer = 300
     ''' <summary>
     ''' Period in milliseconds of the cell-mode timers started by StartTimerForScreen.
     ''' </summary>
     Friend CellTimerPeriod As Integer = 450
     Friend DefaultCharSet As CharSet = CharSet.english
     Friend FontTypeName As String = "Arial"
-    Friend FontTypestayle As FontStyle = FontStyle.Regular
-    Friend IsTextEntryMode As Boolean
-    Friend SpecialKeyLabel As String = "0"
+    Friend FontTypeStyle As FontStyle = FontStyle.Regular
+    Friend EditAutoReplySms As Boolean
+    Friend FirstClickOn0 As String = "0"
     Friend IsSearchMode As Boolean
-    Friend IsListMode As Boolean
-    Friend IsInitialized As Boolean = True
-    Friend IsRedrawNeeded As Boolean
-    Friend MaxTextLength As Integer
+    Friend ShowIncomingSmsMessage As Boolean
+    Friend IsAutoSmsToMissedCall As Boolean = True
+    Friend IsContain As Boolean
+    Friend ClockShift As Integer
     Friend Is3d As Boolean
 
-#Region "Prosses Running"
-    Friend ProssesDisplayName As String = "Messaging"
-    Friend ProssesName As String = "tmail.exe"
-    Friend ProssesArgs As String = "-service ""SMS"""
+#Region "Process Running"
+    Friend ProcessDisplayName As String = "Messaging"
+    Friend ProcessName As String = "tmail.exe"
+    Friend ProcessArgs As String = "-service ""SMS"""
 #End Region
 
     Friend ActiveCharSet As CharSet = CharSet.english
@@ -164,8 +164,8 @@ Module AppState
     Friend RecentNumbers(29) As String
     Friend ContactIndexMap(,) As Integer
     Friend Contacts As List(Of StructureContact)
-    Friend BinaryAssetA As Byte() = My.Resources.s1
-    Friend BinaryAssetB As Byte() = My.Resources.s0
+    Friend ClickSound As Byte() = My.Resources.s1
+    Friend KeypadSound As Byte() = My.Resources.s0
     Friend ByteChunks As List(Of Byte())
     ''' <summary>
     ''' One char array per key, rebuilt from KeyLabels by LoadCharSet.
@@ -249,11 +249,11 @@ Module AppState
     End Function
 
     ''' <summary>
-    ''' 50 pixels above BaseHeight, so 350 with the default of 300.
+    ''' 50 milliseconds above TouchInterval, so 350 with the default of 300.
     ''' </summary>
-    Friend ReadOnly Property ExtendedHeight() As Integer
+    Friend ReadOnly Property LongTouchInterval() As Integer
         Get
-            Return BaseHeight + 50
+            Return TouchInterval + 50
         End Get
     End Property
 
@@ -725,10 +725,10 @@ Module AppState
         Else
             If ActiveCharSet = CharSet.numbers Then
                 KeyLabels(10) = "0 -"
-            ElseIf SpecialKeyLabel = String.Empty Then
+            ElseIf FirstClickOn0 = String.Empty Then
                 KeyLabels(10) = "_ +"
             Else
-                KeyLabels(10) = SpecialKeyLabel & " +"
+                KeyLabels(10) = FirstClickOn0 & " +"
             End If
             KeyLabels(11) = "* *"
         End If
@@ -909,8 +909,8 @@ Module AppState
         WhiteButtonImage = My.Resources.LogoDay
         BlackButtonImage = My.Resources.LogoNight
         LargeButtonImage = My.Resources.AboutLogo
-        DefaultFont = New Font(FontTypeName, KeyBoardFontSize, FontTypestayle)
-        TopLineFont = New Font(FontTypeName, TopLineFontSize, FontTypestayle)
+        DefaultFont = New Font(FontTypeName, KeyBoardFontSize, FontTypeStyle)
+        TopLineFont = New Font(FontTypeName, TopLineFontSize, FontTypeStyle)
         freeTextFont = New Font(FontTypeName, TextFontSize, FontStyle.Regular)
     End Sub
 

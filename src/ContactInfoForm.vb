@@ -90,7 +90,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                 DataExist = True
         End Select
 
-        If DataExist Then MainForm.SetTimerState(AppState.TimerAction.ContactMain, BaseHeight, 1, True)
+        If DataExist Then MainForm.SetTimerState(AppState.TimerAction.ContactMain, TouchInterval, 1, True)
     End Sub
 
     Private Sub ContactInfoForm_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
@@ -211,7 +211,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                 Microsoft.WindowsMobile.PocketOutlook.MessagingApplication.DisplayComposeForm(oSmsMessage)
             End Using
         Else
-            Microsoft.WindowsMobile.PocketOutlook.MessagingApplication.DisplayComposeForm(StatusText, ActiveContact.Email)
+            Microsoft.WindowsMobile.PocketOutlook.MessagingApplication.DisplayComposeForm(EmailAccount, ActiveContact.Email)
         End If
     End Sub
 

@@ -75,7 +75,7 @@ Partial Friend NotInheritable Class FastDialForm
                 ' buttons do not.
                 If i < 10 Then
                     If slotNames(i) <> String.Empty Then
-                        MainForm.SetTimerState(TimerAction.FastDialMain, ExtendedHeight, 1, True)
+                        MainForm.SetTimerState(TimerAction.FastDialMain, LongTouchInterval, 1, True)
                     End If
                 End If
                 Return

@@ -30,7 +30,7 @@ Friend NotInheritable Class Len2CharSettings
         SetLocations()
         ' This is set after loading and layout. When the stored value is True it raises
         ' CheckStateChanged, which sets _directionChanged and plays the click.
-        CheckBox1.Checked = AppState.IsAlertEnabled
+        CheckBox1.Checked = AppState.IsLen2LeftToRight
 
     End Sub
 #End Region
@@ -131,7 +131,7 @@ Friend NotInheritable Class Len2CharSettings
 #End Region
 #Region "Save IsLen2LrftToRight"
     Private Sub SaveLang2IsLeftToRight()
-        AppState.IsAlertEnabled = CheckBox1.Checked
+        AppState.IsLen2LeftToRight = CheckBox1.Checked
         Dim XmlDoc As New System.Xml.XmlDocument
         Dim xmlError As AppState.XmlErrors
         If System.IO.File.Exists(AppState.ConfigFilePath) Then
@@ -377,13 +377,13 @@ Friend NotInheritable Class Len2CharSettings
 #Region "Check_State"
     Private Sub CheckBox1_CheckStateChanged(ByVal sender As Object, ByVal e As EventArgs) Handles CheckBox1.CheckStateChanged
         NativeMethods.PlayAppClick(False)
-        ' Any toggle marks the direction for saving. AppState.IsAlertEnabled changes at once and
+        ' Any toggle marks the direction for saving. AppState.IsLen2LeftToRight changes at once and
         ' is not restored on Cancel.
         _directionChanged = True
         If CheckBox1.Checked Then
-            AppState.IsAlertEnabled = True
+            AppState.IsLen2LeftToRight = True
         Else
-            AppState.IsAlertEnabled = False
+            AppState.IsLen2LeftToRight = False
         End If
     End Sub
 #End Region

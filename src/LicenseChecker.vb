@@ -49,9 +49,9 @@ Friend NotInheritable Class LicenseChecker
             If Not loader.LoadContactsFromOutlook() Then Return False
         End Using
 
-        SetMessageInterception(IsListMode)
-        SetCallMonitoring(IsScreenOn)
-        SetMissedCallMonitoring(IsInitialized)
+        SetMessageInterception(ShowIncomingSmsMessage)
+        SetCallMonitoring(ShowIncomingCallMessage)
+        SetMissedCallMonitoring(IsAutoSmsToMissedCall)
         Return True
     End Function
 
@@ -75,50 +75,50 @@ Friend NotInheritable Class LicenseChecker
             Dim isOn As Boolean = (value = "1")
             Select Case node.Name
                 Case "DefualtLanguage" : DefaultCharSet = If(value = "2", CharSet.language2, CharSet.english)
-                Case "IsTouchMode" : IsAutoCapitalize = isOn
-                Case "Touch_Interval" : BaseHeight = CInt(value)
+                Case "IsTouchMode" : IsTouchMode = isOn
+                Case "Touch_Interval" : TouchInterval = CInt(value)
                 Case "Cell_TimeOut" : CellTimerPeriod = CInt(value)
-                Case "StartHide" : IsLandscapeLayout = isOn
-                Case "ShowIncomingCallMessage" : IsScreenOn = isOn
-                Case "IncomingSmsMessage" : IsListMode = isOn
-                Case "ConfirmSendAndDial" : IsBackButtonEnabled = isOn
+                Case "StartHide" : IsStartHide = isOn
+                Case "ShowIncomingCallMessage" : ShowIncomingCallMessage = isOn
+                Case "IncomingSmsMessage" : ShowIncomingSmsMessage = isOn
+                Case "ConfirmSendAndDial" : ConfirmSendAndDial = isOn
                 Case "SmsDirectSend" : SendSmsDirectly = isOn
                 Case "UseMessageForm" : UseMessageForm = isOn
-                Case "IsoutoSmsToMissedCall" : IsInitialized = isOn
-                Case "IsContain" : IsRedrawNeeded = isOn
-                Case "LookForPhone" : IsKeyboardVisible = isOn
-                Case "AskToAddPhone" : IsSoundEnabled = isOn
-                Case "IsToShowBigLetter" : IsTouchEnabled = isOn
-                Case "EditAutoReplySms" : IsTextEntryMode = isOn
+                Case "IsoutoSmsToMissedCall" : IsAutoSmsToMissedCall = isOn
+                Case "IsContain" : IsContain = isOn
+                Case "LookForPhone" : LookForPhone = isOn
+                Case "AskToAddPhone" : AskToAddPhone = isOn
+                Case "IsToShowBigLetter" : IsToShowBigLetter = isOn
+                Case "EditAutoReplySms" : EditAutoReplySms = isOn
                 Case "FontTypeName" : FontTypeName = value
-                Case "FontTypeStyle" : FontTypestayle = CType(CInt(value), FontStyle)
+                Case "FontTypeStyle" : FontTypeStyle = CType(CInt(value), FontStyle)
                 Case "KeyBoardFontSize" : KeyBoardFontSize = CByte(value)
                 Case "TopLineFontSize" : TopLineFontSize = CByte(value)
                 Case "EmailFontSize" : TextFontSize = CByte(value)
                 Case "IsToBeep" : IsToBeep = isOn
                 Case "UseAppBeep" : IsUseAppBeep = isOn
                 Case "BeepLevel"
-                    SkinIndex = CByte(value)
-                    If SkinIndex = 2 Then
-                        BinaryAssetA = My.Resources.s2
-                    ElseIf SkinIndex = 3 Then
-                        BinaryAssetA = My.Resources.s3
+                    BeepLevel = CByte(value)
+                    If BeepLevel = 2 Then
+                        ClickSound = My.Resources.s2
+                    ElseIf BeepLevel = 3 Then
+                        ClickSound = My.Resources.s3
                     Else
-                        BinaryAssetA = My.Resources.s1
+                        ClickSound = My.Resources.s1
                     End If
-                Case "HebReplaceLetters" : IsClockVisible = isOn
-                Case "DaylightsSavingTimeShift" : MaxTextLength = CInt(value)
-                Case "EmailAccount" : StatusText = value
-                Case "FirstClickOn0" : SpecialKeyLabel = value
-                Case "ProcessDisplayName" : ProssesDisplayName = value
-                Case "ProcessName" : ProssesName = value
-                Case "ProcessArgs" : ProssesArgs = value
+                Case "HebReplaceLetters" : ReplaceLastLetters = isOn
+                Case "DaylightsSavingTimeShift" : ClockShift = CInt(value)
+                Case "EmailAccount" : EmailAccount = value
+                Case "FirstClickOn0" : FirstClickOn0 = value
+                Case "ProcessDisplayName" : ProcessDisplayName = value
+                Case "ProcessName" : ProcessName = value
+                Case "ProcessArgs" : ProcessArgs = value
                 Case "Is3d" : Is3d = isOn
-                Case "IsLen2LrftToRight" : IsAlertEnabled = (node.Attributes(0).Value = "1")
+                Case "IsLen2LrftToRight" : IsLen2LeftToRight = (node.Attributes(0).Value = "1")
             End Select
         Next
-        TopLineFont = New Font(FontTypeName, TopLineFontSize, FontTypestayle)
-        DefaultFont = New Font(FontTypeName, KeyBoardFontSize, FontTypestayle)
+        TopLineFont = New Font(FontTypeName, TopLineFontSize, FontTypeStyle)
+        DefaultFont = New Font(FontTypeName, KeyBoardFontSize, FontTypeStyle)
         freeTextFont = New Font(FontTypeName, TextFontSize, FontStyle.Regular)
         Return True
     End Function

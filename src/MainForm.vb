@@ -125,7 +125,7 @@ Friend NotInheritable Class MainForm
         AddHandler Me.MouseUp, AddressOf MainForm_MouseUp
         IsSearchMode = True
 
-        If IsLandscapeLayout Then
+        If IsStartHide Then
             CheckFormPosition()
         Else
 
@@ -240,7 +240,7 @@ Friend NotInheritable Class MainForm
                 Using grVS As Graphics = CreateGraphics()
                     Using imTop As Image = CreateButtonImage(ButtonRectangles(1).Rectangle, AppColor.MainForm, 4)
                         grVS.DrawImage(imTop, ButtonRectangles(1).Rectangle.X, ButtonRectangles(1).Rectangle.Y)
-                        grVS.DrawString(Now.AddHours(MaxTextLength).ToLocalTime().ToShortTimeString(), Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), ShrinkRectangle(ButtonRectangles(1).Rectangle, 4, 12), CenterStringFormat)
+                        grVS.DrawString(Now.AddHours(ClockShift).ToLocalTime().ToShortTimeString(), Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), ShrinkRectangle(ButtonRectangles(1).Rectangle, 4, 12), CenterStringFormat)
                         grVS.DrawString("Redial / Settings / About", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(ButtonRectangles(1).Rectangle, 25, 2), CenterStringFormat)
                     End Using
                 End Using
@@ -408,7 +408,7 @@ Friend NotInheritable Class MainForm
                     Exit For
                 End If
             Next
-            If IsAutoCapitalize Then
+            If IsTouchMode Then
                 _touchRepeatCount = 0
                 ColumnCount = 0
                 AddToResults(False)
@@ -445,9 +445,9 @@ Friend NotInheritable Class MainForm
 
         Select Case _pressedButton.Name
             Case "Hide", "Options", "LastCalls", "Keyboard"
-                SetTimerState(TimerAction.MainTimer, ExtendedHeight, 2, True)
+                SetTimerState(TimerAction.MainTimer, LongTouchInterval, 2, True)
             Case Else
-                SetTimerState(TimerAction.MainTimer, ExtendedHeight, 1, True)
+                SetTimerState(TimerAction.MainTimer, LongTouchInterval, 1, True)
         End Select
 
         O3Touch.Win32.NativeMethods.PlayAppClick(False)
@@ -459,7 +459,7 @@ Friend NotInheritable Class MainForm
         SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
         ButtonStyle = 0
         If _isKeyboardPress Then
-            If IsAutoCapitalize Then
+            If IsTouchMode Then
                 SearchNumber = CellModeMouseUp()
                 O3_Cell_Mode()
             Else
@@ -488,13 +488,13 @@ Friend NotInheritable Class MainForm
                             End If
                         Else
                             If ListOffset = 0 Then
-                                If IsBackButtonEnabled Then
+                                If ConfirmSendAndDial Then
                                     ShowMessageDialog(AddressOf TopPanelClickPath6, 6, HjResult.Dial, HjResult.Cancel, SearchNumber)
                                 Else
                                     TopPanelClickPath6(HjResult.Dial)
                                 End If
                             Else
-                                If IsBackButtonEnabled Then
+                                If ConfirmSendAndDial Then
                                     ShowMessageDialog(AddressOf TopPanelClickPath6, 35, HjResult.Sms, HjResult.Cancel, SearchNumber)
                                 Else
                                     TopPanelClickPath6(HjResult.Sms)
@@ -535,8 +535,8 @@ Friend NotInheritable Class MainForm
                 If ListOffset = 0 Then
                     'Proccess
                     ShowWaitMessage(Me, Color.DarkBlue)
-                    If StartProcess(ProssesName, ProssesArgs) = False Then
-                        ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opening """ & ProssesDisplayName & """")
+                    If StartProcess(ProcessName, ProcessArgs) = False Then
+                        ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opening """ & ProcessDisplayName & """")
                     End If
                 ElseIf ListOffset = 1 Then
                     'Calllog
@@ -545,12 +545,12 @@ Friend NotInheritable Class MainForm
                         ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opning ""CallLog""")
                     End If
                 Else
-                    If IsInitialized Then
-                        IsInitialized = False
+                    If IsAutoSmsToMissedCall Then
+                        IsAutoSmsToMissedCall = False
                     Else
-                        IsInitialized = True
+                        IsAutoSmsToMissedCall = True
                     End If
-                    SetMissedCallMonitoring(IsInitialized)
+                    SetMissedCallMonitoring(IsAutoSmsToMissedCall)
                     Using vGr As Graphics = Me.CreateGraphics()
                         Using dpc As Image = BuildMainMenuImage()
                             vGr.DrawImage(dpc, 0, 0)
@@ -589,7 +589,7 @@ Friend NotInheritable Class MainForm
                 Else
                     'Mode
 
-                    If IsAutoCapitalize Then IsAutoCapitalize = False Else IsAutoCapitalize = True
+                    If IsTouchMode Then IsTouchMode = False Else IsTouchMode = True
                     ButtonStyle = 0
                 End If
                 RedrawPressedArea()
@@ -604,10 +604,10 @@ Friend NotInheritable Class MainForm
                         AddContact(SearchNumber, IsPhoneNumber(SearchNumber))
                     End If
                 Else
-                    If IsRedrawNeeded Then
-                        IsRedrawNeeded = False
+                    If IsContain Then
+                        IsContain = False
                     Else
-                        IsRedrawNeeded = True
+                        IsContain = True
                     End If
                     Dim searchText As String = SearchNumber
                     ResetSearchResults()
@@ -623,10 +623,10 @@ Friend NotInheritable Class MainForm
                         OpenContact(_resultIndexes(_pressedButton.NumberOnscreen))
                     End If
                 Else
-                    If IsRedrawNeeded Then
-                        IsRedrawNeeded = False
+                    If IsContain Then
+                        IsContain = False
                     Else
-                        IsRedrawNeeded = True
+                        IsContain = True
                     End If
                     Dim searchText As String = SearchNumber
                     ResetSearchResults()
@@ -723,13 +723,13 @@ Friend NotInheritable Class MainForm
             If textLength < 2 Then
                 Return resultText
             End If
-            If Not IsAutoCapitalize AndAlso IsFastDialEnabled Then
+            If Not IsTouchMode AndAlso IsFastDialEnabled Then
                 Return resultText
             End If
         Else
             Return resultText
         End If
-        If Not IsClockVisible Then
+        If Not ReplaceLastLetters Then
             Return resultText
         End If
         Dim isNotReplaced As Boolean = True
@@ -768,7 +768,7 @@ Friend NotInheritable Class MainForm
                     End If
                     Return CStr(LastKeyChar)
                 End If
-                If IsAutoCapitalize Then
+                If IsTouchMode Then
                     If LastKeyChar = CChar(String.Empty) Then
                         Return value
                     End If
@@ -813,8 +813,8 @@ Friend NotInheritable Class MainForm
                 isUpdate = False
                 SearchNumber = String.Empty
                 Me.Refresh()
-            ElseIf SpecialKeyLabel IsNot Nothing AndAlso SpecialKeyLabel <> String.Empty Then
-                SearchNumber = SpecialKeyLabel
+            ElseIf FirstClickOn0 IsNot Nothing AndAlso FirstClickOn0 <> String.Empty Then
+                SearchNumber = FirstClickOn0
                 isUpdate = True
                 isNewKeyBoard = True
             Else
@@ -916,7 +916,7 @@ Friend NotInheritable Class MainForm
             If ColumnCount = 0 AndAlso ActiveCharSet = CharSet.numbers Then
                 If RowCount > 8 Then
                     ColumnCount = CByte(ColumnCount + 1)
-                    SetTimerState(TimerAction.TouchTimer, BaseHeight, 0, False)
+                    SetTimerState(TimerAction.TouchTimer, TouchInterval, 0, False)
                 Else
                     SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
                 End If
@@ -925,7 +925,7 @@ Friend NotInheritable Class MainForm
                 ButtonStyle = 2
                 PaintGreen()
             Else
-                SetTimerState(TimerAction.TouchTimer, BaseHeight + 25 * _touchRepeatCount, 0, False)
+                SetTimerState(TimerAction.TouchTimer, TouchInterval + 25 * _touchRepeatCount, 0, False)
                 ColumnCount = CByte(ColumnCount + 1)
             End If
             PlayKeySound()
@@ -1104,7 +1104,7 @@ Friend NotInheritable Class MainForm
         Dim count As Integer
         Dim isLanguageSearch As Boolean
         Dim searchLength As Integer = SearchNumber.Replace(" ", String.Empty).Length
-        If ActiveCharSet = CharSet.numbers AndAlso Not IsKeyboardVisible Then
+        If ActiveCharSet = CharSet.numbers AndAlso Not LookForPhone Then
             _isAllResults = True
             CurrentResultIndex = 0
             Array.Clear(_resultIndexes, 0, 3)
@@ -1118,7 +1118,7 @@ Friend NotInheritable Class MainForm
         count = 0
         Dim words As String() = Split(Trim(SearchNumber), " ")
         isLanguageSearch = False
-        If ActiveCharSet = CharSet.language2 AndAlso IsClockVisible Then
+        If ActiveCharSet = CharSet.language2 AndAlso ReplaceLastLetters Then
             isLanguageSearch = True
             For h As Integer = 0 To words.Length - 1
                 If words(h).Length > 1 Then
@@ -1159,7 +1159,7 @@ Friend NotInheritable Class MainForm
             If ActiveCharSet = CharSet.numbers Then
                 Dim phoneNumbers As String() = New String() {candidate.Mobile, candidate.Work, candidate.Home}
                 isMatch = ContainsSearchNumber(phoneNumbers)
-            ElseIf IsRedrawNeeded Then
+            ElseIf IsContain Then
                 If candidate.FullName.IndexOf(SearchNumber, StringComparison.CurrentCultureIgnoreCase) <> -1 Then
                     isMatch = True
                 Else
@@ -1250,7 +1250,7 @@ Friend NotInheritable Class MainForm
         If IsSearchMode Then
             If _isFirstPaint Then
                 _isFirstPaint = False
-                If IsLandscapeLayout Then
+                If IsStartHide Then
                     Win32.NativeMethods.Get_Desktop()
                     Return
                 End If
@@ -1294,7 +1294,7 @@ Friend NotInheritable Class MainForm
                 IncomingCallView = Nothing
             End If
             _isUnknownCaller = False
-            If IsSoundEnabled AndAlso SystemState.PhoneTalkingCallerContact Is Nothing Then
+            If AskToAddPhone AndAlso SystemState.PhoneTalkingCallerContact Is Nothing Then
                 If SystemState.PhoneTalkingCallerNumber <> String.Empty Then
                     LastInputText = SystemState.PhoneTalkingCallerNumber
                     _isUnknownCaller = True
@@ -1350,7 +1350,7 @@ Friend NotInheritable Class MainForm
         Dim isIllumination As Boolean = True
         Using gr As Graphics = Me.CreateGraphics()
 
-            If IsTouchEnabled = False Then
+            If IsToShowBigLetter = False Then
                 isIllumination = False
             End If
             If isBlank Then
@@ -1419,13 +1419,13 @@ Friend NotInheritable Class MainForm
 
                         End Using
 
-                        If IsInitialized Then
+                        If IsAutoSmsToMissedCall Then
                             Overlay.DrawString("Auto Reply is on", Arial7Regular, OrangeRedBrush, 5 * ScaleFactor, ButtonRectangles(0).Rectangle.Height - 15 * ScaleFactor)
                         End If
                     End If
 
                     Overlay.DrawImage(mi, ButtonRectangles(1).Rectangle.X, ButtonRectangles(1).Rectangle.Y)
-                    Overlay.DrawString(Now.AddHours(MaxTextLength).ToLocalTime().ToShortTimeString(), Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), ShrinkRectangle(ButtonRectangles(1).Rectangle, 4, 12), CenterStringFormat)
+                    Overlay.DrawString(Now.AddHours(ClockShift).ToLocalTime().ToShortTimeString(), Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), ShrinkRectangle(ButtonRectangles(1).Rectangle, 4, 12), CenterStringFormat)
                     Overlay.DrawString("Redial / Settings / About", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(ButtonRectangles(1).Rectangle, 25, 2), CenterStringFormat)
 
                     Overlay.DrawImage(bi, ButtonRectangles(2).Rectangle.X, ButtonRectangles(2).Rectangle.Y)
@@ -1439,7 +1439,7 @@ Friend NotInheritable Class MainForm
 
                     'Last Calls-----------------------------
                     Overlay.DrawImage(bi, ButtonRectangles(3).Rectangle.X, ButtonRectangles(3).Rectangle.Y)
-                    Overlay.DrawString(ProssesDisplayName, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ShrinkRectangle(ButtonRectangles(3).Rectangle, 8, 2), CenterStringFormat)
+                    Overlay.DrawString(ProcessDisplayName, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ShrinkRectangle(ButtonRectangles(3).Rectangle, 8, 2), CenterStringFormat)
                     Overlay.DrawString("Calls/Auto R", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(ButtonRectangles(3).Rectangle, 25, 2), CenterStringFormat)
 
                     '----------------------------
@@ -1449,7 +1449,7 @@ Friend NotInheritable Class MainForm
                     Else
                         Overlay.DrawString("Numbers", Arial12Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ShrinkRectangle(ButtonRectangles(4).Rectangle, 6, 2), CenterStringFormat)
                     End If
-                    If IsAutoCapitalize Then
+                    If IsTouchMode Then
                         Overlay.DrawString("Lan2 / Cell mode", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(ButtonRectangles(4).Rectangle, 25, 2), CenterStringFormat)
                     Else
                         Overlay.DrawString("Lan2 / Touch mode", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(ButtonRectangles(4).Rectangle, 25, 2), CenterStringFormat)
@@ -1523,7 +1523,7 @@ Friend NotInheritable Class MainForm
 
                     gr.DrawString(SearchNumber & "_", TopLineFont, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterBothStringFormat)
                     Dim voAt As String
-                    If IsAutoCapitalize Then
+                    If IsTouchMode Then
                         voAt = "Touch,"
                     Else
                         voAt = "Cell,"
@@ -1531,7 +1531,7 @@ Friend NotInheritable Class MainForm
                     Dim v_Size_URL As SizeF = gr.MeasureString(voAt, Arial7Regular)
                     Dim v_Point_URL As Single = ButtonRectangles(0).Rectangle.Height - v_Size_URL.Height - 5 * ScaleFactor
                     gr.DrawString(voAt, Arial7Regular, GrayBrush, 7 * ScaleFactor, v_Point_URL)
-                    If IsRedrawNeeded Then
+                    If IsContain Then
                         gr.DrawString("C", Arial7Regular, OrangeRedBrush, 7 * ScaleFactor + v_Size_URL.Width + 1, v_Point_URL)
                     Else
                         gr.DrawString("S", Arial7Regular, GreenBrush, 7 * ScaleFactor + v_Size_URL.Width + 1, v_Point_URL)
@@ -1542,7 +1542,7 @@ Friend NotInheritable Class MainForm
                             gr.DrawImage(imBody, HitRectangles(1).Rectangle.X, HitRectangles(1).Rectangle.Y)
                         End Using
                         gr.DrawString("Touch to add new", Arial12Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), HitRectangles(1).RectangleF, CenterBothStringFormat)
-                        If Not IsKeyboardVisible AndAlso ActiveCharSet = CharSet.numbers Then
+                        If Not LookForPhone AndAlso ActiveCharSet = CharSet.numbers Then
                             gr.DrawString("(Look for number is disabled)", Arial9Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), 10 * ScaleFactor, 115 * ScaleFactor)
                         End If
                     End If
@@ -1732,7 +1732,7 @@ Friend NotInheritable Class MainForm
                         Else
                             gr.DrawString("Letters", Arial12Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ShrinkRectangle(_pressedButton.Rectangle, 6, 4), CenterStringFormat)
                         End If
-                        If IsAutoCapitalize Then
+                        If IsTouchMode Then
                             gr.DrawString("Lan2 / Cell mode", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(_pressedButton.Rectangle, 25, 4), CenterStringFormat)
                         Else
                             gr.DrawString("Lan2 / Touch mode", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(_pressedButton.Rectangle, 25, 4), CenterStringFormat)
@@ -1742,7 +1742,7 @@ Friend NotInheritable Class MainForm
                 Case MainRectangleName.LastCalls.ToString()
                     Using li As Image = CreateButtonImage(_pressedButton.Rectangle, AppColor.MainForm, 4)
                         gr.DrawImage(li, _pressedButton.Rectangle.X, _pressedButton.Rectangle.Y)
-                        gr.DrawString(ProssesDisplayName, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ShrinkRectangle(_pressedButton.Rectangle, 8, 4), CenterStringFormat)
+                        gr.DrawString(ProcessDisplayName, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ShrinkRectangle(_pressedButton.Rectangle, 8, 4), CenterStringFormat)
                         gr.DrawString("Calls/Auto R", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(_pressedButton.Rectangle, 25, 4), CenterStringFormat)
 
                     End Using
@@ -1766,7 +1766,7 @@ Friend NotInheritable Class MainForm
                 Case MainRectangleName.Options.ToString()
                     Using oi As Image = CreateButtonImage(_pressedButton.Rectangle, AppColor.MainForm, 4)
                         gr.DrawImage(oi, _pressedButton.Rectangle.X, _pressedButton.Rectangle.Y)
-                        gr.DrawString(Now.AddHours(MaxTextLength).ToLocalTime().ToShortTimeString(), Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), ShrinkRectangle(_pressedButton.Rectangle, 4, 4), CenterStringFormat)
+                        gr.DrawString(Now.AddHours(ClockShift).ToLocalTime().ToShortTimeString(), Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), ShrinkRectangle(_pressedButton.Rectangle, 4, 4), CenterStringFormat)
                         gr.DrawString("Redial / Settings / About", Arial9RegularSmall, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), ShrinkRectangle(_pressedButton.Rectangle, 25, 2), CenterStringFormat)
                     End Using
 
@@ -1779,7 +1779,7 @@ Friend NotInheritable Class MainForm
                     Else
                         Using mi As Image = CreateButtonImage(ButtonRectangles(0).Rectangle, AppColor.MainForm, 2)
                             gr.DrawImage(mi, ButtonRectangles(0).Rectangle.X, HitRectangles(0).Rectangle.Y)
-                            If IsRedrawNeeded Then
+                            If IsContain Then
                                 gr.DrawString("Swiching to start with... ", Arial12Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterBothStringFormat)
                             Else
                                 gr.DrawString("Swiching to contain... ", Arial12Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterBothStringFormat)

@@ -242,8 +242,8 @@ Friend NotInheritable Class MessagePanel
 
                             Else 'sms Reply
                                 ' In reply mode, the template either prefills a new text entry or
-                                ' is sent at once as the reply, depending on IsTextEntryMode.
-                                If IsTextEntryMode Then
+                                ' is sent at once as the reply, depending on EditAutoReplySms.
+                                If EditAutoReplySms Then
                                     MainForm.SmsPanelView = New TextEntryControl(SenderDisplayName, SenderAddress, False)
                                     MainForm.Controls.Add(MainForm.SmsPanelView)
                                     MainForm.SmsPanelView._composedText = templateText

@@ -19,7 +19,7 @@ Namespace Win32
         Friend Shared Sub PlayAppClick(ByVal isMute As Boolean)
             If isMute OrElse Not IsToBeep OrElse Not HasSoundDevice Then Return
             If IsUseAppBeep Then
-                PlaySound(BinaryAssetA)
+                PlaySound(ClickSound)
             Else
                 System.Media.SystemSounds.Beep.Play()
             End If
@@ -29,7 +29,7 @@ Namespace Win32
         ''' The tone of a number key: the program's keypad sound, with Beep on.
         ''' </summary>
         Friend Shared Sub PlayKeboardNumber(ByVal key As Integer)
-            If IsToBeep AndAlso HasSoundDevice Then PlaySound(BinaryAssetB)
+            If IsToBeep AndAlso HasSoundDevice Then PlaySound(KeypadSound)
         End Sub
 
         ''' <summary>

@@ -75,56 +75,56 @@ Friend NotInheritable Class SettingsForm
     Private Sub BuildOptionTexts()
         optionTexts(0) = "Settings page 1/7"
         optionTexts(1) = "Defualt language: " & DefaultCharSet.ToString
-        If IsAutoCapitalize Then
+        If IsTouchMode Then
             optionTexts(2) = "Touch mode enabled"
         Else
             optionTexts(2) = "Cell mode enabled"
         End If
-        optionTexts(3) = "+25  Touch interval: " & BaseHeight.ToString(System.Globalization.CultureInfo.CurrentCulture) & "  -25"
+        optionTexts(3) = "+25  Touch interval: " & TouchInterval.ToString(System.Globalization.CultureInfo.CurrentCulture) & "  -25"
         optionTexts(4) = "+25  Cell delay time: " & CellTimerPeriod.ToString(System.Globalization.CultureInfo.CurrentCulture) & "  -25"
-        optionTexts(5) = "Start hide: " & EnabledText(IsLandscapeLayout)
+        optionTexts(5) = "Start hide: " & EnabledText(IsStartHide)
         optionTexts(6) = "Settings page 2/7"
-        optionTexts(7) = "Incoming call message: " & EnabledText(IsScreenOn)
-        optionTexts(8) = "Incoming SMS message: " & EnabledText(IsListMode)
-        optionTexts(9) = "Sms & dial confirm: " & EnabledText(IsBackButtonEnabled)
+        optionTexts(7) = "Incoming call message: " & EnabledText(ShowIncomingCallMessage)
+        optionTexts(8) = "Incoming SMS message: " & EnabledText(ShowIncomingSmsMessage)
+        optionTexts(9) = "Sms & dial confirm: " & EnabledText(ConfirmSendAndDial)
         optionTexts(10) = "Sms direct send: " & EnabledText(SendSmsDirectly)
         optionTexts(11) = "Use message form: " & EnabledText(UseMessageForm)
         optionTexts(12) = "Settings page 3/7"
-        optionTexts(13) = "Auto Reply missed call: " & EnabledText(IsInitialized)
-        If IsRedrawNeeded Then
+        optionTexts(13) = "Auto Reply missed call: " & EnabledText(IsAutoSmsToMissedCall)
+        If IsContain Then
             optionTexts(14) = "Search type ""Contain .."" enabled"
         Else
             optionTexts(14) = "Search type ""Start with .."" enabled"
         End If
-        optionTexts(15) = "Look for number: " & EnabledText(IsKeyboardVisible)
-        optionTexts(16) = "Add new number: " & EnabledText(IsSoundEnabled)
-        optionTexts(17) = "Show big letter: " & EnabledText(IsTouchEnabled)
+        optionTexts(15) = "Look for number: " & EnabledText(LookForPhone)
+        optionTexts(16) = "Add new number: " & EnabledText(AskToAddPhone)
+        optionTexts(17) = "Show big letter: " & EnabledText(IsToShowBigLetter)
         optionTexts(18) = "Settings page 4/7"
         optionTexts(19) = "Set language 2 key board"
         optionTexts(20) = "Set special signs key board"
         optionTexts(21) = "Set Reply messages"
         optionTexts(22) = "Set start text messages"
-        optionTexts(23) = "Edit Reply messages: " & EnabledText(IsTextEntryMode)
+        optionTexts(23) = "Edit Reply messages: " & EnabledText(EditAutoReplySms)
         optionTexts(24) = "Settings page 5/7"
         optionTexts(25) = "Font name: " & FontTypeName
-        optionTexts(26) = "Font style: " & FontTypestayle.ToString
+        optionTexts(26) = "Font style: " & FontTypeStyle.ToString
         optionTexts(27) = "+1  Keyboard font size: " & KeyBoardFontSize.ToString(System.Globalization.CultureInfo.CurrentCulture) & "  -1"
         optionTexts(28) = "+1  Top line font size: " & TopLineFontSize.ToString(My.Resources.Culture) & "  -1"
         optionTexts(29) = "+1  Text font size: " & TextFontSize.ToString(System.Globalization.CultureInfo.CurrentCulture) & "  -1"
         optionTexts(30) = "Settings page 6/7"
         optionTexts(31) = "Beep: " & EnabledText(IsToBeep)
         optionTexts(32) = "Use application beep: " & EnabledText(IsUseAppBeep)
-        optionTexts(33) = "Beep level: " & SkinIndex.ToString(System.Globalization.CultureInfo.CurrentCulture)
-        optionTexts(34) = "Replace last letters: " & EnabledText(IsClockVisible)
-        optionTexts(35) = "+1  Clock shift: " & MaxTextLength.ToString(System.Globalization.CultureInfo.CurrentCulture) & "  -1"
+        optionTexts(33) = "Beep level: " & BeepLevel.ToString(System.Globalization.CultureInfo.CurrentCulture)
+        optionTexts(34) = "Replace last letters: " & EnabledText(ReplaceLastLetters)
+        optionTexts(35) = "+1  Clock shift: " & ClockShift.ToString(System.Globalization.CultureInfo.CurrentCulture) & "  -1"
         optionTexts(36) = "Settings page 7/7"
         optionTexts(37) = "Update contacts data"
-        optionTexts(38) = "Email account: " & StatusText
+        optionTexts(38) = "Email account: " & EmailAccount
         ' An empty first-click value is shown as Null.
-        If SpecialKeyLabel = String.Empty Then
+        If FirstClickOn0 = String.Empty Then
             optionTexts(39) = "First click on 0: Null"
         Else
-            optionTexts(39) = "First click on 0: " & SpecialKeyLabel
+            optionTexts(39) = "First click on 0: " & FirstClickOn0
         End If
         optionTexts(40) = "Set Process"
         optionTexts(41) = "3D: " & EnabledText(Is3d)
@@ -326,24 +326,24 @@ Friend NotInheritable Class SettingsForm
     ''' the loaded resource always change together.
     ''' </summary>
     Private Sub CycleBeepLevel(ByVal position As Integer)
-        If SkinIndex = 1 Then
-            SkinIndex = 2
+        If BeepLevel = 1 Then
+            BeepLevel = 2
             SaveSetting("BeepLevel", "2")
-            BinaryAssetA = My.Resources.s2
-        ElseIf SkinIndex = 2 Then
-            SkinIndex = 3
+            ClickSound = My.Resources.s2
+        ElseIf BeepLevel = 2 Then
+            BeepLevel = 3
             SaveSetting("BeepLevel", "3")
-            BinaryAssetA = My.Resources.s3
-        ElseIf SkinIndex = 3 Then
-            SkinIndex = 1
+            ClickSound = My.Resources.s3
+        ElseIf BeepLevel = 3 Then
+            BeepLevel = 1
             SaveSetting("BeepLevel", "1")
-            BinaryAssetA = My.Resources.s1
+            ClickSound = My.Resources.s1
         Else
-            SkinIndex = 1
+            BeepLevel = 1
             SaveSetting("BeepLevel", "1")
-            BinaryAssetA = My.Resources.s1
+            ClickSound = My.Resources.s1
         End If
-        RedrawOption(position, "Beep level: " & SkinIndex.ToString(System.Globalization.CultureInfo.CurrentCulture))
+        RedrawOption(position, "Beep level: " & BeepLevel.ToString(System.Globalization.CultureInfo.CurrentCulture))
         ' The two pauses hold the UI thread for about 600 ms in total.
         Threading.Thread.Sleep(300)
         NativeMethods.PlayAppClick(False)
@@ -351,29 +351,29 @@ Friend NotInheritable Class SettingsForm
         NativeMethods.PlayAppClick(False)
     End Sub
     Private Sub ToggleIncomingSmsMessage(ByVal position As Integer)
-        If IsListMode = True Then
-            IsListMode = False
+        If ShowIncomingSmsMessage = True Then
+            ShowIncomingSmsMessage = False
             SaveSetting("IncomingSmsMessage", "0")
         Else
-            IsListMode = True
+            ShowIncomingSmsMessage = True
             SaveSetting("IncomingSmsMessage", "1")
         End If
         ' The SMS hook is switched together with the flag, so interception follows the saved
         ' setting at once.
-        SetMessageInterception(IsListMode)
-        RedrawOption(position, "Incoming SMS message: " & EnabledText(IsListMode))
+        SetMessageInterception(ShowIncomingSmsMessage)
+        RedrawOption(position, "Incoming SMS message: " & EnabledText(ShowIncomingSmsMessage))
     End Sub
     Private Sub ToggleIncomingCallMessage(ByVal position As Integer)
-        If IsScreenOn = True Then
-            IsScreenOn = False
+        If ShowIncomingCallMessage = True Then
+            ShowIncomingCallMessage = False
             SaveSetting("ShowIncomingCallMessage", "0")
         Else
-            IsScreenOn = True
+            ShowIncomingCallMessage = True
             SaveSetting("ShowIncomingCallMessage", "1")
         End If
         ' Call monitoring is started or stopped together with the flag.
-        SetCallMonitoring(IsScreenOn)
-        RedrawOption(position, "Incoming call message: " & EnabledText(IsScreenOn))
+        SetCallMonitoring(ShowIncomingCallMessage)
+        RedrawOption(position, "Incoming call message: " & EnabledText(ShowIncomingCallMessage))
     End Sub
     Private Sub Toggle3d(ByVal position As Integer)
         If Is3d = True Then
@@ -387,38 +387,38 @@ Friend NotInheritable Class SettingsForm
         RedrawOption(position, "3D: " & EnabledText(Is3d))
     End Sub
     Private Sub ToggleAutoReplyMissedCall(ByVal position As Integer)
-        If IsInitialized = True Then
-            IsInitialized = False
+        If IsAutoSmsToMissedCall = True Then
+            IsAutoSmsToMissedCall = False
             SaveSetting("IsoutoSmsToMissedCall", "0")
         Else
-            IsInitialized = True
+            IsAutoSmsToMissedCall = True
             SaveSetting("IsoutoSmsToMissedCall", "1")
         End If
         ' Missed-call monitoring is switched together with the flag.
-        SetMissedCallMonitoring(IsInitialized)
-        RedrawOption(position, "Auto Reply missed call: " & EnabledText(IsInitialized))
+        SetMissedCallMonitoring(IsAutoSmsToMissedCall)
+        RedrawOption(position, "Auto Reply missed call: " & EnabledText(IsAutoSmsToMissedCall))
     End Sub
     Private Sub ToggleSearchType(ByVal position As Integer)
         ' True means "Contain" search, False means "Start with". The file stores 1 and 0.
-        If IsRedrawNeeded = True Then
-            IsRedrawNeeded = False
+        If IsContain = True Then
+            IsContain = False
             SaveSetting("IsContain", "0")
             RedrawOption(position, "Search type ""Start with .."" enabled")
         Else
-            IsRedrawNeeded = True
+            IsContain = True
             SaveSetting("IsContain", "1")
             RedrawOption(position, "Search type ""Contain .."" enabled")
         End If
     End Sub
     Private Sub ToggleEditAutoReply(ByVal position As Integer)
-        If IsTextEntryMode = True Then
-            IsTextEntryMode = False
+        If EditAutoReplySms = True Then
+            EditAutoReplySms = False
             SaveSetting("EditAutoReplySms", "0")
         Else
-            IsTextEntryMode = True
+            EditAutoReplySms = True
             SaveSetting("EditAutoReplySms", "1")
         End If
-        RedrawOption(position, "Edit Reply messages: " & EnabledText(IsTextEntryMode))
+        RedrawOption(position, "Edit Reply messages: " & EnabledText(EditAutoReplySms))
     End Sub
     Private Sub ToggleUseMessageForm(ByVal position As Integer)
         If UseMessageForm = True Then
@@ -431,24 +431,24 @@ Friend NotInheritable Class SettingsForm
         RedrawOption(position, "Use message form: " & EnabledText(UseMessageForm))
     End Sub
     Private Sub ToggleStartHide(ByVal position As Integer)
-        If IsLandscapeLayout = True Then
-            IsLandscapeLayout = False
+        If IsStartHide = True Then
+            IsStartHide = False
             SaveSetting("StartHide", "0")
         Else
-            IsLandscapeLayout = True
+            IsStartHide = True
             SaveSetting("StartHide", "1")
         End If
-        RedrawOption(position, "Start hide: " & EnabledText(IsLandscapeLayout))
+        RedrawOption(position, "Start hide: " & EnabledText(IsStartHide))
     End Sub
     Private Sub ToggleAskToAddPhone(ByVal position As Integer)
-        If IsSoundEnabled = True Then
-            IsSoundEnabled = False
+        If AskToAddPhone = True Then
+            AskToAddPhone = False
             SaveSetting("AskToAddPhone", "0")
         Else
-            IsSoundEnabled = True
+            AskToAddPhone = True
             SaveSetting("AskToAddPhone", "1")
         End If
-        RedrawOption(position, "Add new number: " & EnabledText(IsSoundEnabled))
+        RedrawOption(position, "Add new number: " & EnabledText(AskToAddPhone))
     End Sub
     Private Sub ToggleDefaultLanguage(ByVal Position As Integer)
         ' Anything other than language2 switches to language2. The file stores 1 for english and 2
@@ -468,14 +468,14 @@ Friend NotInheritable Class SettingsForm
         If add = True Then
             ' The limit is checked before the step, so the value stops at 1000 when kept on the 25
             ' grid (975 becomes 1000). The value is saved even when the limit blocks the step.
-            If BaseHeight < 1000 Then BaseHeight += 25
-            SaveSetting("Touch_Interval", BaseHeight.ToString(System.Globalization.CultureInfo.CurrentCulture))
-            RedrawOption(position, "+25   Touch interval: " & BaseHeight.ToString(System.Globalization.CultureInfo.CurrentCulture) & "   -25")
+            If TouchInterval < 1000 Then TouchInterval += 25
+            SaveSetting("Touch_Interval", TouchInterval.ToString(System.Globalization.CultureInfo.CurrentCulture))
+            RedrawOption(position, "+25   Touch interval: " & TouchInterval.ToString(System.Globalization.CultureInfo.CurrentCulture) & "   -25")
         Else
             ' Stops at 150: 175 becomes 150, and 150 stays.
-            If BaseHeight > 150 Then BaseHeight = BaseHeight - 25
-            SaveSetting("Touch_Interval", BaseHeight.ToString(System.Globalization.CultureInfo.CurrentCulture))
-            RedrawOption(position, "+25   Touch interval: " & BaseHeight.ToString(System.Globalization.CultureInfo.CurrentCulture) & "   -25")
+            If TouchInterval > 150 Then TouchInterval = TouchInterval - 25
+            SaveSetting("Touch_Interval", TouchInterval.ToString(System.Globalization.CultureInfo.CurrentCulture))
+            RedrawOption(position, "+25   Touch interval: " & TouchInterval.ToString(System.Globalization.CultureInfo.CurrentCulture) & "   -25")
         End If
     End Sub
     Private Sub ChangeCellDelay(ByVal add As Boolean, ByVal position As Integer)
@@ -492,14 +492,14 @@ Friend NotInheritable Class SettingsForm
         End If
     End Sub
     Private Sub ToggleConfirmSendAndDial(ByVal position As Integer)
-        If IsBackButtonEnabled = True Then
-            IsBackButtonEnabled = False
+        If ConfirmSendAndDial = True Then
+            ConfirmSendAndDial = False
             SaveSetting("ConfirmSendAndDial", "0")
         Else
-            IsBackButtonEnabled = True
+            ConfirmSendAndDial = True
             SaveSetting("ConfirmSendAndDial", "1")
         End If
-        RedrawOption(position, "Sms & dial confirm: " & EnabledText(IsBackButtonEnabled))
+        RedrawOption(position, "Sms & dial confirm: " & EnabledText(ConfirmSendAndDial))
     End Sub
     Private Sub ToggleBeep(ByVal position As Integer)
         If IsToBeep = True Then
@@ -512,24 +512,24 @@ Friend NotInheritable Class SettingsForm
         RedrawOption(position, "Beep: " & EnabledText(IsToBeep))
     End Sub
     Private Sub ToggleLookForPhone(ByVal position As Integer)
-        If IsKeyboardVisible = True Then
-            IsKeyboardVisible = False
+        If LookForPhone = True Then
+            LookForPhone = False
             SaveSetting("LookForPhone", "0")
         Else
-            IsKeyboardVisible = True
+            LookForPhone = True
             SaveSetting("LookForPhone", "1")
         End If
-        RedrawOption(position, "Look for number: " & EnabledText(IsKeyboardVisible))
+        RedrawOption(position, "Look for number: " & EnabledText(LookForPhone))
     End Sub
     Private Sub ToggleShowBigLetter(ByVal position As Integer)
-        If IsTouchEnabled = True Then
-            IsTouchEnabled = False
+        If IsToShowBigLetter = True Then
+            IsToShowBigLetter = False
             SaveSetting("IsToShowBigLetter", "0")
         Else
-            IsTouchEnabled = True
+            IsToShowBigLetter = True
             SaveSetting("IsToShowBigLetter", "1")
         End If
-        RedrawOption(position, "Show big letter: " & EnabledText(IsTouchEnabled))
+        RedrawOption(position, "Show big letter: " & EnabledText(IsToShowBigLetter))
     End Sub
     Private Sub ChangeTopLineFontSize(ByVal add As Boolean, ByVal position As Integer)
         If add = True Then
@@ -543,7 +543,7 @@ Friend NotInheritable Class SettingsForm
             SaveSetting("TopLineFontSize", TopLineFontSize.ToString(System.Globalization.CultureInfo.CurrentCulture))
             RedrawOption(position, "+1   Top line font size: " & TopLineFontSize.ToString(System.Globalization.CultureInfo.CurrentCulture) & "   -1")
         End If
-        TopLineFont = New System.Drawing.Font(FontTypeName, TopLineFontSize, FontTypestayle)
+        TopLineFont = New System.Drawing.Font(FontTypeName, TopLineFontSize, FontTypeStyle)
     End Sub
     Private Sub CycleEmailAccount(ByVal position As Integer)
         ' emailAccounts stays Nothing when Outlook had no accounts at load time.
@@ -551,26 +551,26 @@ Friend NotInheritable Class SettingsForm
             MessageBox.Show("No email account")
         Else
             If emailAccounts.Length = 1 Then
-                StatusText = emailAccounts(0)
-                SaveSetting("EmailAccount", StatusText)
-                RedrawOption(position, "Email account: " & StatusText)
-            ElseIf StatusText = Nothing OrElse StatusText = String.Empty Then
-                StatusText = emailAccounts(0)
-                SaveSetting("EmailAccount", StatusText)
-                RedrawOption(position, "Email account: " & StatusText)
+                EmailAccount = emailAccounts(0)
+                SaveSetting("EmailAccount", EmailAccount)
+                RedrawOption(position, "Email account: " & EmailAccount)
+            ElseIf EmailAccount = Nothing OrElse EmailAccount = String.Empty Then
+                EmailAccount = emailAccounts(0)
+                SaveSetting("EmailAccount", EmailAccount)
+                RedrawOption(position, "Email account: " & EmailAccount)
             Else
                 ' Moves to the account after the current one and wraps from the last to the first.
                 ' A current name not found in the list leaves the setting unchanged.
                 For i = 0 To emailAccounts.Length - 1
-                    If StatusText = emailAccounts(i) Then
+                    If EmailAccount = emailAccounts(i) Then
                         If emailAccounts.Length - 1 > i Then
-                            StatusText = emailAccounts(i + 1)
-                            SaveSetting("EmailAccount", StatusText)
-                            RedrawOption(position, "Email account: " & StatusText)
+                            EmailAccount = emailAccounts(i + 1)
+                            SaveSetting("EmailAccount", EmailAccount)
+                            RedrawOption(position, "Email account: " & EmailAccount)
                         Else
-                            StatusText = emailAccounts(0)
-                            SaveSetting("EmailAccount", StatusText)
-                            RedrawOption(position, "Email account: " & StatusText)
+                            EmailAccount = emailAccounts(0)
+                            SaveSetting("EmailAccount", EmailAccount)
+                            RedrawOption(position, "Email account: " & EmailAccount)
                         End If
                         Exit For
                     End If
@@ -580,12 +580,12 @@ Friend NotInheritable Class SettingsForm
     End Sub
     Private Sub ToggleTouchMode(ByVal position As Integer)
         ' True is touch mode, False is cell mode.
-        If IsAutoCapitalize = True Then
-            IsAutoCapitalize = False
+        If IsTouchMode = True Then
+            IsTouchMode = False
             SaveSetting("IsTouchMode", "0")
             RedrawOption(position, "Cell mode enabled")
         Else
-            IsAutoCapitalize = True
+            IsTouchMode = True
             SaveSetting("IsTouchMode", "1")
             RedrawOption(position, "Touch mode enabled")
         End If
@@ -601,14 +601,14 @@ Friend NotInheritable Class SettingsForm
         RedrawOption(position, "Use application beep: " & EnabledText(IsUseAppBeep))
     End Sub
     Private Sub ToggleReplaceLastLetters(ByVal position As Integer)
-        If IsClockVisible = True Then
-            IsClockVisible = False
+        If ReplaceLastLetters = True Then
+            ReplaceLastLetters = False
             SaveSetting("HebReplaceLetters", "0")
         Else
-            IsClockVisible = True
+            ReplaceLastLetters = True
             SaveSetting("HebReplaceLetters", "1")
         End If
-        RedrawOption(position, "Replace last letters: " & EnabledText(IsClockVisible))
+        RedrawOption(position, "Replace last letters: " & EnabledText(ReplaceLastLetters))
     End Sub
     Private Sub ToggleSmsDirectSend(ByVal position As Integer)
         If SendSmsDirectly = True Then
@@ -652,17 +652,17 @@ Friend NotInheritable Class SettingsForm
             SaveSetting("KeyBoardFontSize", KeyBoardFontSize.ToString(System.Globalization.CultureInfo.CurrentCulture))
             RedrawOption(position, "+1   Keyboard font size: " & KeyBoardFontSize.ToString(System.Globalization.CultureInfo.CurrentCulture) & "   -1")
         End If
-        AppState.DefaultFont = New System.Drawing.Font(FontTypeName, KeyBoardFontSize, FontTypestayle)
+        AppState.DefaultFont = New System.Drawing.Font(FontTypeName, KeyBoardFontSize, FontTypeStyle)
     End Sub
     Private Sub ChangeClockShift(ByVal add As Boolean, ByVal position As Integer)
         If add = True Then
             ' Range -12 to +12 in steps of 1. The value is saved whether or not it changed.
-            If MaxTextLength < 12 Then MaxTextLength += 1
+            If ClockShift < 12 Then ClockShift += 1
         Else
-            If MaxTextLength > -12 Then MaxTextLength -= 1
+            If ClockShift > -12 Then ClockShift -= 1
         End If
-        SaveSetting("DaylightsSavingTimeShift", MaxTextLength.ToString(System.Globalization.CultureInfo.CurrentCulture))
-        RedrawOption(position, "+1    Clock shift: " & MaxTextLength.ToString(System.Globalization.CultureInfo.CurrentCulture) & "    -1")
+        SaveSetting("DaylightsSavingTimeShift", ClockShift.ToString(System.Globalization.CultureInfo.CurrentCulture))
+        RedrawOption(position, "+1    Clock shift: " & ClockShift.ToString(System.Globalization.CultureInfo.CurrentCulture) & "    -1")
     End Sub
     Private Sub ToggleFontName(ByVal position As Integer)
         ' Any name other than fontNames(0) switches back to fontNames(0). All three fonts are
@@ -672,8 +672,8 @@ Friend NotInheritable Class SettingsForm
         Else
             FontTypeName = fontNames(0)
         End If
-        TopLineFont = New System.Drawing.Font(FontTypeName, TopLineFontSize, FontTypestayle)
-        AppState.DefaultFont = New System.Drawing.Font(FontTypeName, KeyBoardFontSize, FontTypestayle)
+        TopLineFont = New System.Drawing.Font(FontTypeName, TopLineFontSize, FontTypeStyle)
+        AppState.DefaultFont = New System.Drawing.Font(FontTypeName, KeyBoardFontSize, FontTypeStyle)
         freeTextFont = New Font(FontTypeName, TextFontSize, FontStyle.Regular)
         SaveSetting("FontTypeName", FontTypeName)
         RedrawOption(position, "Font name: " & FontTypeName)
@@ -683,25 +683,25 @@ Friend NotInheritable Class SettingsForm
         Dim tempv As Integer
         ' Regular goes to Bold, Bold to Italic, Italic to Regular. Any other style, for example
         ' Bold and Italic together, resets to Regular. The file stores 0, 1 or 2.
-        If FontTypestayle = Drawing.FontStyle.Regular Then
-            FontTypestayle = Drawing.FontStyle.Bold
+        If FontTypeStyle = Drawing.FontStyle.Regular Then
+            FontTypeStyle = Drawing.FontStyle.Bold
             temp = "Bold"
             tempv = 1
-        ElseIf FontTypestayle = Drawing.FontStyle.Bold Then
-            FontTypestayle = Drawing.FontStyle.Italic
+        ElseIf FontTypeStyle = Drawing.FontStyle.Bold Then
+            FontTypeStyle = Drawing.FontStyle.Italic
             temp = "Italic"
             tempv = 2
-        ElseIf FontTypestayle = Drawing.FontStyle.Italic Then
-            FontTypestayle = Drawing.FontStyle.Regular
+        ElseIf FontTypeStyle = Drawing.FontStyle.Italic Then
+            FontTypeStyle = Drawing.FontStyle.Regular
             temp = "Regular"
             tempv = 0
         Else
-            FontTypestayle = Drawing.FontStyle.Regular
+            FontTypeStyle = Drawing.FontStyle.Regular
             temp = "Regular"
             tempv = 0
         End If
-        TopLineFont = New System.Drawing.Font(FontTypeName, TopLineFontSize, FontTypestayle)
-        AppState.DefaultFont = New System.Drawing.Font(FontTypeName, KeyBoardFontSize, FontTypestayle)
+        TopLineFont = New System.Drawing.Font(FontTypeName, TopLineFontSize, FontTypeStyle)
+        AppState.DefaultFont = New System.Drawing.Font(FontTypeName, KeyBoardFontSize, FontTypeStyle)
         freeTextFont = New Font(FontTypeName, TextFontSize, FontStyle.Regular)
         SaveSetting("FontTypeStyle", tempv.ToString(System.Globalization.CultureInfo.CurrentCulture))
         RedrawOption(position, "Font style: " & temp)
@@ -920,21 +920,21 @@ Friend NotInheritable Class SettingsForm
             .Font = Arial11Regular
             .Width = 125 * ScaleFactor
             .Location = New Point(110 * ScaleFactor, 5 * ScaleFactor)
-            .Text = ProssesDisplayName
+            .Text = ProcessDisplayName
         End With
         processNameTextBox = New TextBox
         With processNameTextBox
             .Font = Arial11Regular
             .Width = 125 * ScaleFactor
             .Location = New Point(110 * ScaleFactor, 40 * ScaleFactor)
-            .Text = ProssesName
+            .Text = ProcessName
         End With
         processArgsTextBox = New TextBox
         With processArgsTextBox
             .Font = Arial11Regular
             .Width = 125 * ScaleFactor
             .Location = New Point(110 * ScaleFactor, 70 * ScaleFactor)
-            .Text = ProssesArgs
+            .Text = ProcessArgs
         End With
 
         AddHandler processDisplayNameTextBox.GotFocus, AddressOf TextBox_GotFocus
@@ -1051,12 +1051,12 @@ Friend NotInheritable Class SettingsForm
         ' The display name kept in memory is cut to its first 10 characters: "Calculator1" becomes
         ' "Calculator".
         If processDisplayNameTextBox.Text.Length > 10 Then
-            ProssesDisplayName = processDisplayNameTextBox.Text.Substring(0, 10)
+            ProcessDisplayName = processDisplayNameTextBox.Text.Substring(0, 10)
         Else
-            ProssesDisplayName = processDisplayNameTextBox.Text
+            ProcessDisplayName = processDisplayNameTextBox.Text
         End If
-        ProssesName = processNameTextBox.Text
-        ProssesArgs = processArgsTextBox.Text
+        ProcessName = processNameTextBox.Text
+        ProcessArgs = processArgsTextBox.Text
         SaveSetting("ProcessDisplayName", processDisplayNameTextBox.Text)
         SaveSetting("ProcessName", processNameTextBox.Text)
         SaveSetting("ProcessArgs", processArgsTextBox.Text)
@@ -1123,7 +1123,7 @@ Friend NotInheritable Class SettingsForm
         With specialKeyTextBox
             .Font = Arial14Regular
             .Width = 60 * ScaleFactor
-            .Text = SpecialKeyLabel
+            .Text = FirstClickOn0
             ' Centred across the panel: at width 240 and scale 1, the left edge is (240-60)/2 =
             ' 90.
             .Location = New Point((specialKeyPanel.Width - .Width) / 2, 60 * ScaleFactor)
@@ -1211,7 +1211,7 @@ Friend NotInheritable Class SettingsForm
             isValid = False
         End If
         If isValid = True Then
-            SpecialKeyLabel = specialKeyTextBox.Text
+            FirstClickOn0 = specialKeyTextBox.Text
             SaveSetting("FirstClickOn0", specialKeyTextBox.Text)
             If specialKeyTextBox.Text = String.Empty Then
                 ' An empty value is shown as Null, as in BuildOptionTexts.

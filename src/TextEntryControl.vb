@@ -170,7 +170,7 @@ Partial Friend NotInheritable Class TextEntryControl
             Next
             ' In auto-capitalize mode the character is only chosen here. The text is composed on
             ' mouse up (see TextEntryControl_MouseUp), not in HandleKeyPress.
-            If AppState.IsAutoCapitalize Then
+            If AppState.IsTouchMode Then
                 _repeatCount = 0
                 AppState.ColumnCount = 0
                 AdvanceKeyCycle(False)
@@ -187,7 +187,7 @@ Partial Friend NotInheritable Class TextEntryControl
                     _clickedRectangle = _areas(q)
                     _clickedArea = CType(q, RecsNames)
                     If _clickedArea = RecsNames.edit OrElse _clickedArea = RecsNames.Len2 OrElse _clickedArea = RecsNames.MainText Then
-                        MainForm.SetTimerState(AppState.TimerAction.TextBoxMain, AppState.BaseHeight, 1, True)
+                        MainForm.SetTimerState(AppState.TimerAction.TextBoxMain, AppState.TouchInterval, 1, True)
                     End If
                     RedrawActiveKey()
                     Exit For
@@ -203,7 +203,7 @@ Partial Friend NotInheritable Class TextEntryControl
         MainForm.SetTimerState(AppState.TimerAction.ClockTimer, AppState.TimerPeriod, 0, False)
         AppState.ButtonStyle = 0
         If _isKeyboardPress Then
-            If AppState.IsAutoCapitalize Then
+            If AppState.IsTouchMode Then
                 ' In auto-capitalize mode the text is composed on release. Otherwise
                 ' HandleKeyPress composed it on mouse down.
                 AppState.SearchNumber = ComposeText()
@@ -439,13 +439,13 @@ Partial Friend NotInheritable Class TextEntryControl
         If AppState.ActiveCharSet = AppState.CharSet.language2 AndAlso textLength > 1 Then
             If textLength < 2 Then
                 Return str1
-            ElseIf Not AppState.IsAutoCapitalize AndAlso AppState.IsFastDialEnabled Then
+            ElseIf Not AppState.IsTouchMode AndAlso AppState.IsFastDialEnabled Then
                 Return str1
             End If
         Else
             Return str1
         End If
-        If Not AppState.IsClockVisible Then
+        If Not AppState.ReplaceLastLetters Then
             Return str1
         End If
 
@@ -506,7 +506,7 @@ Partial Friend NotInheritable Class TextEntryControl
                     Else
                         Return CType(AppState.LastKeyChar, String)
                     End If
-                ElseIf AppState.IsAutoCapitalize Then
+                ElseIf AppState.IsTouchMode Then
                     If AppState.LastKeyChar = CType(String.Empty, Char) Then
                         Return value
                     Else
@@ -581,7 +581,7 @@ Partial Friend NotInheritable Class TextEntryControl
                 ' starts the touch-mode timer and advances the column at once. Digits only restart
                 ' the clock timer.
                 If (AppState.RowCount > 8) Then
-                    MainForm.SetTimerState(AppState.TimerAction.TextBoxTouchMode, AppState.BaseHeight, 0, False)
+                    MainForm.SetTimerState(AppState.TimerAction.TextBoxTouchMode, AppState.TouchInterval, 0, False)
                     AppState.ColumnCount += 1
                 Else
                     ' restart the timer
@@ -598,8 +598,8 @@ Partial Friend NotInheritable Class TextEntryControl
                     RestoreKey()
                 Else
                     ' The period passed grows by 25 for each restart of the cycle. With
-                    ' _repeatCount 2 it is BaseHeight + 50.
-                    MainForm.SetTimerState(AppState.TimerAction.TextBoxTouchMode, (AppState.BaseHeight + (25 * _repeatCount)), 0, False)
+                    ' _repeatCount 2 it is TouchInterval + 50.
+                    MainForm.SetTimerState(AppState.TimerAction.TextBoxTouchMode, (AppState.TouchInterval + (25 * _repeatCount)), 0, False)
                     AppState.ColumnCount += 1
                 End If
             End If
@@ -768,7 +768,7 @@ Partial Friend NotInheritable Class TextEntryControl
         ReDim _words(refToDlds.Length - 1)
         ' In language2 with alerts enabled the words are held last to first. _isReversed tells
         ' SaveWordEdit to join them back in reverse.
-        If AppState.ActiveCharSet = AppState.CharSet.language2 AndAlso AppState.IsAlertEnabled Then
+        If AppState.ActiveCharSet = AppState.CharSet.language2 AndAlso AppState.IsLen2LeftToRight Then
             _isReversed = True
             For n As Integer = 0 To refToDlds.Length - 1
                 _words(n) = refToDlds(refToDlds.Length - 1 - n)
@@ -951,7 +951,7 @@ Partial Friend NotInheritable Class TextEntryControl
         End If
         Dim isPaint = True
         Using g As Graphics = CreateGraphics()
-            If Not AppState.IsTouchEnabled Then isPaint = False
+            If Not AppState.IsToShowBigLetter Then isPaint = False
             If isBlank Then isPaint = False
             If isPaint Then
                 g.FillRectangle(AppState.CreamBrush, AppState.ScreenBounds)
@@ -1225,7 +1225,7 @@ Partial Friend NotInheritable Class TextEntryControl
     ''' chosen, which starts as Near, the enum's zero value.
     ''' </summary>
     Friend Function GetTextAlignment() As StringAlignment
-        If (AppState.ActiveCharSet = AppState.CharSet.language2) AndAlso AppState.IsAlertEnabled Then
+        If (AppState.ActiveCharSet = AppState.CharSet.language2) AndAlso AppState.IsLen2LeftToRight Then
             Me._alignment = StringAlignment.Far
             Return StringAlignment.Far
         ElseIf AppState.ActiveCharSet = AppState.CharSet.english Then
@@ -1395,7 +1395,7 @@ Partial Friend NotInheritable Class TextEntryControl
     ''' uses _recipientName and _recipientAddress.
     ''' </summary>
     Private Sub ConfirmSendSms()  ' ask before sending the SMS
-        If AppState.IsBackButtonEnabled Then
+        If AppState.ConfirmSendAndDial Then
             If _textFor = AppState.TextFor.ReplySms Then
                 Dim f1 As New AppState.RoutMessage(AddressOf OnSmsConfirmed)
                 AppState.ShowMessageDialog(f1, 22, AppState.HjResult.SendSms, AppState.HjResult.Cancel, _recipientName + vbCrLf, vbCrLf + AppState.SearchNumber)
@@ -1417,7 +1417,7 @@ Partial Friend NotInheritable Class TextEntryControl
     End Sub
 
     Private Sub ConfirmSendEmail()  ' ask before sending the e-mail
-        If AppState.IsBackButtonEnabled Then
+        If AppState.ConfirmSendAndDial Then
             Dim f2 As New AppState.RoutMessage(AddressOf OnEmailConfirmed)
             AppState.ShowMessageDialog(f2, 21, AppState.HjResult.SendEmail, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName, AppState.SearchNumber)
         Else
@@ -1429,9 +1429,9 @@ Partial Friend NotInheritable Class TextEntryControl
         If result <> AppState.HjResult.SendEmail Then
             Exit Sub
         End If
-        ' StatusText is passed to EmailMessage.Send as the account to send from, so it is checked
+        ' EmailAccount is passed to EmailMessage.Send as the account to send from, so it is checked
         ' before the body.
-        If AppState.StatusText Is Nothing OrElse AppState.StatusText = String.Empty Then
+        If AppState.EmailAccount Is Nothing OrElse AppState.EmailAccount = String.Empty Then
             AppState.ShowMessageDialog(AddressOf AppState.SetResultOk, 11, AppState.HjResult.Close)
             Exit Sub
         End If
@@ -1448,7 +1448,7 @@ Partial Friend NotInheritable Class TextEntryControl
         ' form. ResetToClock runs whether or not sending failed.
         Try
             If (AppState.SendSmsDirectly) Then
-                email.Send(AppState.StatusText)
+                email.Send(AppState.EmailAccount)
             Else
                 MessagingApplication.DisplayComposeForm(email)
             End If

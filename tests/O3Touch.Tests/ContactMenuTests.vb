@@ -63,7 +63,7 @@ Public Class ContactMenuTests
         Assert.Equal("No e-mail account", DialogTexts()(0))
         Answer(HjResult.Close)
         OnUi(Sub()
-                 StatusText = "My Mail"
+                 EmailAccount = "My Mail"
                  SendSmsDirectly = True
              End Sub)
         Try
@@ -71,7 +71,7 @@ Public Class ContactMenuTests
             Assert.Contains("E-mail from My Mail to Dana Levi <dana.levi@example.com> (From: Phone Owner): see", PhoneFile("sent.txt"))
         Finally
             OnUi(Sub()
-                     StatusText = String.Empty
+                     EmailAccount = String.Empty
                      SendSmsDirectly = False
                  End Sub)
         End Try

@@ -31,9 +31,9 @@ Public Class MainButtonTests
         Assert.NotEqual(dayMode, OnUi(Function() IsDayMode))
 
         Tap(TestHost.Form, ButtonRectangles(3).Rectangle, 2)
-        Assert.False(OnUi(Function() IsInitialized OrElse MissedCallState IsNot Nothing))
+        Assert.False(OnUi(Function() IsAutoSmsToMissedCall OrElse MissedCallState IsNot Nothing))
         Tap(TestHost.Form, ButtonRectangles(3).Rectangle, 2)
-        Assert.True(OnUi(Function() IsInitialized AndAlso MissedCallState IsNot Nothing))
+        Assert.True(OnUi(Function() IsAutoSmsToMissedCall AndAlso MissedCallState IsNot Nothing))
     End Sub
 
     <Fact>
@@ -46,9 +46,9 @@ Public Class MainButtonTests
         Tap(TestHost.Form, ButtonRectangles(4).Rectangle, 1)
         Assert.Equal(CharSet.language2, OnUi(Function() ActiveCharSet))
         Tap(TestHost.Form, ButtonRectangles(4).Rectangle, 2)
-        Assert.False(OnUi(Function() IsAutoCapitalize))
+        Assert.False(OnUi(Function() IsTouchMode))
         Tap(TestHost.Form, ButtonRectangles(4).Rectangle, 2)
-        Assert.True(OnUi(Function() IsAutoCapitalize))
+        Assert.True(OnUi(Function() IsTouchMode))
     End Sub
 
     <Fact>
@@ -76,8 +76,8 @@ Public Class MainButtonTests
         Home()
         TypeOnKeypad(TestHost.Form, "qq")
         Tap(TestHost.Form, HitRectangles(1).Rectangle, 1)
-        Assert.True(OnUi(Function() IsRedrawNeeded))
+        Assert.True(OnUi(Function() IsContain))
         Tap(TestHost.Form, HitRectangles(1).Rectangle, 1)
-        Assert.False(OnUi(Function() IsRedrawNeeded))
+        Assert.False(OnUi(Function() IsContain))
     End Sub
 End Class

@@ -2,7 +2,7 @@ Public Class NumberAndBookTests
     <Fact>
     Public Sub NumberSearchFindsTheContactAndTheTypedNumberIsDialled()
         Home()
-        OnUi(Sub() IsKeyboardVisible = True)
+        OnUi(Sub() LookForPhone = True)
         Try
             Tap(TestHost.Form, ButtonRectangles(4).Rectangle)
             TypeOnKeypad(TestHost.Form, "1234567")
@@ -14,14 +14,14 @@ Public Class NumberAndBookTests
             Tap(TestHost.Form, HitRectangles(0).Rectangle)
             Assert.Contains("Dialled 0549876000", PhoneFile("calls.txt"))
         Finally
-            OnUi(Sub() IsKeyboardVisible = False)
+            OnUi(Sub() LookForPhone = False)
         End Try
     End Sub
 
     <Fact>
     Public Sub TypedNumberAsksBeforeDiallingAndWritesAnSms()
         Home()
-        OnUi(Sub() IsBackButtonEnabled = True)
+        OnUi(Sub() ConfirmSendAndDial = True)
         Try
             Tap(TestHost.Form, ButtonRectangles(4).Rectangle)
             TypeOnKeypad(TestHost.Form, "0547770001")
@@ -34,7 +34,7 @@ Public Class NumberAndBookTests
             Answer(HjResult.Sms)
             Assert.Equal("0547770001", OnUi(Function() Field(TestHost.Form.SmsPanelView, "_recipientAddress")))
         Finally
-            OnUi(Sub() IsBackButtonEnabled = False)
+            OnUi(Sub() ConfirmSendAndDial = False)
         End Try
     End Sub
 

@@ -15,18 +15,18 @@ Public Class SearchTests
     <Fact>
     Public Sub CellModeAndContainSearch()
         Home()
-        OnUi(Sub() IsAutoCapitalize = False)
+        OnUi(Sub() IsTouchMode = False)
         Try
             TypeOnKeypad(TestHost.Form, "sm")
             Assert.Equal(New String() {"Ann Smith", "John Smith"}, ResultNames())
             Home()
-            OnUi(Sub() IsRedrawNeeded = True)
+            OnUi(Sub() IsContain = True)
             TypeOnKeypad(TestHost.Form, "ill")
             Assert.Equal(New String() {"Frank Miller"}, ResultNames())
         Finally
             OnUi(Sub()
-                     IsAutoCapitalize = True
-                     IsRedrawNeeded = False
+                     IsTouchMode = True
+                     IsContain = False
                  End Sub)
         End Try
     End Sub
@@ -37,21 +37,21 @@ Public Class SearchTests
         OnUi(Sub() TestHost.Form.CycleLanguage())
         TypeOnKeypad(TestHost.Form, "כהנ")
         Assert.Equal(New String() {"דנה כהן"}, ResultNames())
-        OnUi(Sub() IsClockVisible = False)
+        OnUi(Sub() ReplaceLastLetters = False)
         Try
             Home()
             OnUi(Sub() TestHost.Form.CycleLanguage())
             TypeOnKeypad(TestHost.Form, "כהנ")
             Assert.Empty(ResultNames())
         Finally
-            OnUi(Sub() IsClockVisible = True)
+            OnUi(Sub() ReplaceLastLetters = True)
         End Try
     End Sub
 
     <Fact>
     Public Sub MoreThanFourOpensTheAddressBookOnTheMatches()
         Home()
-        OnUi(Sub() IsRedrawNeeded = True)
+        OnUi(Sub() IsContain = True)
         Try
             TypeOnKeypad(TestHost.Form, "a")
             Assert.Equal(4, OnUi(Function() CurrentResultIndex))
@@ -59,7 +59,7 @@ Public Class SearchTests
             Dim book As AddressBookForm = OnUi(Function() TestHost.Form.ActionMenuView)
             Assert.Equal(8, CInt(OnUi(Function() Field(book, "matchCount"))))
         Finally
-            OnUi(Sub() IsRedrawNeeded = False)
+            OnUi(Sub() IsContain = False)
         End Try
     End Sub
 End Class

@@ -58,8 +58,8 @@ Public Class SettingsTests
         Tap(settings, Row(settings, 2))
         Assert.Equal("ActiveSync", Setting("EmailAccount"))
         Tap(settings, Row(settings, 2))
-        Assert.Equal("My Mail", OnUi(Function() StatusText))
-        OnUi(Sub() StatusText = String.Empty)
+        Assert.Equal("My Mail", OnUi(Function() EmailAccount))
+        OnUi(Sub() EmailAccount = String.Empty)
         Tap(settings, Row(settings, 7))
         Assert.Null(OnUi(Function() TestHost.Form.SettingsPanelView))
     End Sub
@@ -128,7 +128,7 @@ Public Class SettingsTests
                  CType(Field(settings, "processSaveButton"), Button).PerformClick()
              End Sub)
         Assert.Equal("Mail", Setting("ProcessDisplayName"))
-        Assert.Equal("Mail", OnUi(Function() ProssesDisplayName))
+        Assert.Equal("Mail", OnUi(Function() ProcessDisplayName))
         Tap(settings, Row(settings, 4))
         OnUi(Sub() CType(Field(settings, "processCloseButton"), Button).PerformClick())
 
@@ -173,17 +173,17 @@ Public Class SettingsTests
         Try
             File.WriteAllText(ConfigFilePath, original.Replace("<IsTouchMode>1<", "<IsTouchMode>0<").Replace("<Touch_Interval>300<", "<Touch_Interval>500<").Replace("<DefualtLanguage>1<", "<DefualtLanguage>2<").Replace("<BeepLevel>1<", "<BeepLevel>3<").Replace("<FontTypeName>Arial<", "<FontTypeName>Tahoma<").Replace("<FirstClickOn0>0<", "<FirstClickOn0>7<").Replace("Value=""1""", "Value=""0"""))
             OnUi(Sub() load.Invoke(Nothing, Nothing))
-            Assert.False(IsAutoCapitalize)
-            Assert.Equal(500, BaseHeight)
+            Assert.False(IsTouchMode)
+            Assert.Equal(500, TouchInterval)
             Assert.Equal(CharSet.language2, DefaultCharSet)
-            Assert.Equal(3, CInt(SkinIndex))
+            Assert.Equal(3, CInt(BeepLevel))
             Assert.Equal("Tahoma", FontTypeName)
-            Assert.Equal("7", SpecialKeyLabel)
-            Assert.False(IsAlertEnabled)
+            Assert.Equal("7", FirstClickOn0)
+            Assert.False(IsLen2LeftToRight)
         Finally
             File.WriteAllText(ConfigFilePath, original)
             OnUi(Sub() load.Invoke(Nothing, Nothing))
         End Try
-        Assert.True(IsAutoCapitalize AndAlso IsAlertEnabled AndAlso DefaultCharSet = CharSet.english)
+        Assert.True(IsTouchMode AndAlso IsLen2LeftToRight AndAlso DefaultCharSet = CharSet.english)
     End Sub
 End Class

@@ -129,7 +129,7 @@ Friend Module TestHost
             Dim area As Rectangle = KeyRectangles(key)
             Dim x As Integer = area.X + area.Width \ 2, y As Integer = area.Y + area.Height \ 2
             OnUi(Sub()
-                     If IsAutoCapitalize Then
+                     If IsTouchMode Then
                          Raise(target, "OnMouseDown", x, y)
                          For i As Integer = 1 To place
                              Form.OnTimerTick()

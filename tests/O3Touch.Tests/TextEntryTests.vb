@@ -53,7 +53,7 @@ Public Class TextEntryTests
     <Fact>
     Public Sub HeldSaveDropsTheWordEditsAndKeepsTheWordOrder()
         OpenSmsTo("Ann Smith")
-        OnUi(Sub() IsAlertEnabled = True)
+        OnUi(Sub() IsLen2LeftToRight = True)
         TypeOnKeypad(Entry(), "jam at gap")
         Tap(Entry(), EntryArea(0))
         TypeOnKeypad(Entry(), ChrW(8) & "x")
@@ -76,7 +76,7 @@ Public Class TextEntryTests
     Public Sub SmsIsSentDirectlyAfterTheConfirmation()
         OpenSmsTo("Ann Smith")
         OnUi(Sub()
-                 IsBackButtonEnabled = True
+                 ConfirmSendAndDial = True
                  SendSmsDirectly = True
              End Sub)
         Try
@@ -88,7 +88,7 @@ Public Class TextEntryTests
             Assert.Contains("SMS to Ann Smith <052-1234567>: ok", PhoneFile("sent.txt"))
         Finally
             OnUi(Sub()
-                     IsBackButtonEnabled = False
+                     ConfirmSendAndDial = False
                      SendSmsDirectly = False
                  End Sub)
         End Try
