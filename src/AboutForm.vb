@@ -8,7 +8,7 @@ Partial Friend NotInheritable Class AboutForm
     ''' is cached between paints.
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
-        Using bu51 As Image = CreateFile()
+        Using bu51 As Image = CreateAboutImage()
             e.Graphics.DrawImage(bu51, 0, 0)
         End Using
     End Sub
@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class AboutForm
     End Sub
 
 
-    Private Shared Function CreateFile() As Image
+    Private Shared Function CreateAboutImage() As Image
 
         Dim ob168 As String = "For updates, visit www.o3touch.example"
         Dim ob169 As String = ChrW(169) & " SyriVo 2008"

@@ -25,8 +25,8 @@ Module AppState
     Friend EulaFilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3TouchEULA.txt"
     Friend ConfigFilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3Xconfig.xml"
     Friend FastDialFilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3FastDial.xml"
-    Friend SpeedSingFilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3SpSing.xml"
-    Friend LengthFilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3len2.xml"
+    Friend SpecialSignsFilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3SpSing.xml"
+    Friend Language2FilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3len2.xml"
     Friend MessagesFilePath As String = My.Resources.ProgramFilesFolderPath & XmlDataFolder & "o3Messages.xml"
 
     Friend CenterStringFormat As StringFormat
@@ -853,7 +853,7 @@ Module AppState
     ''' it the top line, the clock and Numbers buttons with Hide and Messaging beside them; the
     ''' big-letter box.
     ''' </summary>
-    Friend Function cd66() As Boolean
+    Friend Function CheckScreenAndLayout() As Boolean
         Dim screenSize As Rectangle = Screen.PrimaryScreen.Bounds
         Dim shortSide As Integer = Math.Min(screenSize.Width, screenSize.Height)
         Dim longSide As Integer = Math.Max(screenSize.Width, screenSize.Height)

@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class FastDialForm
         assignMode = True
         MainForm.Text = "Fast dial members"
         ButtonStyle = 0
-        rt54()
+        CalculateSlotRectangles()
         LoadSlotNames()
     End Sub
 
@@ -27,7 +27,7 @@ Partial Friend NotInheritable Class FastDialForm
         LoadSlotNames()
         MainForm.Text = "Fast dial"
         ButtonStyle = 0
-        rt54()
+        CalculateSlotRectangles()
         LoadSlotNames()
     End Sub
 
@@ -401,7 +401,7 @@ Partial Friend NotInheritable Class FastDialForm
     ''' <summary>
     ''' Ten equal slots in two columns and five rows, then Left, Close and Right along the bottom.
     ''' </summary>
-    Private Shared Sub rt54()
+    Private Shared Sub CalculateSlotRectangles()
         Dim slotHeight As Integer = (DisplayHeight - 40 * ScaleFactor) \ 5
         Dim slotWidth As Integer = DisplayWidth \ 2
         slotRectangles = New Rectangle(12) {}

@@ -176,10 +176,10 @@ Friend NotInheritable Class Len2CharSettings
         Dim filePath As String
         Dim root As String
         If _isSpecialSigns Then
-            filePath = AppState.SpeedSingFilePath
+            filePath = AppState.SpecialSignsFilePath
             root = "SpSing"
         Else
-            filePath = AppState.LengthFilePath
+            filePath = AppState.Language2FilePath
             root = "Len2"
         End If
         ' Save data of labels and textboxes 
@@ -223,9 +223,9 @@ Friend NotInheritable Class Len2CharSettings
 #End Region
 #Region "ReadSpSings -Len2 FromFile"
     Friend Shared Function ReadLen2CharsFile() As AppState.XmlErrors
-        If Not File.Exists(AppState.LengthFilePath) Then Return AppState.XmlErrors.Error_reading_file
+        If Not File.Exists(AppState.Language2FilePath) Then Return AppState.XmlErrors.Error_reading_file
         Dim XmlDoc As New System.Xml.XmlDocument
-        Dim result As AppState.XmlErrors = AppState.LoadXmlDocument(XmlDoc, AppState.LengthFilePath, True)
+        Dim result As AppState.XmlErrors = AppState.LoadXmlDocument(XmlDoc, AppState.Language2FilePath, True)
         If result <> AppState.XmlErrors.ok Then
             Return result
         End If
@@ -266,9 +266,9 @@ Friend NotInheritable Class Len2CharSettings
         Return AppState.XmlErrors.ok
     End Function
     Friend Shared Function ReadSpSingsFile() As AppState.XmlErrors
-        If Not File.Exists(AppState.SpeedSingFilePath) Then Return AppState.XmlErrors.Error_reading_file
+        If Not File.Exists(AppState.SpecialSignsFilePath) Then Return AppState.XmlErrors.Error_reading_file
         Dim XmlDoc As New System.Xml.XmlDocument
-        Dim result As AppState.XmlErrors = AppState.LoadXmlDocument(XmlDoc, AppState.SpeedSingFilePath, True)
+        Dim result As AppState.XmlErrors = AppState.LoadXmlDocument(XmlDoc, AppState.SpecialSignsFilePath, True)
         If result <> AppState.XmlErrors.ok Then
             Return result
         End If

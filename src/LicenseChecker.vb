@@ -1,5 +1,5 @@
 ''' <summary>
-''' The start-up checks and loader that MainForm.FirstLoad runs: l30 the trial check, l34 the
+''' The start-up checks and loader that MainForm.FirstLoad runs: l30 the trial check, LoadData the
 ''' loading of settings, data files, contacts and tables.
 ''' </summary>
 Friend NotInheritable Class LicenseChecker
@@ -23,7 +23,7 @@ Friend NotInheritable Class LicenseChecker
     ''' Loads everything the program needs and starts what the settings switch on. False when a
     ''' file can not be read or there are no contacts; then the program closes.
     ''' </summary>
-    Friend Function l34() As Boolean
+    Friend Function LoadData() As Boolean
         If Not LoadSettings() Then Return False
         Dim xmlError As XmlErrors = Len2CharSettings.ReadLen2CharsFile()
         If xmlError = XmlErrors.ok Then xmlError = Len2CharSettings.ReadSpSingsFile()

@@ -49,7 +49,7 @@ Friend NotInheritable Class MainForm
         '
         InitializeComponent()
 
-        If cd66() = False Then
+        If CheckScreenAndLayout() = False Then
             MessageBox.Show("Screen resolution not compatible" & ControlChars.CrLf & "supported resolutions:" & "240x320 & 480X640" & "240x400 & 480X800" & ControlChars.CrLf & "application will not start")
             Me.Close()
             Return
@@ -64,9 +64,9 @@ Friend NotInheritable Class MainForm
 
     End Sub
 
-#End Region 'Done
+#End Region
 
-#Region "Loading app" 'Done
+#Region "Loading app"
 
     Private Sub FirstLoad()
         '
@@ -97,7 +97,7 @@ Friend NotInheritable Class MainForm
         '
         'Call Load
         '
-        If loadResult.l34() Then
+        If loadResult.LoadData() Then
             Thread.Sleep(1500)
             If loadResult IsNot Nothing Then
                 loadResult.Dispose()
@@ -135,15 +135,15 @@ Friend NotInheritable Class MainForm
 
             System.Windows.Forms.Application.DoEvents()
 
-            DisplaySttringOnTopLine(Char.MinValue, True, True, False)
+            DisplayStringOnTopLine(Char.MinValue, True, True, False)
 
             SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, True)
             Me.Refresh()
         End If
     End Sub
-#End Region 'Done
+#End Region
 
-#Region "Main form size" 'Done
+#Region "Main form size"
 
     Private Sub OnActivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
         If IsSearchMode = False Then Return
@@ -224,7 +224,7 @@ Friend NotInheritable Class MainForm
 
         If _aboutView IsNot Nothing Then _aboutView.Dispose()
     End Sub
-#End Region 'Done
+#End Region
 
 #Region "EULA"
 
@@ -232,7 +232,7 @@ Friend NotInheritable Class MainForm
     Dim _eulaRectangles() As Rectangle = New Rectangle() {New Rectangle(10 * ScaleFactor, 10 * ScaleFactor, Screen.PrimaryScreen.WorkingArea.Width - 20 * ScaleFactor, Screen.PrimaryScreen.WorkingArea.Height - 70 * ScaleFactor), New Rectangle(10 * ScaleFactor, Screen.PrimaryScreen.WorkingArea.Height - 60 * ScaleFactor, Screen.PrimaryScreen.WorkingArea.Width - 20 * ScaleFactor, 45 * ScaleFactor), New Rectangle(10 * ScaleFactor, Screen.PrimaryScreen.WorkingArea.Height - 60 * ScaleFactor, CInt((Screen.PrimaryScreen.WorkingArea.Width - 30 * ScaleFactor) / 2), 45 * ScaleFactor), New Rectangle(CInt((Screen.PrimaryScreen.WorkingArea.Width - 30 * ScaleFactor) / 2) + 20 * ScaleFactor, Screen.PrimaryScreen.WorkingArea.Height - 60 * ScaleFactor, CInt((Screen.PrimaryScreen.WorkingArea.Width - 30 * ScaleFactor) / 2), 45 * ScaleFactor)}
     Private _lastPaintedMinute As Integer
     Private Sub PaintMainForm()
-        DisplaySttringOnTopLine(Char.MinValue, True, True, False)
+        DisplayStringOnTopLine(Char.MinValue, True, True, False)
         If Not HasSearchResults Then
             Dim dtNow As Date = Now()
             If dtNow.Minute <> _lastPaintedMinute Then
@@ -316,9 +316,9 @@ Friend NotInheritable Class MainForm
             End Using
         End Using
     End Function
-#End Region 'Done
+#End Region
 
-#Region "Timer rutine" 'Done
+#Region "Timer rutine"
     Private Sub PaintGreenAndRed()
         If ListOffset >= ListSelectionIndex Then
             SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
@@ -344,7 +344,7 @@ Friend NotInheritable Class MainForm
         If IsWaitingReply Then Return
         Me.Invoke(_timerTickHandler)
     End Sub
-    Friend _timerTickHandler As SelectOptoinDelegate = New SelectOptoinDelegate(AddressOf OnTimerTick)
+    Friend _timerTickHandler As SelectOptionDelegate = New SelectOptionDelegate(AddressOf OnTimerTick)
 
     Friend Sub OnTimerTick()
         If IsWaitingReply Then Return
@@ -391,7 +391,7 @@ Friend NotInheritable Class MainForm
                 ActionMenuView.RefreshPage()
         End Select
     End Sub
-#End Region 'Done
+#End Region
 
 #Region "OnMouseDown"
     Private Sub MainForm_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
@@ -434,7 +434,7 @@ Friend NotInheritable Class MainForm
         End If
     End Sub
 
-#End Region 'Done
+#End Region
 
 #Region "OnMouseUp"
 
@@ -484,20 +484,20 @@ Friend NotInheritable Class MainForm
                             If ListOffset = 0 Then
                                 ShowActionMenu(True)
                             Else
-                                ShowMessageDialog(AddressOf TopPanelClickPath6, 20, HjResult.Sms, HjResult.Dial, HjResult.Cancel, SearchNumber)
+                                ShowMessageDialog(AddressOf OnTypedNumberResult, 20, HjResult.Sms, HjResult.Dial, HjResult.Cancel, SearchNumber)
                             End If
                         Else
                             If ListOffset = 0 Then
                                 If ConfirmSendAndDial Then
-                                    ShowMessageDialog(AddressOf TopPanelClickPath6, 6, HjResult.Dial, HjResult.Cancel, SearchNumber)
+                                    ShowMessageDialog(AddressOf OnTypedNumberResult, 6, HjResult.Dial, HjResult.Cancel, SearchNumber)
                                 Else
-                                    TopPanelClickPath6(HjResult.Dial)
+                                    OnTypedNumberResult(HjResult.Dial)
                                 End If
                             Else
                                 If ConfirmSendAndDial Then
-                                    ShowMessageDialog(AddressOf TopPanelClickPath6, 35, HjResult.Sms, HjResult.Cancel, SearchNumber)
+                                    ShowMessageDialog(AddressOf OnTypedNumberResult, 35, HjResult.Sms, HjResult.Cancel, SearchNumber)
                                 Else
-                                    TopPanelClickPath6(HjResult.Sms)
+                                    OnTypedNumberResult(HjResult.Sms)
                                 End If
                             End If
                         End If
@@ -506,7 +506,7 @@ Friend NotInheritable Class MainForm
                             If ListOffset = 0 Then
                                 ShowActionMenu(False)
                             Else
-                                ShowMessageDialog(AddressOf TopPanelClickPath10, 33, HjResult.Add, HjResult.Close, vbCrLf & SearchNumber)
+                                ShowMessageDialog(AddressOf OnAddContactResult, 33, HjResult.Add, HjResult.Close, vbCrLf & SearchNumber)
                             End If
                         End If
 
@@ -638,7 +638,7 @@ Friend NotInheritable Class MainForm
         End Select
     End Sub
 
-#End Region 'Done Cleaning
+#End Region
 
 #Region "Cell mode"
 
@@ -858,7 +858,7 @@ Friend NotInheritable Class MainForm
     Private Sub RefreshSearchResults(ByVal isNewKeyBoard As Boolean)
         If SearchNumber IsNot Nothing AndAlso SearchNumber <> String.Empty Then
             _resultIndexes = FindMatchingContacts()
-            HitRectangles = cd37(CurrentResultIndex)
+            HitRectangles = CalculateResultAreas(CurrentResultIndex)
             HasSearchResults = True
             ButtonStyle = 0
             If isNewKeyBoard Then
@@ -887,7 +887,7 @@ Friend NotInheritable Class MainForm
     ''' The touch areas of the search screen: 0 the top line, then one full-width row per result
     ''' (Result1 to Result4, showing result slot 0 to 3), or one AddNew area when nothing matched.
     ''' </summary>
-    Private Shared Function cd37(ByVal count As Integer) As StructureRectangle()
+    Private Shared Function CalculateResultAreas(ByVal count As Integer) As StructureRectangle()
         Dim areas(Math.Max(count, 1)) As StructureRectangle
         areas(0) = ButtonRectangles(0)
         Dim top As Integer = ButtonRectangles(0).Rectangle.Bottom
@@ -908,7 +908,7 @@ Friend NotInheritable Class MainForm
     Private Sub AddToResults(ByVal isTimeout As Boolean)
         If isTimeout Then
             LastKeyChar = CChar(String.Empty)
-            DisplaySttringOnTopLine(CChar(String.Empty), False, True, False)
+            DisplayStringOnTopLine(CChar(String.Empty), False, True, False)
             _touchRepeatCount += 1
             ColumnCount = 0
         Else
@@ -934,11 +934,11 @@ Friend NotInheritable Class MainForm
 
     Private Sub PlayKeySound()
         If LastKeyPressType = KeyPressType.SwToNumbers Then
-            DisplaySttringOnTopLine(LastKeyChar, False, False, True)
+            DisplayStringOnTopLine(LastKeyChar, False, False, True)
         ElseIf LastKeyPressType = KeyPressType.Number Then
-            DisplaySttringOnTopLine(LastKeyChar, False, False, True)
+            DisplayStringOnTopLine(LastKeyChar, False, False, True)
         ElseIf LastKeyPressType = KeyPressType.Letter Then
-            DisplaySttringOnTopLine(LastKeyChar, False, False, False)
+            DisplayStringOnTopLine(LastKeyChar, False, False, False)
         Else
             O3Touch.Win32.NativeMethods.PlayAppClick(False)
         End If
@@ -988,7 +988,7 @@ Friend NotInheritable Class MainForm
         My.Forms.MainForm.ContactPanelView.BringToFront()
     End Sub
 
-    Private Sub TopPanelClickPath10(ByVal result As HjResult)
+    Private Sub OnAddContactResult(ByVal result As HjResult)
         If result = HjResult.Add AndAlso SearchNumber IsNot Nothing Then
             If SearchNumber = String.Empty Then
                 Return
@@ -1029,7 +1029,7 @@ Friend NotInheritable Class MainForm
         End If
     End Sub
 
-    Private Sub TopPanelClickPath6(ByVal result As HjResult)
+    Private Sub OnTypedNumberResult(ByVal result As HjResult)
         If result = HjResult.Dial Then
             StartCall(SearchNumber, "(Call from keyboard)")
         ElseIf result = HjResult.Sms Then
@@ -1336,12 +1336,12 @@ Friend NotInheritable Class MainForm
         End If
     End Sub
 
-    Private Sub DisplaySttringOnTopLine(ByVal l As Char, ByVal isBlank As Boolean, ByVal isMute As Boolean, ByVal isNumber As Boolean)
+    Private Sub DisplayStringOnTopLine(ByVal l As Char, ByVal isBlank As Boolean, ByVal isMute As Boolean, ByVal isNumber As Boolean)
         If isNumber Then
             If isMute Then
                 O3Touch.Win32.NativeMethods.PlayAppClick(isMute)
             Else
-                O3Touch.Win32.NativeMethods.PlayKeboardNumber(RowCount)
+                O3Touch.Win32.NativeMethods.PlayKeyboardNumber(RowCount)
             End If
         Else
             O3Touch.Win32.NativeMethods.PlayAppClick(isMute)
@@ -1482,7 +1482,7 @@ Friend NotInheritable Class MainForm
         End If
     End Sub
 #End Region
-#End Region 'Done
+#End Region
 
 #Region "Search main form"
 
@@ -1716,7 +1716,7 @@ Friend NotInheritable Class MainForm
         End Using
     End Sub
 
-#End Region 'Done
+#End Region
 
 #Region "Paint Red"
 
@@ -1797,7 +1797,7 @@ Friend NotInheritable Class MainForm
         End Using
     End Sub
 
-#End Region 'Done
+#End Region
 
 #End Region
 
@@ -1834,7 +1834,7 @@ Friend NotInheritable Class MainForm
         Else
             LastInputText = SearchNumber
             IsReady = True
-            ShowMessageDialog(AddressOf NewNumberRutine, 25, HjResult.[Continue], HjResult.Cancel, LastInputText)
+            ShowMessageDialog(AddressOf NewNumberRoutine, 25, HjResult.[Continue], HjResult.Cancel, LastInputText)
 
         End If
 
@@ -1884,7 +1884,7 @@ Friend NotInheritable Class MainForm
         End If
     End Function
 
-    Private Sub NewNumberRutine(ByVal R As HjResult)
+    Private Sub NewNumberRoutine(ByVal R As HjResult)
 
         If R = HjResult.[Continue] Then
             ResetSearchResults()
@@ -1897,7 +1897,7 @@ Friend NotInheritable Class MainForm
         End If
     End Sub
 
-#End Region 'Done
+#End Region
 
 #Region "Name mess"
 
@@ -1931,7 +1931,7 @@ Friend NotInheritable Class MainForm
     End Sub
 
 
-#End Region 'Done
+#End Region
 
 #Region "Switch Keyboard Numbers/Letters"
 
@@ -1949,7 +1949,7 @@ Friend NotInheritable Class MainForm
         End Using
     End Sub
 
-#End Region 'Done
+#End Region
 
 #Region "Switch Letters English/Language2"
 
@@ -1973,9 +1973,9 @@ Friend NotInheritable Class MainForm
         End Using
     End Sub
 
-#End Region 'Done
+#End Region
 
     Friend Delegate Sub PaintGreenAndRed_D()
-    Friend Delegate Sub SelectOptoinDelegate()
+    Friend Delegate Sub SelectOptionDelegate()
 
 End Class

@@ -28,7 +28,7 @@ Namespace Win32
         ''' <summary>
         ''' The tone of a number key: the program's keypad sound, with Beep on.
         ''' </summary>
-        Friend Shared Sub PlayKeboardNumber(ByVal key As Integer)
+        Friend Shared Sub PlayKeyboardNumber(ByVal key As Integer)
             If IsToBeep AndAlso HasSoundDevice Then PlaySound(KeypadSound)
         End Sub
 

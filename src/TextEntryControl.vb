@@ -944,7 +944,7 @@ Partial Friend NotInheritable Class TextEntryControl
             If isMute Then
                 O3Touch.Win32.NativeMethods.PlayAppClick(isMute)
             Else
-                O3Touch.Win32.NativeMethods.PlayKeboardNumber(AppState.RowCount)
+                O3Touch.Win32.NativeMethods.PlayKeyboardNumber(AppState.RowCount)
             End If
         Else
             O3Touch.Win32.NativeMethods.PlayAppClick(isMute)

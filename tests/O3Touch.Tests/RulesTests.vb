@@ -67,10 +67,10 @@ Public Class RulesTests
         Assert.Equal(XmlErrors.load_or_parse_error, LoadXmlDocument(doc, "<a>", False))
         Assert.Equal(XmlErrors.File_not_found, LoadXmlDocument(doc, Path.Combine(RunFolder, "none.xml"), True))
         Assert.Equal(XmlErrors.Directory_not_found, LoadXmlDocument(doc, Path.Combine(RunFolder, "none", "none.xml"), True))
-        Dim original As String = LengthFilePath
+        Dim original As String = Language2FilePath
         Dim badFile As String = Path.Combine(RunFolder, "bad-len2.xml")
         Try
-            LengthFilePath = badFile
+            Language2FilePath = badFile
             Assert.Equal(XmlErrors.Error_reading_file, Len2CharSettings.ReadLen2CharsFile())
             For Each bad As String() In {New String() {"<n2 Num=""2"" Text=""a"" />", "Wrong_Attributes_name_or_value"}, New String() {"<n1 Number=""1"" Text=""a"" />", "Wrong_text_Number_value"},
                                          New String() {"<n2 Number=""2"" Text=""a;b;c;d;e"" />", "Wrong_text_length"}, New String() {"<n2 Number=""2"" Text=""ab;c"" />", "Error_spliting_2"}, New String() {"<n2 Number=""2"" />", "Wrong_File_Format"}}
@@ -78,7 +78,7 @@ Public Class RulesTests
                 Assert.Equal(bad(1), Len2CharSettings.ReadLen2CharsFile().ToString())
             Next
         Finally
-            LengthFilePath = original
+            Language2FilePath = original
         End Try
         Assert.Equal(XmlErrors.ok, Len2CharSettings.ReadLen2CharsFile())
     End Sub

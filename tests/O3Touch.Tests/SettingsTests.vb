@@ -73,7 +73,7 @@ Public Class SettingsTests
         OnUi(Sub() CType(Field(editor, "TextBox2"), TextBox).Text = "דהוז")
         OnUi(Sub() CType(Field(editor, "Button1"), Button).PerformClick())
         Assert.Equal("ד ה ו ז", Language2Labels(0))
-        Assert.Contains("Text=""ד;ה;ו;ז""", File.ReadAllText(LengthFilePath))
+        Assert.Contains("Text=""ד;ה;ו;ז""", File.ReadAllText(Language2FilePath))
         Assert.True(OnUi(Function() editor.IsDisposed AndAlso Not settings.Controls.Contains(editor)))
         Tap(settings, Row(settings, 1))
         editor = OnUi(Function() settings.Controls.OfType(Of Len2CharSettings)().Single())
