@@ -31,11 +31,11 @@ Partial Friend NotInheritable Class AboutForm
     End Sub
 
     ''' <summary>
-    ''' A tap anywhere on the screen closes it. ListOffset is reset before the control disposes
+    ''' A tap anywhere on the screen closes it. HoldLevel is reset before the control disposes
     ''' itself.
     ''' </summary>
     Private Sub JoKey(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Click
-        ListOffset = 0
+        HoldLevel = 0
         Me.Dispose()
     End Sub
 

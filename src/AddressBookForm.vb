@@ -47,7 +47,7 @@ Partial Friend NotInheritable Class AddressBookForm
         AddHandler MouseDown, AddressOf AddressBookForm_MouseDown
     End Sub
     ''' <summary>
-    ''' Resets paging state and disposes the view. Only when ListOffset is 1 is the main screen
+    ''' Resets paging state and disposes the view. Only when HoldLevel is 1 is the main screen
     ''' restored as well.
     ''' </summary>
     Private Sub CloseView()
@@ -63,7 +63,7 @@ Partial Friend NotInheritable Class AddressBookForm
         End If
 
         pressedArea = New Rectangle
-        If ListOffset = 1 Then
+        If HoldLevel = 1 Then
             Me.Dispose()
             My.Forms.MainForm.ActionMenuView = Nothing
 
@@ -480,10 +480,10 @@ Partial Friend NotInheritable Class AddressBookForm
 
     ''' <summary>
     ''' Picks the row or button under the finger and shows it pressed. Holding Close starts the
-    ''' paging timer, whose second step (ListOffset 1) makes Close restore the main screen too.
+    ''' paging timer, whose second step (HoldLevel 1) makes Close restore the main screen too.
     ''' </summary>
     Private Sub AddressBookForm_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
-        ListOffset = 0
+        HoldLevel = 0
         pressedButton = 0
         For i As Integer = 1 To 8
             If areas(i).Contains(e.X, e.Y) Then

@@ -16,7 +16,7 @@ Module AppState
     Friend ClockTick As System.Threading.TimerCallback
     Friend ClockTimer2 As System.Threading.Timer
     Friend IsTimerActive As Boolean
-    Friend PendingCount As Integer
+    Friend KeyCharCount As Integer
     Friend LastKeyChar As Char
     Friend BlackButtonImage As Image, WhiteButtonImage As Image, LargeButtonImage As Image
     Friend CurrentTimerAction As TimerAction
@@ -115,8 +115,8 @@ Module AppState
     Friend IsReady As Boolean
     Friend LastInputText As String
     Friend RandomGenerator As New Random()
-    Friend ListOffset As Integer
-    Friend ListSelectionIndex As Integer
+    Friend HoldLevel As Integer
+    Friend MaxHoldLevel As Integer
     Friend EmailAccount As String = String.Empty
     Friend IsToShowBigLetter As Boolean = True
     Friend LookForPhone As Boolean
@@ -126,7 +126,7 @@ Module AppState
     Friend SendSmsDirectly As Boolean
     Friend AskToAddPhone As Boolean = True
     Friend ReplaceLastLetters As Boolean = True
-    Friend IsFastDialEnabled As Boolean = True
+    Friend IsSameKeyPressed As Boolean = True
     Friend BeepLevel As Byte = 1
     Friend IsStartHide As Boolean
     Friend UseMessageForm As Boolean
@@ -158,8 +158,8 @@ Module AppState
 
     Friend ActiveCharSet As CharSet = CharSet.english
     Friend LastKeyPressType As KeyPressType
-    Friend ColumnCount As Integer
-    Friend RowCount As Integer
+    Friend KeyCharIndex As Integer
+    Friend PressedKeyIndex As Integer
     Friend MessageTexts(,) As String
     Friend RecentNumbers(29) As String
     Friend ContactIndexMap(,) As Integer
@@ -191,7 +191,7 @@ Module AppState
     Friend IsOfflineMode As Boolean
     Friend ScaleFactor As Integer = 1
     Friend IsAutoDial As Boolean
-    Friend ActiveKeyIndex As Integer
+    Friend KeypadHeight As Integer
     Friend ButtonStyle As Integer
     Friend PendingCallback As RoutMessage
     Friend Phone As New Microsoft.WindowsMobile.Telephony.Phone()
@@ -861,9 +861,9 @@ Module AppState
         ScaleFactor = shortSide \ 240
         DisplayWidth = shortSide
         DisplayHeight = Math.Max(Screen.PrimaryScreen.WorkingArea.Width, Screen.PrimaryScreen.WorkingArea.Height)
-        ActiveKeyIndex = DisplayHeight \ 2
-        Dim topHeight As Integer = DisplayHeight - ActiveKeyIndex
-        Dim keyHeight As Integer = ActiveKeyIndex \ 4
+        KeypadHeight = DisplayHeight \ 2
+        Dim topHeight As Integer = DisplayHeight - KeypadHeight
+        Dim keyHeight As Integer = KeypadHeight \ 4
         Dim keyWidth As Integer = DisplayWidth \ 3
         For i As Integer = 0 To 11
             KeyRectangles(i) = New Rectangle((i Mod 3) * keyWidth, topHeight + (i \ 3) * keyHeight, keyWidth, keyHeight)

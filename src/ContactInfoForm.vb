@@ -101,7 +101,7 @@ Partial Friend NotInheritable Class ContactInfoForm
             Exit Sub
         End If
         If _selectedType = AppState.ContactDataType.Close Then
-            If ListOffset = 0 Then
+            If HoldLevel = 0 Then
                 If SearchNumber.Length = 1 AndAlso IsNumeric(SearchNumber) Then
                     MainForm.ContactPanelView.Dispose()
                     MainForm.ContactPanelView = Nothing
@@ -120,7 +120,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                 Case AppState.ContactDataType.Name
                     ShowMessageDialog(AddressOf NameMenuResult, 10, AppState.HjResult.Note, AppState.HjResult.Copy, AppState.HjResult.Edit, AppState.HjResult.Delete, AppState.HjResult.Cancel, ActiveContact.FullName)
                 Case AppState.ContactDataType.Mobile
-                    If ListOffset = 0 Then
+                    If HoldLevel = 0 Then
                         If ActiveContact.Mobile = String.Empty Then
                             ShowTextEntry("", AppState.ContactDataType.Mobile, "Save Mobile", ActiveContact.Mobile)
                         Else
@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                         ShowTextEntry(ActiveContact.Mobile, AppState.ContactDataType.Mobile, "Edit Mobile", ActiveContact.Mobile)
                     End If
                 Case AppState.ContactDataType.Work
-                    If ListOffset = 0 Then
+                    If HoldLevel = 0 Then
                         If ActiveContact.Work = String.Empty Then
                             ShowTextEntry("", AppState.ContactDataType.Work, "Save Work", ActiveContact.Work)
                         Else
@@ -150,7 +150,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                         ShowTextEntry(ActiveContact.Work, AppState.ContactDataType.Work, "Edit Work", ActiveContact.Work)
                     End If
                 Case AppState.ContactDataType.Home
-                    If ListOffset = 0 Then
+                    If HoldLevel = 0 Then
                         If ActiveContact.Home = String.Empty Then
                             ShowTextEntry("", AppState.ContactDataType.Home, "Save Home", ActiveContact.Home)
                         Else
@@ -175,7 +175,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                         ShowMessageDialog(AddressOf SetResultOk, 1, AppState.HjResult.Close, "First add mobile phone number")
                     End If
                 Case AppState.ContactDataType.Email
-                    If ListOffset = 0 Then
+                    If HoldLevel = 0 Then
                         If ActiveContact.Email = String.Empty Then
                             ShowTextEntry("", AppState.ContactDataType.Email, "Save Email", ActiveContact.Email)
                         Else

@@ -62,7 +62,7 @@ Partial Friend NotInheritable Class FastDialForm
     ''' to -1, and its release does nothing.
     ''' </summary>
     Private Sub FastDialForm_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles MyBase.MouseDown
-        ListOffset = 0
+        HoldLevel = 0
         pressedIndex = -1
         For i As Integer = 0 To slotRectangles.Length - 1
             If slotRectangles(i).Contains(e.X, e.Y) Then
@@ -106,9 +106,9 @@ Partial Friend NotInheritable Class FastDialForm
             ' Global index into RecentNumbers, from 0 to 29.
             KeyId = page * 10I + pressedIndex
             Dim idLabel As String = RecentNumbers(KeyId)
-            ' A ListOffset of 0 means a plain tap. Any other value opens the contact's details
+            ' A HoldLevel of 0 means a plain tap. Any other value opens the contact's details
             ' instead of calling.
-            If ListOffset = 0 Then
+            If HoldLevel = 0 Then
 
                 ' Assign mode is cleared before saving, so only one slot tap assigns. Any entry
                 ' already in that slot is overwritten.

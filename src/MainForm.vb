@@ -320,11 +320,11 @@ Friend NotInheritable Class MainForm
 
 #Region "Timer rutine"
     Private Sub PaintGreenAndRed()
-        If ListOffset >= ListSelectionIndex Then
+        If HoldLevel >= MaxHoldLevel Then
             SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
         Else
-            ListOffset = CByte(ListOffset + 1)
-            ButtonStyle = ListOffset + 1
+            HoldLevel = CByte(HoldLevel + 1)
+            ButtonStyle = HoldLevel + 1
             _paintHandler.Invoke()
             O3Touch.Win32.NativeMethods.PlayAppClick(False)
         End If
@@ -335,9 +335,9 @@ Friend NotInheritable Class MainForm
         ClockTimer2.Change(period, period)
         CurrentTimerAction = action
         If resetOffset Then
-            ListOffset = 0
+            HoldLevel = 0
         End If
-        ListSelectionIndex = selectionIndex
+        MaxHoldLevel = selectionIndex
     End Sub
     'Timer Thread call---------------------------------------------------
     Friend Sub OnTimerCallback(ByVal stateInfo As Object)
@@ -358,7 +358,7 @@ Friend NotInheritable Class MainForm
                 SetTimerState(TimerAction.DoNothing, 60000, 0, True)
                 FirstLoad()
             Case TimerAction.TouchTimer
-                If ColumnCount = PendingCount Then
+                If KeyCharIndex = KeyCharCount Then
                     AddToResults(True)
                 Else
                     AddToResults(False)
@@ -370,7 +370,7 @@ Friend NotInheritable Class MainForm
             Case TimerAction.ClockTimer
                 PaintMainForm()
             Case TimerAction.TextBoxTouchMode
-                If ColumnCount = PendingCount Then
+                If KeyCharIndex = KeyCharCount Then
                     SmsPanelView.AdvanceKeyCycle(True)
                 Else
                     SmsPanelView.AdvanceKeyCycle(False)
@@ -396,21 +396,21 @@ Friend NotInheritable Class MainForm
 #Region "OnMouseDown"
     Private Sub MainForm_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         ButtonStyle = 1
-        If e.Y > DisplayHeight - ActiveKeyIndex Then
+        If e.Y > DisplayHeight - KeypadHeight Then
             _isKeyboardPress = True
-            _previousKeyIndex = RowCount
+            _previousKeyIndex = PressedKeyIndex
             For i As Integer = 0 To 11
                 If KeyRectangles(i).Contains(e.X, e.Y) Then
                     _pressedKeyRect = KeyRectangles(i)
-                    RowCount = i
-                    PendingCount = KeyLabelChars(RowCount).Length
+                    PressedKeyIndex = i
+                    KeyCharCount = KeyLabelChars(PressedKeyIndex).Length
                     PaintGreen()
                     Exit For
                 End If
             Next
             If IsTouchMode Then
                 _touchRepeatCount = 0
-                ColumnCount = 0
+                KeyCharIndex = 0
                 AddToResults(False)
             Else
                 CellModeMouseDown()
@@ -440,7 +440,7 @@ Friend NotInheritable Class MainForm
 
     Private Sub MainMenuClick()
         ButtonStyle = 1
-        ListOffset = 0
+        HoldLevel = 0
         RedrawPressedArea()
 
         Select Case _pressedButton.Name
@@ -481,13 +481,13 @@ Friend NotInheritable Class MainForm
                         ShowActionMenu(False)
                     ElseIf IsPhoneNumber(SearchNumber) Then
                         If CurrentResultIndex > 0 Then
-                            If ListOffset = 0 Then
+                            If HoldLevel = 0 Then
                                 ShowActionMenu(True)
                             Else
                                 ShowMessageDialog(AddressOf OnTypedNumberResult, 20, HjResult.Sms, HjResult.Dial, HjResult.Cancel, SearchNumber)
                             End If
                         Else
-                            If ListOffset = 0 Then
+                            If HoldLevel = 0 Then
                                 If ConfirmSendAndDial Then
                                     ShowMessageDialog(AddressOf OnTypedNumberResult, 6, HjResult.Dial, HjResult.Cancel, SearchNumber)
                                 Else
@@ -503,7 +503,7 @@ Friend NotInheritable Class MainForm
                         End If
                     Else
                         If CurrentResultIndex > 0 Then
-                            If ListOffset = 0 Then
+                            If HoldLevel = 0 Then
                                 ShowActionMenu(False)
                             Else
                                 ShowMessageDialog(AddressOf OnAddContactResult, 33, HjResult.Add, HjResult.Close, vbCrLf & SearchNumber)
@@ -513,10 +513,10 @@ Friend NotInheritable Class MainForm
                     End If
                 End If
             Case "Hide"
-                If ListOffset = 0 Then
+                If HoldLevel = 0 Then
                     'Show Deskstop
                     Win32.NativeMethods.Get_Desktop()
-                ElseIf ListOffset = 1 Then
+                ElseIf HoldLevel = 1 Then
                     'Orginal phone application
                     If StartProcess("Cprog.exe", String.Empty) = False Then
                         ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opening ""phone application""")
@@ -532,13 +532,13 @@ Friend NotInheritable Class MainForm
                 End If
 
             Case "LastCalls"
-                If ListOffset = 0 Then
+                If HoldLevel = 0 Then
                     'Proccess
                     ShowWaitMessage(Me, Color.DarkBlue)
                     If StartProcess(ProcessName, ProcessArgs) = False Then
                         ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Close, "Error opening """ & ProcessDisplayName & """")
                     End If
-                ElseIf ListOffset = 1 Then
+                ElseIf HoldLevel = 1 Then
                     'Calllog
                     ShowWaitMessage(Me, Color.DarkBlue)
                     If Win32.NativeMethods.ShowCallLog(Win32.NativeMethods.CALLLOGFILTER.CALLLOGFILTER_ALL_CALLS) = False Then
@@ -558,14 +558,14 @@ Friend NotInheritable Class MainForm
                     End Using
                 End If
             Case "Options"
-                If ListOffset = 0 Then
+                If HoldLevel = 0 Then
                     If IsPhoneNumber(DialNumber) Then
                         ShowMessageDialog(AddressOf OnLastCallResult, 34, HjResult.Dial, HjResult.Sms, HjResult.Open, HjResult.Cancel, DialName & vbCrLf & DialNumber)
                     Else
                         ShowMessageDialog(AddressOf SetResultOk, 1, HjResult.Close, "Make a call first")
                     End If
 
-                ElseIf ListOffset = 1 Then
+                ElseIf HoldLevel = 1 Then
 
                     SettingsPanelView = New SettingsForm
                     Controls.Add(SettingsPanelView)
@@ -580,10 +580,10 @@ Friend NotInheritable Class MainForm
                 End If
 
             Case "Keyboard"
-                If ListOffset = 0 Then
+                If HoldLevel = 0 Then
                     'Numbers / letters
                     ToggleNumberMode()
-                ElseIf ListOffset = 1 Then
+                ElseIf HoldLevel = 1 Then
                     'Language
                     CycleLanguage()
                 Else
@@ -595,7 +595,7 @@ Friend NotInheritable Class MainForm
                 RedrawPressedArea()
 
             Case "AddNew"
-                If ListOffset = 0 Then
+                If HoldLevel = 0 Then
                     If IsBusy Then
                         ShowMessageDialog(AddressOf OnNewNumberResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
                     ElseIf IsReady Then
@@ -615,7 +615,7 @@ Friend NotInheritable Class MainForm
                     O3_Cell_Mode()
                 End If
             Case Else
-                If ListOffset = 0 Then
+                If HoldLevel = 0 Then
 
                     If IsBusy OrElse IsReady Then
                         ShowMessageDialog(AddressOf PagingResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
@@ -646,7 +646,7 @@ Friend NotInheritable Class MainForm
         Dim keyChar As Char
         Dim resultChar As Char
         Try
-            keyChar = KeyLabelChars(RowCount)(charIndex)
+            keyChar = KeyLabelChars(PressedKeyIndex)(charIndex)
         Catch ex As ArgumentOutOfRangeException
             LastKeyPressType = KeyPressType.[Error]
             resultChar = CChar(String.Empty)
@@ -655,9 +655,9 @@ Friend NotInheritable Class MainForm
             ResetSearchResults()
         End Try
 
-        Select Case RowCount
+        Select Case PressedKeyIndex
             Case 9
-                If ColumnCount = 0 Then
+                If KeyCharIndex = 0 Then
                     LastKeyPressType = KeyPressType.Backspace
                     Return CChar(String.Empty)
                 End If
@@ -668,14 +668,14 @@ Friend NotInheritable Class MainForm
                     LastKeyPressType = KeyPressType.SwToNumbers
                     Return keyChar
                 End If
-                If ColumnCount = 0 AndAlso ActiveCharSet <> CharSet.numbers AndAlso SearchNumber.Length = 0 Then
+                If KeyCharIndex = 0 AndAlso ActiveCharSet <> CharSet.numbers AndAlso SearchNumber.Length = 0 Then
                     LastKeyPressType = KeyPressType.SwToNumbers
                     Return keyChar
                 End If
                 If SearchNumber = Nothing OrElse SearchNumber = String.Empty Then
                     LastKeyPressType = KeyPressType.Number
                 ElseIf ActiveCharSet = CharSet.numbers Then
-                    If ColumnCount = 0 Then
+                    If KeyCharIndex = 0 Then
                         LastKeyPressType = KeyPressType.Number
                     Else
                         LastKeyPressType = KeyPressType.Letter
@@ -690,7 +690,7 @@ Friend NotInheritable Class MainForm
                     Return CChar(String.Empty)
                 End If
                 If SearchNumber.Length = 0 Then
-                    If ColumnCount = 0 Then
+                    If KeyCharIndex = 0 Then
                         LastKeyPressType = KeyPressType.FastDial
                         Return CChar(String.Empty)
                     End If
@@ -723,7 +723,7 @@ Friend NotInheritable Class MainForm
             If textLength < 2 Then
                 Return resultText
             End If
-            If Not IsTouchMode AndAlso IsFastDialEnabled Then
+            If Not IsTouchMode AndAlso IsSameKeyPressed Then
                 Return resultText
             End If
         Else
@@ -774,7 +774,7 @@ Friend NotInheritable Class MainForm
                     End If
                     Return value & CStr(LastKeyChar)
                 End If
-                If IsFastDialEnabled Then
+                If IsSameKeyPressed Then
                     Return value.Remove(valueLength - 1, 1) & CStr(LastKeyChar)
                 End If
                 Return value & CStr(LastKeyChar)
@@ -822,7 +822,7 @@ Friend NotInheritable Class MainForm
                 SearchNumber = String.Empty
                 Using gr As Graphics = Me.CreateGraphics()
                     Using keyboardImage As Image = BuildKeyboardImage()
-                        gr.DrawImage(keyboardImage, 0, DisplayHeight - ActiveKeyIndex)
+                        gr.DrawImage(keyboardImage, 0, DisplayHeight - KeypadHeight)
                     End Using
                 End Using
             End If
@@ -842,7 +842,7 @@ Friend NotInheritable Class MainForm
                     Using gr As Graphics = Me.CreateGraphics()
                         If previousCharSet <> DefaultCharSet Then
                             Using keyboardImage As Image = BuildKeyboardImage()
-                                gr.DrawImage(keyboardImage, 0, DisplayHeight - ActiveKeyIndex)
+                                gr.DrawImage(keyboardImage, 0, DisplayHeight - KeypadHeight)
                             End Using
                         End If
                         gr.DrawImage(topImage, 0, 0)
@@ -866,7 +866,7 @@ Friend NotInheritable Class MainForm
                     Using topImage As Image = BuildTopAreaImage()
                         Using keyboardImage As Image = BuildKeyboardImage()
                             keyboardGraphics.DrawImage(topImage, 0, 0)
-                            keyboardGraphics.DrawImage(keyboardImage, 0, DisplayHeight - ActiveKeyIndex)
+                            keyboardGraphics.DrawImage(keyboardImage, 0, DisplayHeight - KeypadHeight)
                             Return
                         End Using
                     End Using
@@ -891,7 +891,7 @@ Friend NotInheritable Class MainForm
         Dim areas(Math.Max(count, 1)) As StructureRectangle
         areas(0) = ButtonRectangles(0)
         Dim top As Integer = ButtonRectangles(0).Rectangle.Bottom
-        Dim height As Integer = DisplayHeight - ActiveKeyIndex - top
+        Dim height As Integer = DisplayHeight - KeypadHeight - top
         If count = 0 Then
             areas(1).Rectangle = New Rectangle(0, top, DisplayWidth, height)
             areas(1).Name = MainRectangleName.AddNew.ToString()
@@ -910,23 +910,23 @@ Friend NotInheritable Class MainForm
             LastKeyChar = CChar(String.Empty)
             DisplayStringOnTopLine(CChar(String.Empty), False, True, False)
             _touchRepeatCount += 1
-            ColumnCount = 0
+            KeyCharIndex = 0
         Else
-            LastKeyChar = GetKeyChar(ColumnCount)
-            If ColumnCount = 0 AndAlso ActiveCharSet = CharSet.numbers Then
-                If RowCount > 8 Then
-                    ColumnCount = CByte(ColumnCount + 1)
+            LastKeyChar = GetKeyChar(KeyCharIndex)
+            If KeyCharIndex = 0 AndAlso ActiveCharSet = CharSet.numbers Then
+                If PressedKeyIndex > 8 Then
+                    KeyCharIndex = CByte(KeyCharIndex + 1)
                     SetTimerState(TimerAction.TouchTimer, TouchInterval, 0, False)
                 Else
                     SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
                 End If
-            ElseIf ColumnCount = 1 AndAlso RowCount > 8 Then
+            ElseIf KeyCharIndex = 1 AndAlso PressedKeyIndex > 8 Then
                 SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
                 ButtonStyle = 2
                 PaintGreen()
             Else
                 SetTimerState(TimerAction.TouchTimer, TouchInterval + 25 * _touchRepeatCount, 0, False)
-                ColumnCount = CByte(ColumnCount + 1)
+                KeyCharIndex = CByte(KeyCharIndex + 1)
             End If
             PlayKeySound()
         End If
@@ -947,23 +947,23 @@ Friend NotInheritable Class MainForm
     Private Sub CellModeMouseDown()
         If IsTimerActive Then
             SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
-            If _previousKeyIndex <> RowCount Then
-                IsFastDialEnabled = False
-                ColumnCount = 0
+            If _previousKeyIndex <> PressedKeyIndex Then
+                IsSameKeyPressed = False
+                KeyCharIndex = 0
             Else
-                IsFastDialEnabled = True
+                IsSameKeyPressed = True
             End If
         Else
-            IsFastDialEnabled = False
-            ColumnCount = 0
+            IsSameKeyPressed = False
+            KeyCharIndex = 0
         End If
-        LastKeyChar = GetKeyChar(ColumnCount)
+        LastKeyChar = GetKeyChar(KeyCharIndex)
         PlayKeySound()
         SearchNumber = CellModeMouseUp()
-        If ColumnCount + 1 = PendingCount Then
-            ColumnCount = 0
+        If KeyCharIndex + 1 = KeyCharCount Then
+            KeyCharIndex = 0
         Else
-            ColumnCount = CByte(ColumnCount + 1)
+            KeyCharIndex = CByte(KeyCharIndex + 1)
         End If
     End Sub
 
@@ -1260,7 +1260,7 @@ Friend NotInheritable Class MainForm
                 Using topImage As Image = BuildTopAreaImage()
                     Using keyboardImage As Image = BuildKeyboardImage()
                         e.Graphics.DrawImage(topImage, 0, 0)
-                        e.Graphics.DrawImage(keyboardImage, 0, DisplayHeight - ActiveKeyIndex)
+                        e.Graphics.DrawImage(keyboardImage, 0, DisplayHeight - KeypadHeight)
                     End Using
                 End Using
                 PaintMainForm()
@@ -1341,7 +1341,7 @@ Friend NotInheritable Class MainForm
             If isMute Then
                 O3Touch.Win32.NativeMethods.PlayAppClick(isMute)
             Else
-                O3Touch.Win32.NativeMethods.PlayKeyboardNumber(RowCount)
+                O3Touch.Win32.NativeMethods.PlayKeyboardNumber(PressedKeyIndex)
             End If
         Else
             O3Touch.Win32.NativeMethods.PlayAppClick(isMute)
@@ -1380,7 +1380,7 @@ Friend NotInheritable Class MainForm
 
 #Region "Main menu"
     Private Function BuildMainMenuImage() As Image
-        Dim v_VS_PaintMainForm As New Bitmap(DisplayWidth, DisplayHeight - ActiveKeyIndex)
+        Dim v_VS_PaintMainForm As New Bitmap(DisplayWidth, DisplayHeight - KeypadHeight)
 
         SelectTopLineText()
         Using Overlay As Graphics = Graphics.FromImage(v_VS_PaintMainForm)
@@ -1488,7 +1488,7 @@ Friend NotInheritable Class MainForm
 
     Private Function BuildSearchImage() As Image
         Dim ag As AppColor
-        Dim p As New Bitmap(Me.Width, DisplayHeight - ActiveKeyIndex)
+        Dim p As New Bitmap(Me.Width, DisplayHeight - KeypadHeight)
 
         If CurrentResultIndex = 0 Then
             ag = AppColor.NoResults
@@ -1598,7 +1598,7 @@ Friend NotInheritable Class MainForm
 #Region "Touch screen main form"
 
     Friend Shared Function BuildKeyboardImage() As Image
-        Dim p As New Bitmap(DisplayWidth, ActiveKeyIndex)
+        Dim p As New Bitmap(DisplayWidth, KeypadHeight)
 
         Using z As Graphics = Graphics.FromImage(p)
 
@@ -1606,7 +1606,7 @@ Friend NotInheritable Class MainForm
             Using mn As Image = CreateButtonImage(KeyRectangles(0), AppColor.MainForm, 5)
                 For i As Integer = 0 To 11
                     Dim aha As Rectangle = KeyRectangles(i)
-                    aha.Y -= (DisplayHeight - ActiveKeyIndex)
+                    aha.Y -= (DisplayHeight - KeypadHeight)
                     z.DrawImage(mn, aha.X, aha.Y)
                     If i < 9 Then
                         '1to9
@@ -1638,9 +1638,9 @@ Friend NotInheritable Class MainForm
                 Next
             End Using
             If IsDayMode Then
-                z.DrawRectangle(pen_dayC, 0, 0, DisplayWidth - 1, ActiveKeyIndex - 1)
+                z.DrawRectangle(pen_dayC, 0, 0, DisplayWidth - 1, KeypadHeight - 1)
             Else
-                z.DrawRectangle(pen_NightC, 0, 0, DisplayWidth - 1, ActiveKeyIndex - 1)
+                z.DrawRectangle(pen_NightC, 0, 0, DisplayWidth - 1, KeypadHeight - 1)
             End If
         End Using
         Return p
@@ -1660,11 +1660,11 @@ Friend NotInheritable Class MainForm
                 End If
 
 
-                If RowCount = 9 Then
-                    gr.DrawString((KeyLabels(RowCount)), Arial9Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pnShadow, CenterStringFormat)
-                ElseIf RowCount = 10 Then
-                    gr.DrawString((KeyLabels(RowCount)), Arial14Regular, GetAccentBrush(), _pressedKeyRect, CenterBothStringFormat)
-                ElseIf RowCount = 11 Then
+                If PressedKeyIndex = 9 Then
+                    gr.DrawString((KeyLabels(PressedKeyIndex)), Arial9Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pnShadow, CenterStringFormat)
+                ElseIf PressedKeyIndex = 10 Then
+                    gr.DrawString((KeyLabels(PressedKeyIndex)), Arial14Regular, GetAccentBrush(), _pressedKeyRect, CenterBothStringFormat)
+                ElseIf PressedKeyIndex = 11 Then
                     If ActiveCharSet = CharSet.numbers Then
                         If SearchNumber = String.Empty Then
                             gr.DrawString("Fast dial" & vbCrLf & " / *", Arial9Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), ShrinkRectangle(_pressedKeyRect, 5, 5), CenterStringFormat)
@@ -1680,10 +1680,10 @@ Friend NotInheritable Class MainForm
 
                     End If
                 Else
-                    gr.DrawString((KeyLabels(RowCount)), AppState.DefaultFont, GetAccentBrush(), _pressedKeyRect, CenterBothStringFormat)
+                    gr.DrawString((KeyLabels(PressedKeyIndex)), AppState.DefaultFont, GetAccentBrush(), _pressedKeyRect, CenterBothStringFormat)
                 End If
 
-                If SearchNumber.Length = 1 AndAlso ActiveCharSet <> CharSet.numbers AndAlso RowCount <> 11 Then
+                If SearchNumber.Length = 1 AndAlso ActiveCharSet <> CharSet.numbers AndAlso PressedKeyIndex <> 11 Then
                     'mark space
                     ButtonStyle = 0
                     Using imspace As Image = CreateButtonImage(KeyRectangles(11), AppColor.MainForm, 5)
@@ -1692,7 +1692,7 @@ Friend NotInheritable Class MainForm
                     End Using
                 End If
 
-                If SearchNumber = String.Empty AndAlso RowCount <> 11 Then
+                If SearchNumber = String.Empty AndAlso PressedKeyIndex <> 11 Then
                     ButtonStyle = 0
                     'fastdial
                     Using imInCaseAppended As Image = CreateButtonImage(KeyRectangles(11), AppColor.MainForm, 5)
@@ -1708,9 +1708,9 @@ Friend NotInheritable Class MainForm
 
             End Using
             If IsDayMode Then
-                gr.DrawRectangle(pen_dayC, 0, DisplayHeight - ActiveKeyIndex, DisplayWidth - 1, ActiveKeyIndex - 1)
+                gr.DrawRectangle(pen_dayC, 0, DisplayHeight - KeypadHeight, DisplayWidth - 1, KeypadHeight - 1)
             Else
-                gr.DrawRectangle(pen_NightC, 0, DisplayHeight - ActiveKeyIndex, DisplayWidth - 1, ActiveKeyIndex - 1)
+                gr.DrawRectangle(pen_NightC, 0, DisplayHeight - KeypadHeight, DisplayWidth - 1, KeypadHeight - 1)
             End If
 
         End Using
@@ -1771,7 +1771,7 @@ Friend NotInheritable Class MainForm
                     End Using
 
                 Case MainRectangleName.AddNew.ToString()
-                    If ListOffset = 0 Then
+                    If HoldLevel = 0 Then
                         Using bi As Image = CreateButtonImage(_pressedButton.Rectangle, AppColor.MainForm, 2)
                             gr.DrawImage(bi, _pressedButton.Rectangle.X, _pressedButton.Rectangle.Y)
                             gr.DrawString("Touch to add new", Arial12Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), HitRectangles(1).RectangleF, CenterBothStringFormat)
@@ -1944,7 +1944,7 @@ Friend NotInheritable Class MainForm
         End If
         Using bi As Image = BuildKeyboardImage()
             Using gr As Graphics = Me.CreateGraphics()
-                gr.DrawImage(bi, 0, DisplayHeight - ActiveKeyIndex)
+                gr.DrawImage(bi, 0, DisplayHeight - KeypadHeight)
             End Using
         End Using
     End Sub
@@ -1968,7 +1968,7 @@ Friend NotInheritable Class MainForm
         End If
         Using bi As Image = BuildKeyboardImage()
             Using gr As Graphics = Me.CreateGraphics()
-                gr.DrawImage(bi, 0, DisplayHeight - ActiveKeyIndex)
+                gr.DrawImage(bi, 0, DisplayHeight - KeypadHeight)
             End Using
         End Using
     End Sub

@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class TextEntryControl
         Size = New Size(AppState.DisplayWidth, AppState.DisplayHeight)
         Dim scale As Integer = AppState.ScaleFactor
         Dim buttonWidth As Integer = AppState.DisplayWidth \ 3
-        Dim mainHeight As Integer = AppState.DisplayHeight - AppState.ActiveKeyIndex - 40 * scale
+        Dim mainHeight As Integer = AppState.DisplayHeight - AppState.KeypadHeight - 40 * scale
         ReDim _areas(9)
         For i As Integer = 0 To 2
             _areas(i).Rectangle = New Rectangle(i * buttonWidth, mainHeight, buttonWidth, 40 * scale)
@@ -147,23 +147,23 @@ Partial Friend NotInheritable Class TextEntryControl
         AppState.ButtonStyle = 1
         _clickPoint.X = E.X
         _clickPoint.Y = E.Y
-        ' The keyboard is the bottom strip, ActiveKeyIndex pixels high. With DisplayHeight 320 and
-        ' ActiveKeyIndex 200, any Y above 120 is a key press.
-        If E.Y > AppState.DisplayHeight - AppState.ActiveKeyIndex Then ' keyboard
+        ' The keyboard is the bottom strip, KeypadHeight pixels high. With DisplayHeight 320 and
+        ' KeypadHeight 200, any Y above 120 is a key press.
+        If E.Y > AppState.DisplayHeight - AppState.KeypadHeight Then ' keyboard
             _isKeyboardPress = True
-            ' Saved before the hit test overwrites RowCount, so HandleKeyPress can tell a repeat
+            ' Saved before the hit test overwrites PressedKeyIndex, so HandleKeyPress can tell a repeat
             ' tap on the same key from a new key.
-            _previousKeyIndex = AppState.RowCount
+            _previousKeyIndex = AppState.PressedKeyIndex
             ' Keys 0 to 11 are the keypad. GetKeyChar treats 9 as backspace, 10 as pound and 11 as
-            ' star. If no key contains the point, RowCount and PendingCount keep their previous
+            ' star. If no key contains the point, PressedKeyIndex and KeyCharCount keep their previous
             ' values, and the press counts as the last key again.
             For q As Integer = 0 To 11
                 If (AppState.KeyRectangles(q).Contains(E.X, E.Y)) Then
                     _pressedKeyRectangle = AppState.KeyRectangles(q)
-                    AppState.RowCount = q
-                    ' PendingCount is the number of characters on the key. HandleKeyPress wraps
-                    ' ColumnCount at this count.
-                    AppState.PendingCount = AppState.KeyLabelChars(AppState.RowCount).Length
+                    AppState.PressedKeyIndex = q
+                    ' KeyCharCount is the number of characters on the key. HandleKeyPress wraps
+                    ' KeyCharIndex at this count.
+                    AppState.KeyCharCount = AppState.KeyLabelChars(AppState.PressedKeyIndex).Length
                     RestoreKey()
                     Exit For
                 End If
@@ -172,7 +172,7 @@ Partial Friend NotInheritable Class TextEntryControl
             ' mouse up (see TextEntryControl_MouseUp), not in HandleKeyPress.
             If AppState.IsTouchMode Then
                 _repeatCount = 0
-                AppState.ColumnCount = 0
+                AppState.KeyCharIndex = 0
                 AdvanceKeyCycle(False)
             Else
                 HandleKeyPress()
@@ -232,10 +232,10 @@ Partial Friend NotInheritable Class TextEntryControl
                 If _isWordEditMode Then ' edit mode 
                     HandleWordEditClick(E)
                 Else
-                    ' With ListOffset 0, tapping the text delivers it according to
+                    ' With HoldLevel 0, tapping the text delivers it according to
                     ' _contactDataType. Empty text is never sent, saved or applied for SMS, e-mail
                     ' or note. Contact data is applied even when empty.
-                    If AppState.ListOffset = 0 Then
+                    If AppState.HoldLevel = 0 Then
                         If _contactDataType = AppState.ContactDataType.Sms Then
                             If AppState.SearchNumber = String.Empty Then Exit Sub
                             If _textFor = AppState.TextFor.Sms OrElse _textFor = AppState.TextFor.ReplySms Then
@@ -347,18 +347,18 @@ Partial Friend NotInheritable Class TextEntryControl
                 End If
                 AppState.ButtonStyle = 0
                 ' The keyboard is redrawn at once rather than on the next Paint, at its offset
-                ' DisplayHeight - ActiveKeyIndex.
+                ' DisplayHeight - KeypadHeight.
                 Using g2 As Graphics = CreateGraphics()
                     Using bm32 As Image = RenderKeyboard()
-                        g2.DrawImage(bm32, 0, AppState.DisplayHeight - AppState.ActiveKeyIndex)
+                        g2.DrawImage(bm32, 0, AppState.DisplayHeight - AppState.KeypadHeight)
                     End Using
                 End Using
 
             Case RecsNames.Len2
                 _previousCharSet = AppState.ActiveCharSet
-                ' With ListOffset 0, english switches to language2 and every other set to english.
+                ' With HoldLevel 0, english switches to language2 and every other set to english.
                 ' Otherwise capitalEnglish is always loaded.
-                If AppState.ListOffset = 0 Then
+                If AppState.HoldLevel = 0 Then
                     If AppState.ActiveCharSet = AppState.CharSet.english Then
                         AppState.LoadCharSet(AppState.CharSet.language2, True)
                     Else
@@ -371,15 +371,15 @@ Partial Friend NotInheritable Class TextEntryControl
                 AppState.ButtonStyle = 0
                 Using g2 As Graphics = CreateGraphics()
                     Using bm33 As Image = RenderKeyboard()
-                        g2.DrawImage(bm33, 0, AppState.DisplayHeight - AppState.ActiveKeyIndex)
+                        g2.DrawImage(bm33, 0, AppState.DisplayHeight - AppState.KeypadHeight)
                     End Using
                 End Using
 
             Case RecsNames.edit
-                ' In word-edit mode this saves the words. With ListOffset 0, changed text enters
+                ' In word-edit mode this saves the words. With HoldLevel 0, changed text enters
                 ' word editing and unchanged text closes. Otherwise the placeholder brush is
                 ' released before closing, and unchanged text also returns to the main screen.
-                If AppState.ListOffset = 0 Then
+                If AppState.HoldLevel = 0 Then
                     If _isWordEditMode Then ' edit mode
                         SaveWordEdit()
                     Else
@@ -439,7 +439,7 @@ Partial Friend NotInheritable Class TextEntryControl
         If AppState.ActiveCharSet = AppState.CharSet.language2 AndAlso textLength > 1 Then
             If textLength < 2 Then
                 Return str1
-            ElseIf Not AppState.IsTouchMode AndAlso AppState.IsFastDialEnabled Then
+            ElseIf Not AppState.IsTouchMode AndAlso AppState.IsSameKeyPressed Then
                 Return str1
             End If
         Else
@@ -496,7 +496,7 @@ Partial Friend NotInheritable Class TextEntryControl
                     AppState.LoadCharSet(_previousCharSet, True) ' back to letters
                     Using g5 As Graphics = CreateGraphics()
                         Using bm35 As Image = RenderKeyboard()
-                            g5.DrawImage(bm35, 0, AppState.DisplayHeight - AppState.ActiveKeyIndex)
+                            g5.DrawImage(bm35, 0, AppState.DisplayHeight - AppState.KeypadHeight)
                         End Using
                     End Using
                 End If
@@ -515,7 +515,7 @@ Partial Friend NotInheritable Class TextEntryControl
                 Else
                     ' Fast dial replaces the last character with the key's next one. "ca" followed
                     ' by a repeat that yields 'b' becomes "cb".
-                    If AppState.IsFastDialEnabled Then
+                    If AppState.IsSameKeyPressed Then
                         Return value.Remove(len - 1, 1) + CType(AppState.LastKeyChar, String) ' replace the last letter
                     Else
                         Return value + CType(AppState.LastKeyChar, String)
@@ -564,7 +564,7 @@ Partial Friend NotInheritable Class TextEntryControl
 
     ''' <summary>
     ''' With isToRestart the cycle starts over with a blank, silent preview and _repeatCount is
-    ''' raised. Otherwise the character at ColumnCount is chosen. ColumnCount is not wrapped here,
+    ''' raised. Otherwise the character at KeyCharIndex is chosen. KeyCharIndex is not wrapped here,
     ''' so a column past the key's last character makes GetKeyChar return the empty char with
     ''' KeyPressType.Error.
     ''' </summary>
@@ -573,16 +573,16 @@ Partial Friend NotInheritable Class TextEntryControl
             AppState.LastKeyChar = CType(String.Empty, Char)
             ShowKeyPreview(CType(String.Empty, Char), False, True, False)
             _repeatCount += 1
-            AppState.ColumnCount = 0
+            AppState.KeyCharIndex = 0
         Else
-            AppState.LastKeyChar = GetKeyChar(AppState.ColumnCount)
-            If AppState.ColumnCount = 0 AndAlso AppState.ActiveCharSet = AppState.CharSet.numbers Then
+            AppState.LastKeyChar = GetKeyChar(AppState.KeyCharIndex)
+            If AppState.KeyCharIndex = 0 AndAlso AppState.ActiveCharSet = AppState.CharSet.numbers Then
                 ' In the numbers set, a first press on backspace, pound or star (keys above 8)
                 ' starts the touch-mode timer and advances the column at once. Digits only restart
                 ' the clock timer.
-                If (AppState.RowCount > 8) Then
+                If (AppState.PressedKeyIndex > 8) Then
                     MainForm.SetTimerState(AppState.TimerAction.TextBoxTouchMode, AppState.TouchInterval, 0, False)
-                    AppState.ColumnCount += 1
+                    AppState.KeyCharIndex += 1
                 Else
                     ' restart the timer
                     MainForm.SetTimerState(AppState.TimerAction.ClockTimer, AppState.TimerPeriod, 0, False)
@@ -591,16 +591,16 @@ Partial Friend NotInheritable Class TextEntryControl
             Else  ' after the second click on the same key
                 ' Backspace (9) and star (11) have two states, so a second press moves them to
                 ' column 2 with ButtonStyle 3 instead of going on cycling.
-                If AppState.ColumnCount = 1 AndAlso ((AppState.RowCount = 9) OrElse (AppState.RowCount = 11)) Then
+                If AppState.KeyCharIndex = 1 AndAlso ((AppState.PressedKeyIndex = 9) OrElse (AppState.PressedKeyIndex = 11)) Then
                     MainForm.SetTimerState(AppState.TimerAction.ClockTimer, AppState.TimerPeriod, 0, False)
-                    AppState.ColumnCount += 1
+                    AppState.KeyCharIndex += 1
                     AppState.ButtonStyle = 3
                     RestoreKey()
                 Else
                     ' The period passed grows by 25 for each restart of the cycle. With
                     ' _repeatCount 2 it is TouchInterval + 50.
                     MainForm.SetTimerState(AppState.TimerAction.TextBoxTouchMode, (AppState.TouchInterval + (25 * _repeatCount)), 0, False)
-                    AppState.ColumnCount += 1
+                    AppState.KeyCharIndex += 1
                 End If
             End If
             PlayKeyFeedback()
@@ -650,26 +650,26 @@ Partial Friend NotInheritable Class TextEntryControl
         ' or after the timer ran out, starts again at column 0.
         If AppState.IsTimerActive Then
             MainForm.SetTimerState(AppState.TimerAction.ClockTimer, AppState.TimerPeriod, 0, False)
-            If _previousKeyIndex <> AppState.RowCount Then
-                AppState.IsFastDialEnabled = False
-                AppState.ColumnCount = 0
+            If _previousKeyIndex <> AppState.PressedKeyIndex Then
+                AppState.IsSameKeyPressed = False
+                AppState.KeyCharIndex = 0
             Else
-                AppState.IsFastDialEnabled = True
+                AppState.IsSameKeyPressed = True
             End If
         Else
-            AppState.IsFastDialEnabled = False
-            AppState.ColumnCount = 0
+            AppState.IsSameKeyPressed = False
+            AppState.KeyCharIndex = 0
         End If
 
-        AppState.LastKeyChar = GetKeyChar(AppState.ColumnCount) ' char of the key 
+        AppState.LastKeyChar = GetKeyChar(AppState.KeyCharIndex) ' char of the key 
         PlayKeyFeedback()
         AppState.SearchNumber = ComposeText()
-        ' ColumnCount wraps at PendingCount, the key's character count. For a three-character key,
+        ' KeyCharIndex wraps at KeyCharCount, the key's character count. For a three-character key,
         ' successive repeats use columns 0, 1, 2, 0.
-        If AppState.ColumnCount + 1 = AppState.PendingCount Then
-            AppState.ColumnCount = 0
+        If AppState.KeyCharIndex + 1 = AppState.KeyCharCount Then
+            AppState.KeyCharIndex = 0
         Else
-            AppState.ColumnCount += 1
+            AppState.KeyCharIndex += 1
         End If
 
     End Sub
@@ -679,7 +679,7 @@ Partial Friend NotInheritable Class TextEntryControl
         ' An index past the rows or past the key's characters sets KeyPressType.Error and returns
         ' the empty char instead of throwing.
         Try
-            ch1 = AppState.KeyLabelChars(AppState.RowCount)(positionOnKey)
+            ch1 = AppState.KeyLabelChars(AppState.PressedKeyIndex)(positionOnKey)
         Catch ex As ArgumentOutOfRangeException
             AppState.LastKeyPressType = AppState.KeyPressType.Error
             Return String.Empty
@@ -687,10 +687,10 @@ Partial Friend NotInheritable Class TextEntryControl
             AppState.LastKeyPressType = AppState.KeyPressType.Error
             Return String.Empty
         End Try
-        Select Case AppState.RowCount
+        Select Case AppState.PressedKeyIndex
             Case 9  ' Backspace  
                 ' A repeat tap on backspace within the timer window turns it into erase-all.
-                If AppState.ColumnCount = 0 Then
+                If AppState.KeyCharIndex = 0 Then
                     AppState.LastKeyPressType = AppState.KeyPressType.Backspace
                 Else
                     AppState.LastKeyPressType = AppState.KeyPressType.EraseAll
@@ -701,7 +701,7 @@ Partial Friend NotInheritable Class TextEntryControl
                 If (AppState.SearchNumber.Length = 0 AndAlso AppState.ActiveCharSet <> AppState.CharSet.numbers AndAlso CType(ch1, String) = "+") Then
                     AppState.LastKeyPressType = AppState.KeyPressType.Letter
                     Return ch1
-                ElseIf AppState.ColumnCount = 0 AndAlso AppState.ActiveCharSet <> AppState.CharSet.numbers AndAlso AppState.SearchNumber.Length = 0 Then
+                ElseIf AppState.KeyCharIndex = 0 AndAlso AppState.ActiveCharSet <> AppState.CharSet.numbers AndAlso AppState.SearchNumber.Length = 0 Then
                     AppState.LastKeyPressType = AppState.KeyPressType.Letter
                     Return ch1
                 Else
@@ -715,7 +715,7 @@ Partial Friend NotInheritable Class TextEntryControl
                 If _composedText = String.Empty Then
                     AppState.LastKeyPressType = AppState.KeyPressType.Paste
                     Return String.Empty
-                ElseIf AppState.ColumnCount = 0 Then
+                ElseIf AppState.KeyCharIndex = 0 Then
                     AppState.LastKeyPressType = AppState.KeyPressType.AddSpace
                     Return " "
                 Else
@@ -777,7 +777,7 @@ Partial Friend NotInheritable Class TextEntryControl
             _isReversed = False
             _words = refToDlds
         End If
-        ' Split on spaces only, so line feeds stay inside words. Used by Save when ListOffset is
+        ' Split on spaces only, so line feeds stay inside words. Used by Save when HoldLevel is
         ' not 0, which rebuilds the text from these words and drops the word edits.
         _originalWords = Split(AppState.SearchNumber, " ")
         ' At least two words are needed, because navigation reads _words(1) and _words(Length -
@@ -842,7 +842,7 @@ Partial Friend NotInheritable Class TextEntryControl
                 UpdateNeighbourWords()
             Case RecsNames.Save
 
-                If AppState.ListOffset = 0 Then
+                If AppState.HoldLevel = 0 Then
                     SaveWordEdit()
 
                 Else
@@ -936,7 +936,7 @@ Partial Friend NotInheritable Class TextEntryControl
     End Sub
 #Region "Key preview"
     ''' <summary>
-    ''' Number presses play the digit tone for RowCount unless muted. The preview box is painted
+    ''' Number presses play the digit tone for PressedKeyIndex unless muted. The preview box is painted
     ''' only with touch enabled and isBlank False, and the empty char ChrW(0) draws nothing.
     ''' </summary>
     Private Sub ShowKeyPreview(ByVal l As Char, ByVal isBlank As Boolean, ByVal isMute As Boolean, ByVal isNumber As Boolean)
@@ -944,7 +944,7 @@ Partial Friend NotInheritable Class TextEntryControl
             If isMute Then
                 O3Touch.Win32.NativeMethods.PlayAppClick(isMute)
             Else
-                O3Touch.Win32.NativeMethods.PlayKeyboardNumber(AppState.RowCount)
+                O3Touch.Win32.NativeMethods.PlayKeyboardNumber(AppState.PressedKeyIndex)
             End If
         Else
             O3Touch.Win32.NativeMethods.PlayAppClick(isMute)
@@ -983,7 +983,7 @@ Partial Friend NotInheritable Class TextEntryControl
         Using bm31 As Image = RenderTextBitmap()  ' text area
             Using bm32 As Image = RenderKeyboard()  ' keyboard
                 e.Graphics.DrawImage(bm31, 0, 0)
-                e.Graphics.DrawImage(bm32, 0, AppState.DisplayHeight - AppState.ActiveKeyIndex)
+                e.Graphics.DrawImage(bm32, 0, AppState.DisplayHeight - AppState.KeypadHeight)
             End Using
         End Using
     End Sub
@@ -994,7 +994,7 @@ Partial Friend NotInheritable Class TextEntryControl
     ''' 3 for EditData.
     ''' </summary>
     Friend Function RenderTextBitmap() As Image ' draw the text area
-        Dim textBitmap As New Bitmap(Width, AppState.DisplayHeight - AppState.ActiveKeyIndex)
+        Dim textBitmap As New Bitmap(Width, AppState.DisplayHeight - AppState.KeypadHeight)
         Using g1 As Graphics = System.Drawing.Graphics.FromImage(textBitmap)
             Dim counterSize As SizeF = g1.MeasureString("99", AppState.Arial13Regular)
             Dim str1Rec As RectangleF
@@ -1142,7 +1142,7 @@ Partial Friend NotInheritable Class TextEntryControl
     Private Sub DrawWordEditor()  ' draw the word by word editor
         Dim str1Rec As RectangleF
         Dim str0() As String
-        Using bm33 As New Bitmap(Width, AppState.DisplayHeight - AppState.ActiveKeyIndex)
+        Using bm33 As New Bitmap(Width, AppState.DisplayHeight - AppState.KeypadHeight)
             Using g3 As Graphics = Graphics.FromImage(bm33)
                 Dim recedLNum As Rectangle
                 If AppState.IsOfflineMode Then
@@ -1336,16 +1336,16 @@ Partial Friend NotInheritable Class TextEntryControl
 #Region "paint keyboard"
     ''' <summary>
     ''' Key rectangles are in control coordinates. Each is shifted up by DisplayHeight -
-    ''' ActiveKeyIndex to land in the keyboard bitmap, and one key image sized from key 0 is reused
+    ''' KeypadHeight to land in the keyboard bitmap, and one key image sized from key 0 is reused
     ''' for all 12 keys. The caller disposes the returned bitmap.
     ''' </summary>
     Private Shared Function RenderKeyboard() As Image ' draw the keyboard with the labels of each key
-        Dim bm33 As New Bitmap(AppState.DisplayWidth, AppState.ActiveKeyIndex)
+        Dim bm33 As New Bitmap(AppState.DisplayWidth, AppState.KeypadHeight)
         Using g4 As Graphics = Graphics.FromImage(bm33)
             Using keyImage As Image = AppState.CreateButtonImage(AppState.KeyRectangles(0), AppState.AppColor.MainForm, 5)
                 For keyIndex As Integer = 0 To 11  ' paint keys 0-11 one by one 
                     Dim rec5 As Rectangle = AppState.KeyRectangles(keyIndex)
-                    rec5.Y = rec5.Y - (AppState.DisplayHeight - AppState.ActiveKeyIndex)
+                    rec5.Y = rec5.Y - (AppState.DisplayHeight - AppState.KeypadHeight)
                     g4.DrawImage(keyImage, rec5.X, rec5.Y)
 
                     Dim str1 As RectangleF
@@ -1377,9 +1377,9 @@ Partial Friend NotInheritable Class TextEntryControl
             End Using
 
             If AppState.IsDayMode Then
-                g4.DrawRectangle(AppState.pen_dayC, 0, 0, AppState.DisplayWidth - 1, AppState.ActiveKeyIndex - 1)
+                g4.DrawRectangle(AppState.pen_dayC, 0, 0, AppState.DisplayWidth - 1, AppState.KeypadHeight - 1)
             Else
-                g4.DrawRectangle(AppState.pen_NightC, 0, 0, AppState.DisplayWidth - 1, AppState.ActiveKeyIndex - 1)
+                g4.DrawRectangle(AppState.pen_NightC, 0, 0, AppState.DisplayWidth - 1, AppState.KeypadHeight - 1)
             End If
 
         End Using
@@ -1500,21 +1500,21 @@ Partial Friend NotInheritable Class TextEntryControl
                     str1Rec = CType(AppState.ShrinkRectangle(_pressedKeyRectangle, 5, 6), RectangleF)
                 End If
 
-                If AppState.RowCount = 9 Then
-                    g0.DrawString(AppState.KeyLabels(AppState.RowCount), AppState.Arial9Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1Rec, AppState.CenterStringFormat)
-                ElseIf AppState.RowCount = 10 Then
-                    g0.DrawString(AppState.KeyLabels(AppState.RowCount), AppState.Arial10Regular, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
-                ElseIf AppState.RowCount = 11 Then
+                If AppState.PressedKeyIndex = 9 Then
+                    g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.Arial9Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1Rec, AppState.CenterStringFormat)
+                ElseIf AppState.PressedKeyIndex = 10 Then
+                    g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.Arial10Regular, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
+                ElseIf AppState.PressedKeyIndex = 11 Then
                     If _composedText = String.Empty Then
                         g0.DrawString("Restore", AppState.Arial11Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1Rec, AppState.CenterBothStringFormat)
                     Else
                         g0.DrawString("Space /" + vbCrLf + "New line", AppState.Arial9Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1Rec, AppState.CenterStringFormat)
                     End If
                 Else
-                    If AppState.ActiveCharSet = AppState.CharSet.numbers AndAlso AppState.RowCount < 9 Then
-                        g0.DrawString(AppState.KeyLabels(AppState.RowCount).Substring(0, 1), AppState.DefaultFont, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
+                    If AppState.ActiveCharSet = AppState.CharSet.numbers AndAlso AppState.PressedKeyIndex < 9 Then
+                        g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex).Substring(0, 1), AppState.DefaultFont, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
                     Else
-                        g0.DrawString(AppState.KeyLabels(AppState.RowCount), AppState.DefaultFont, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
+                        g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.DefaultFont, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
                     End If
                 End If
                 ' The star key label is refreshed when the text has just become empty ("Restore")
@@ -1537,9 +1537,9 @@ Partial Friend NotInheritable Class TextEntryControl
 
                 ' Redraws the keyboard border, since the key image can cover it.
                 If AppState.IsDayMode Then
-                    g0.DrawRectangle(AppState.pen_dayC, 0, AppState.DisplayHeight - AppState.ActiveKeyIndex, AppState.DisplayWidth - 1, AppState.ActiveKeyIndex - 1)
+                    g0.DrawRectangle(AppState.pen_dayC, 0, AppState.DisplayHeight - AppState.KeypadHeight, AppState.DisplayWidth - 1, AppState.KeypadHeight - 1)
                 Else
-                    g0.DrawRectangle(AppState.pen_NightC, 0, AppState.DisplayHeight - AppState.ActiveKeyIndex, AppState.DisplayWidth - 1, AppState.ActiveKeyIndex - 1)
+                    g0.DrawRectangle(AppState.pen_NightC, 0, AppState.DisplayHeight - AppState.KeypadHeight, AppState.DisplayWidth - 1, AppState.KeypadHeight - 1)
                 End If
 
             End Using

@@ -74,12 +74,12 @@ Friend Module TestHost
         Return owner.GetType().GetProperty(name, flags).GetValue(owner, Nothing)
     End Function
 
-    ''' <summary>A touch at the centre of the area: the finger goes down and up; held (holdSteps above 0) the press reaches that ListOffset first.</summary>
+    ''' <summary>A touch at the centre of the area: the finger goes down and up; held (holdSteps above 0) the press reaches that HoldLevel first.</summary>
     Friend Sub Tap(ByVal target As Control, ByVal area As Rectangle, Optional ByVal holdSteps As Integer = 0)
         Dim x As Integer = area.X + area.Width \ 2, y As Integer = area.Y + area.Height \ 2
         OnUi(Sub()
                  Raise(target, "OnMouseDown", x, y)
-                 If holdSteps > 0 Then ListOffset = holdSteps
+                 If holdSteps > 0 Then HoldLevel = holdSteps
                  Raise(target, "OnMouseUp", x, y)
              End Sub)
     End Sub
