@@ -8,8 +8,8 @@ Partial Friend NotInheritable Class AboutForm
     ''' is cached between paints.
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
-        Using bu51 As Image = CreateAboutImage()
-            e.Graphics.DrawImage(bu51, 0, 0)
+        Using aboutImage As Image = CreateAboutImage()
+            e.Graphics.DrawImage(aboutImage, 0, 0)
         End Using
     End Sub
 
@@ -34,7 +34,7 @@ Partial Friend NotInheritable Class AboutForm
     ''' A tap anywhere on the screen closes it. HoldLevel is reset before the control disposes
     ''' itself.
     ''' </summary>
-    Private Sub JoKey(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Click
+    Private Sub CloseOnClick(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Click
         HoldLevel = 0
         Me.Dispose()
     End Sub
@@ -42,33 +42,32 @@ Partial Friend NotInheritable Class AboutForm
 
     Private Shared Function CreateAboutImage() As Image
 
-        Dim ob168 As String = "For updates, visit www.o3touch.example"
-        Dim ob169 As String = ChrW(169) & " SyriVo 2008"
-        Dim ob170 As String = "Patent pending 61/099917"
-        Dim ob171 As String = AppVersion
+        Dim updatesText As String = "For updates, visit www.o3touch.example"
+        Dim copyrightText As String = ChrW(169) & " SyriVo 2008"
+        Dim patentText As String = "Patent pending 61/099917"
         Dim imageWidth As Integer = DisplayWidth
         Dim imageHeight As Integer = DisplayHeight
         ' The text line starts 5 scaled pixels below the logo's bottom edge, because the logo is
         ' drawn at 15 and this line at 20 plus the logo height. With ScaleFactor 2 and width 480,
         ' x is 20 and width is 440.
-        Dim i397 As RectangleF = New RectangleF(10I * ScaleFactor, 20I * ScaleFactor + LargeButtonImage.Height, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
+        Dim updatesRect As RectangleF = New RectangleF(10I * ScaleFactor, 20I * ScaleFactor + AboutLogoImage.Height, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
         ' The three bottom lines sit 20 scaled pixels apart, and the last one ends 10 scaled
         ' pixels above the bottom edge.
-        Dim i432 As RectangleF = New RectangleF(10I * ScaleFactor, DisplayHeight - 70I * ScaleFactor, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
-        Dim i433 As RectangleF = New RectangleF(10I * ScaleFactor, DisplayHeight - 50I * ScaleFactor, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
-        Dim i434 As RectangleF = New RectangleF(10I * ScaleFactor, DisplayHeight - 30I * ScaleFactor, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
-        Dim bs172 As Bitmap = New Bitmap(imageWidth, imageHeight)
-        Using gr333 As Graphics = Graphics.FromImage(bs172)
-            gr333.Clear(Color.FromArgb(15, 15, 15))
+        Dim copyrightRect As RectangleF = New RectangleF(10I * ScaleFactor, DisplayHeight - 70I * ScaleFactor, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
+        Dim patentRect As RectangleF = New RectangleF(10I * ScaleFactor, DisplayHeight - 50I * ScaleFactor, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
+        Dim versionRect As RectangleF = New RectangleF(10I * ScaleFactor, DisplayHeight - 30I * ScaleFactor, imageWidth - (20I * ScaleFactor), 20I * ScaleFactor)
+        Dim image As Bitmap = New Bitmap(imageWidth, imageHeight)
+        Using gr As Graphics = Graphics.FromImage(image)
+            gr.Clear(Color.FromArgb(15, 15, 15))
 
-            gr333.DrawImage(LargeButtonImage, CInt((imageWidth / 2) - (LargeButtonImage.Width / 2)), 15I * ScaleFactor)
-            gr333.DrawString(ob168, Arial9Regular, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), i397, CenterStringFormat)
+            gr.DrawImage(AboutLogoImage, CInt((imageWidth / 2) - (AboutLogoImage.Width / 2)), 15I * ScaleFactor)
+            gr.DrawString(updatesText, Arial9Regular, GetThemeBrush(BrushesColor.DarkGreen_LightGreen), updatesRect, CenterStringFormat)
 
-            gr333.DrawString(ob169, Arial11Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), i432, CenterStringFormat)
-            gr333.DrawString(ob170, Arial11Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), i433, CenterStringFormat)
-            gr333.DrawString(ob171, Arial11Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), i434, CenterStringFormat)
+            gr.DrawString(copyrightText, Arial11Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), copyrightRect, CenterStringFormat)
+            gr.DrawString(patentText, Arial11Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), patentRect, CenterStringFormat)
+            gr.DrawString(AppVersion, Arial11Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), versionRect, CenterStringFormat)
         End Using
-        Return bs172
+        Return image
 
 
     End Function

@@ -18,7 +18,7 @@ Module AppState
     Friend IsTimerActive As Boolean
     Friend KeyCharCount As Integer
     Friend LastKeyChar As Char
-    Friend BlackButtonImage As Image, WhiteButtonImage As Image, LargeButtonImage As Image
+    Friend NightLogoImage As Image, DayLogoImage As Image, AboutLogoImage As Image
     Friend CurrentTimerAction As TimerAction
 
     Friend XmlDataFolder As String = "\O3Touch\XmlData\"
@@ -906,9 +906,9 @@ Module AppState
     ''' the settings are loaded.
     ''' </summary>
     Private Sub InitializeGraphics()
-        WhiteButtonImage = My.Resources.LogoDay
-        BlackButtonImage = My.Resources.LogoNight
-        LargeButtonImage = My.Resources.AboutLogo
+        DayLogoImage = My.Resources.LogoDay
+        NightLogoImage = My.Resources.LogoNight
+        AboutLogoImage = My.Resources.AboutLogo
         DefaultFont = New Font(FontTypeName, KeyBoardFontSize, FontTypeStyle)
         TopLineFont = New Font(FontTypeName, TopLineFontSize, FontTypeStyle)
         freeTextFont = New Font(FontTypeName, TextFontSize, FontStyle.Regular)

@@ -261,7 +261,7 @@ Partial Friend NotInheritable Class FastDialForm
 #Region "Methods"
 
     Private Function CreateImage() As Image
-        Dim bs173 As Bitmap = New Bitmap(Width, Height)
+        Dim image As Bitmap = New Bitmap(Width, Height)
         Dim baseColor As AppColor
         ' RedrawPressedSlot uses the same page-to-color mapping, so the two must be kept in step.
         If page = 0 Then
@@ -272,65 +272,65 @@ Partial Friend NotInheritable Class FastDialForm
             baseColor = AppColor.mainTopLine
         End If
 
-        Using gr334 As Graphics = Graphics.FromImage(bs173)
+        Using gr As Graphics = Graphics.FromImage(image)
 
             ' One image sized from slot 0 is reused for all ten slots, so every slot rectangle
             ' must match slot 0's size.
-            Using im111 As Image = CreateButtonImage(slotRectangles(0), baseColor, 4I)
+            Using slotImage As Image = CreateButtonImage(slotRectangles(0), baseColor, 4I)
                 For i As Integer = 0 To 9I
-                    gr334.DrawImage(im111, slotRectangles(i).X, slotRectangles(i).Y)
+                    gr.DrawImage(slotImage, slotRectangles(i).X, slotRectangles(i).Y)
                     ' Inset by 5 scaled pixels on the left and top, 10 in total across the width,
                     ' and 8 down the height. With ScaleFactor 2, a 200 by 100 slot gives 180 by
                     ' 84.
                     Dim titleR As Rectangle = New Rectangle(slotRectangles(i).X + (5I * ScaleFactor), slotRectangles(i).Y + (5I * ScaleFactor), slotRectangles(i).Width - (10I * ScaleFactor), slotRectangles(i).Height - (8I * ScaleFactor))
                     Dim reg As Region = New Region(titleR)
                     ' Clipping keeps long names inside the slot. It is reset after each slot.
-                    gr334.Clip = reg
-                    Dim importDataSize As SizeF = gr334.MeasureString(slotNames(i), Font_13b)
+                    gr.Clip = reg
+                    Dim nameSize As SizeF = gr.MeasureString(slotNames(i), Font_13b)
                     ' A name wider than the box even at 13 bold is drawn at 13 bold with
                     ' CenterStringFormat in a slightly shrunk rectangle. Otherwise the largest
                     ' size from 18 down to 14 that fits is used, and 13 if none fits.
-                    If importDataSize.Width > titleR.Width Then
-                        gr334.DrawString(slotNames(i), Font_13b, GetAccentBrush(), ShrinkRectangle(slotRectangles(i), 1, 1), CenterStringFormat)
+                    If nameSize.Width > titleR.Width Then
+                        gr.DrawString(slotNames(i), Font_13b, GetAccentBrush(), ShrinkRectangle(slotRectangles(i), 1, 1), CenterStringFormat)
                     Else
-                        importDataSize = gr334.MeasureString(slotNames(i), Font_18b)
-                        If importDataSize.Width > titleR.Width Then
+                        nameSize = gr.MeasureString(slotNames(i), Font_18b)
+                        If nameSize.Width > titleR.Width Then
 
-                            Dim importDataSize1 As SizeF = gr334.MeasureString(slotNames(i), Font_17b)
-                            If importDataSize1.Width > titleR.Width Then
+                            Dim nameSize17 As SizeF = gr.MeasureString(slotNames(i), Font_17b)
+                            If nameSize17.Width > titleR.Width Then
 
-                                Dim importDataSize2 As SizeF = gr334.MeasureString(slotNames(i), Font_16b)
-                                If importDataSize2.Width > titleR.Width Then
+                                Dim nameSize16 As SizeF = gr.MeasureString(slotNames(i), Font_16b)
+                                If nameSize16.Width > titleR.Width Then
 
-                                    Dim importDataSize3 As SizeF = gr334.MeasureString(slotNames(i), Font_15b)
-                                    If importDataSize3.Width > titleR.Width Then
+                                    Dim nameSize15 As SizeF = gr.MeasureString(slotNames(i), Font_15b)
+                                    If nameSize15.Width > titleR.Width Then
 
-                                        If gr334.MeasureString(slotNames(i), Font_14b).Width > titleR.Width Then
-                                            gr334.DrawString(slotNames(i), Font_13b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
+                                        If gr.MeasureString(slotNames(i), Font_14b).Width > titleR.Width Then
+                                            gr.DrawString(slotNames(i), Font_13b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
 
                                         Else
-                                            gr334.DrawString(slotNames(i), Font_14b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
+                                            gr.DrawString(slotNames(i), Font_14b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
                                         End If
 
 
                                     Else
-                                        gr334.DrawString(slotNames(i), Font_15b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
+                                        gr.DrawString(slotNames(i), Font_15b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
                                     End If
 
                                 Else
-                                    gr334.DrawString(slotNames(i), Font_16b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
+                                    gr.DrawString(slotNames(i), Font_16b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
                                 End If
 
                             Else
-                                gr334.DrawString(slotNames(i), Font_17b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
+                                gr.DrawString(slotNames(i), Font_17b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
                             End If
 
 
                         Else
-                            gr334.DrawString(slotNames(i), Font_18b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
+                            gr.DrawString(slotNames(i), Font_18b, GetAccentBrush(), slotRectangles(i), CenterBothStringFormat)
                         End If
                     End If
-                    gr334.ResetClip()
+                    gr.ResetClip()
                     reg.Dispose()
                 Next
 
@@ -338,23 +338,23 @@ Partial Friend NotInheritable Class FastDialForm
             End Using
 
             ' The three navigation buttons share one image sized from slot 10.
-            Using im112 As Image = CreateButtonImage(slotRectangles(10), AppColor.FastDialToopLine, 4I)
-                gr334.DrawImage(im112, slotRectangles(10).X, slotRectangles(10).Y)
-                gr334.DrawImage(im112, slotRectangles(11).X, slotRectangles(11).Y)
-                gr334.DrawImage(im112, slotRectangles(12).X, slotRectangles(12).Y)
+            Using navigationImage As Image = CreateButtonImage(slotRectangles(10), AppColor.FastDialToopLine, 4I)
+                gr.DrawImage(navigationImage, slotRectangles(10).X, slotRectangles(10).Y)
+                gr.DrawImage(navigationImage, slotRectangles(11).X, slotRectangles(11).Y)
+                gr.DrawImage(navigationImage, slotRectangles(12).X, slotRectangles(12).Y)
             End Using
-            gr334.DrawString("Left", Arial13Regular, GetAccentBrush(), slotRectangles(10), CenterBothStringFormat)
-            gr334.DrawString("Close".ToString, Arial13Regular, GetAccentBrush(), slotRectangles(11), CenterBothStringFormat)
-            gr334.DrawString("Right", Arial13Regular, GetAccentBrush(), slotRectangles(12), CenterBothStringFormat)
+            gr.DrawString("Left", Arial13Regular, GetAccentBrush(), slotRectangles(10), CenterBothStringFormat)
+            gr.DrawString("Close", Arial13Regular, GetAccentBrush(), slotRectangles(11), CenterBothStringFormat)
+            gr.DrawString("Right", Arial13Regular, GetAccentBrush(), slotRectangles(12), CenterBothStringFormat)
 
 
             If IsDayMode = True Then
-                gr334.DrawRectangle(pen_dayC, 0I, 0I, DisplayWidth - 1I, DisplayHeight - 1I)
+                gr.DrawRectangle(pen_dayC, 0I, 0I, DisplayWidth - 1I, DisplayHeight - 1I)
             Else
-                gr334.DrawRectangle(pen_NightC, 0I, 0I, DisplayWidth - 1I, DisplayHeight - 1I)
+                gr.DrawRectangle(pen_NightC, 0I, 0I, DisplayWidth - 1I, DisplayHeight - 1I)
             End If
         End Using
-        Return bs173
+        Return image
 
 
     End Function
@@ -372,24 +372,24 @@ Partial Friend NotInheritable Class FastDialForm
         Else
             baseColor = AppColor.mainTopLine
         End If
-        Using gr335 As Graphics = CreateGraphics()
-            Using im113 As Image = CreateButtonImage(pressedRectangle, baseColor, 4I)
-                gr335.DrawImage(im113, pressedRectangle.X, pressedRectangle.Y)
+        Using gr As Graphics = CreateGraphics()
+            Using buttonImage As Image = CreateButtonImage(pressedRectangle, baseColor, 4I)
+                gr.DrawImage(buttonImage, pressedRectangle.X, pressedRectangle.Y)
             End Using
             If pressedIndex = 10 Then
-                gr335.DrawString("Left", Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pressedRectangle, CenterBothStringFormat)
+                gr.DrawString("Left", Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pressedRectangle, CenterBothStringFormat)
             ElseIf pressedIndex = 11 Then
-                gr335.DrawString("Close", Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pressedRectangle, CenterBothStringFormat)
+                gr.DrawString("Close", Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pressedRectangle, CenterBothStringFormat)
             ElseIf pressedIndex = 12I Then
-                gr335.DrawString("Right", Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pressedRectangle, CenterBothStringFormat)
+                gr.DrawString("Right", Arial14Regular, GetThemeBrush(BrushesColor.DarkRed_Yellow), pressedRectangle, CenterBothStringFormat)
             Else
                 ' A name wider than the button minus 12 scaled pixels is drawn with
                 ' CenterStringFormat in a rectangle shrunk by 4 and 5.
-                If gr335.MeasureString(slotNames(pressedIndex), Arial13Regular).Width > pressedRectangle.Width - (12I * ScaleFactor) Then
+                If gr.MeasureString(slotNames(pressedIndex), Arial13Regular).Width > pressedRectangle.Width - (12I * ScaleFactor) Then
 
-                    gr335.DrawString(slotNames(pressedIndex), Arial13Regular, GetAccentBrush(), ShrinkRectangle(pressedRectangle, 4I, 5I), CenterStringFormat)
+                    gr.DrawString(slotNames(pressedIndex), Arial13Regular, GetAccentBrush(), ShrinkRectangle(pressedRectangle, 4I, 5I), CenterStringFormat)
                 Else
-                    gr335.DrawString(slotNames(pressedIndex), Arial13Regular, GetAccentBrush(), pressedRectangle, CenterBothStringFormat)
+                    gr.DrawString(slotNames(pressedIndex), Arial13Regular, GetAccentBrush(), pressedRectangle, CenterBothStringFormat)
                 End If
 
             End If

@@ -418,15 +418,15 @@ Friend NotInheritable Class MainForm
         Else
             'Handlle Tool Bar
             _isKeyboardPress = False
-            Dim sv_Main_States As StructureRectangle()
+            Dim touchAreas As StructureRectangle()
             If HasSearchResults Then
-                sv_Main_States = HitRectangles
+                touchAreas = HitRectangles
             Else
-                sv_Main_States = ButtonRectangles
+                touchAreas = ButtonRectangles
             End If
-            For i As Integer = 0 To sv_Main_States.Length - 1
-                If sv_Main_States(i).Rectangle.Contains(e.X, e.Y) Then
-                    _pressedButton = sv_Main_States(i)
+            For i As Integer = 0 To touchAreas.Length - 1
+                If touchAreas(i).Rectangle.Contains(e.X, e.Y) Then
+                    _pressedButton = touchAreas(i)
                     Exit For
                 End If
             Next
@@ -1380,10 +1380,10 @@ Friend NotInheritable Class MainForm
 
 #Region "Main menu"
     Private Function BuildMainMenuImage() As Image
-        Dim v_VS_PaintMainForm As New Bitmap(DisplayWidth, DisplayHeight - KeypadHeight)
+        Dim image As New Bitmap(DisplayWidth, DisplayHeight - KeypadHeight)
 
         SelectTopLineText()
-        Using Overlay As Graphics = Graphics.FromImage(v_VS_PaintMainForm)
+        Using Overlay As Graphics = Graphics.FromImage(image)
             Using mi As Image = CreateButtonImage(ButtonRectangles(1).Rectangle, AppColor.MainForm, 4)
                 Using bi As Image = CreateButtonImage(ButtonRectangles(2).Rectangle, AppColor.MainForm, 4)
                     If IsBusy Then
@@ -1403,9 +1403,9 @@ Friend NotInheritable Class MainForm
 
                             If _topLineText = "L" Then
                                 If IsDayMode Then
-                                    Overlay.DrawImage(WhiteButtonImage, CInt((Me.Width / 2) - (WhiteButtonImage.Width / 2)), CInt((ButtonRectangles(0).Rectangle.Height / 2) - (BlackButtonImage.Height / 2)))
+                                    Overlay.DrawImage(DayLogoImage, CInt((Me.Width / 2) - (DayLogoImage.Width / 2)), CInt((ButtonRectangles(0).Rectangle.Height / 2) - (NightLogoImage.Height / 2)))
                                 Else
-                                    Overlay.DrawImage(BlackButtonImage, CInt((Me.Width / 2) - (BlackButtonImage.Width / 2)), CInt((ButtonRectangles(0).Rectangle.Height / 2) - (BlackButtonImage.Height / 2)))
+                                    Overlay.DrawImage(NightLogoImage, CInt((Me.Width / 2) - (NightLogoImage.Width / 2)), CInt((ButtonRectangles(0).Rectangle.Height / 2) - (NightLogoImage.Height / 2)))
                                 End If
                             Else
 
@@ -1463,7 +1463,7 @@ Friend NotInheritable Class MainForm
                 Overlay.DrawRectangle(pen_NightC, 0, 0, DisplayWidth - 1, DisplayHeight - 1)
             End If
         End Using
-        Return v_VS_PaintMainForm
+        Return image
     End Function
 #Region "Paint Main Form On URL Timer Tick"
     Private _topLineText As String
@@ -1522,19 +1522,19 @@ Friend NotInheritable Class MainForm
                     End If
 
                     gr.DrawString(SearchNumber & "_", TopLineFont, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterBothStringFormat)
-                    Dim voAt As String
+                    Dim modeText As String
                     If IsTouchMode Then
-                        voAt = "Touch,"
+                        modeText = "Touch,"
                     Else
-                        voAt = "Cell,"
+                        modeText = "Cell,"
                     End If
-                    Dim v_Size_URL As SizeF = gr.MeasureString(voAt, Arial7Regular)
-                    Dim v_Point_URL As Single = ButtonRectangles(0).Rectangle.Height - v_Size_URL.Height - 5 * ScaleFactor
-                    gr.DrawString(voAt, Arial7Regular, GrayBrush, 7 * ScaleFactor, v_Point_URL)
+                    Dim modeTextSize As SizeF = gr.MeasureString(modeText, Arial7Regular)
+                    Dim modeTextY As Single = ButtonRectangles(0).Rectangle.Height - modeTextSize.Height - 5 * ScaleFactor
+                    gr.DrawString(modeText, Arial7Regular, GrayBrush, 7 * ScaleFactor, modeTextY)
                     If IsContain Then
-                        gr.DrawString("C", Arial7Regular, OrangeRedBrush, 7 * ScaleFactor + v_Size_URL.Width + 1, v_Point_URL)
+                        gr.DrawString("C", Arial7Regular, OrangeRedBrush, 7 * ScaleFactor + modeTextSize.Width + 1, modeTextY)
                     Else
-                        gr.DrawString("S", Arial7Regular, GreenBrush, 7 * ScaleFactor + v_Size_URL.Width + 1, v_Point_URL)
+                        gr.DrawString("S", Arial7Regular, GreenBrush, 7 * ScaleFactor + modeTextSize.Width + 1, modeTextY)
                     End If
 
                     If CurrentResultIndex = 0 Then

@@ -286,19 +286,19 @@ Friend NotInheritable Class MessagePanel
                     ' five template rectangles must share one size.
                     Using iMC As Image = CreateButtonImage(_buttonRects(0), AppColor.MainForm, 4)
                         g.DrawImage(iMC, _buttonRects(i).X, _buttonRects(i).Y)
-                        Dim s13 As String
+                        Dim templateText As String
                         If Not _showAnswerTemplates Then
-                            s13 = SmsTemplates(i + 5).Replace("?$?", Me._toName).Replace("  ", " ").Replace(" ,", ",")
+                            templateText = SmsTemplates(i + 5).Replace("?$?", Me._toName).Replace("  ", " ").Replace(" ,", ",")
                         Else
-                            s13 = SmsTemplates(i).Replace("?$?", Me._toName).Replace("  ", " ").Replace(" ,", ",")
+                            templateText = SmsTemplates(i).Replace("?$?", Me._toName).Replace("  ", " ").Replace(" ,", ",")
                         End If
                         ' Text wider than the panel is drawn in a rectangle inset by
                         ' ShrinkRectangle and laid out with CenterStringFormat instead of being
                         ' centred both ways.
-                        If g.MeasureString(s13, Arial13Regular).Width > (Me.Width - 10 * ScaleFactor) Then
-                            g.DrawString(s13, Arial13Regular, GetAccentBrush(), ShrinkRectangle(_buttonRects(i), 5, 6), CenterStringFormat)
+                        If g.MeasureString(templateText, Arial13Regular).Width > (Me.Width - 10 * ScaleFactor) Then
+                            g.DrawString(templateText, Arial13Regular, GetAccentBrush(), ShrinkRectangle(_buttonRects(i), 5, 6), CenterStringFormat)
                         Else
-                            g.DrawString(s13, Arial13Regular, GetAccentBrush(), _buttonRects(i), CenterBothStringFormat)
+                            g.DrawString(templateText, Arial13Regular, GetAccentBrush(), _buttonRects(i), CenterBothStringFormat)
                         End If
                     End Using
                 End If

@@ -296,8 +296,8 @@ Partial Friend NotInheritable Class TextEntryControl
                                 End If
                                 AppState.SearchNumber = _composedText
                                 Using g As Graphics = CreateGraphics()
-                                    Using bm32 As Image = RenderTextBitmap()
-                                        g.DrawImage(bm32, 0, 0)
+                                    Using textImage As Image = RenderTextBitmap()
+                                        g.DrawImage(textImage, 0, 0)
                                     End Using
                                 End Using
                                 ' Cleared so the next tap on empty text does not insert them
@@ -349,8 +349,8 @@ Partial Friend NotInheritable Class TextEntryControl
                 ' The keyboard is redrawn at once rather than on the next Paint, at its offset
                 ' DisplayHeight - KeypadHeight.
                 Using g2 As Graphics = CreateGraphics()
-                    Using bm32 As Image = RenderKeyboard()
-                        g2.DrawImage(bm32, 0, AppState.DisplayHeight - AppState.KeypadHeight)
+                    Using keyboardImage As Image = RenderKeyboard()
+                        g2.DrawImage(keyboardImage, 0, AppState.DisplayHeight - AppState.KeypadHeight)
                     End Using
                 End Using
 
@@ -370,8 +370,8 @@ Partial Friend NotInheritable Class TextEntryControl
 
                 AppState.ButtonStyle = 0
                 Using g2 As Graphics = CreateGraphics()
-                    Using bm33 As Image = RenderKeyboard()
-                        g2.DrawImage(bm33, 0, AppState.DisplayHeight - AppState.KeypadHeight)
+                    Using keyboardImage As Image = RenderKeyboard()
+                        g2.DrawImage(keyboardImage, 0, AppState.DisplayHeight - AppState.KeypadHeight)
                     End Using
                 End Using
 
@@ -495,8 +495,8 @@ Partial Friend NotInheritable Class TextEntryControl
                 If AppState.ActiveCharSet = AppState.CharSet.spChars AndAlso AppState.LastKeyChar <> CType(String.Empty, Char) Then
                     AppState.LoadCharSet(_previousCharSet, True) ' back to letters
                     Using g5 As Graphics = CreateGraphics()
-                        Using bm35 As Image = RenderKeyboard()
-                            g5.DrawImage(bm35, 0, AppState.DisplayHeight - AppState.KeypadHeight)
+                        Using keyboardImage As Image = RenderKeyboard()
+                            g5.DrawImage(keyboardImage, 0, AppState.DisplayHeight - AppState.KeypadHeight)
                         End Using
                     End Using
                 End If
@@ -636,8 +636,8 @@ Partial Friend NotInheritable Class TextEntryControl
         End If
 
         Using g As Graphics = CreateGraphics()
-            Using bm32 As Image = RenderTextBitmap()
-                g.DrawImage(bm32, 0, 0)
+            Using textImage As Image = RenderTextBitmap()
+                g.DrawImage(textImage, 0, 0)
             End Using
         End Using
 
@@ -980,10 +980,10 @@ Partial Friend NotInheritable Class TextEntryControl
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         ' RedrawActiveKey is registered with MainForm on every paint.
         MainForm._paintHandler = New MainForm.PaintGreenAndRed_D(AddressOf RedrawActiveKey)
-        Using bm31 As Image = RenderTextBitmap()  ' text area
-            Using bm32 As Image = RenderKeyboard()  ' keyboard
-                e.Graphics.DrawImage(bm31, 0, 0)
-                e.Graphics.DrawImage(bm32, 0, AppState.DisplayHeight - AppState.KeypadHeight)
+        Using textImage As Image = RenderTextBitmap()  ' text area
+            Using keyboardImage As Image = RenderKeyboard()  ' keyboard
+                e.Graphics.DrawImage(textImage, 0, 0)
+                e.Graphics.DrawImage(keyboardImage, 0, AppState.DisplayHeight - AppState.KeypadHeight)
             End Using
         End Using
     End Sub
@@ -999,15 +999,15 @@ Partial Friend NotInheritable Class TextEntryControl
             Dim counterSize As SizeF = g1.MeasureString("99", AppState.Arial13Regular)
             Dim str1Rec As RectangleF
             Using format1 As New StringFormat(StringFormatFlags.NoClip)
-                Using f6 As New Font("Arial", 18, FontStyle.Regular)
-                    Using bm3 As Image = AppState.CreateButtonImage(_areas(3).Rectangle, AppState.AppColor.TextArea, 4)
-                        g1.DrawImage(bm3, _areas(3).Rectangle.X, _areas(3).Rectangle.Y)
+                Using placeholderFont As New Font("Arial", 18, FontStyle.Regular)
+                    Using buttonImage As Image = AppState.CreateButtonImage(_areas(3).Rectangle, AppState.AppColor.TextArea, 4)
+                        g1.DrawImage(buttonImage, _areas(3).Rectangle.X, _areas(3).Rectangle.Y)
                     End Using
-                    g1.DrawString(_placeholderText, f6, _placeholderBrush, _areas(4).RectangleF, AppState.CenterStringFormat)
+                    g1.DrawString(_placeholderText, placeholderFont, _placeholderBrush, _areas(4).RectangleF, AppState.CenterStringFormat)
                     g1.DrawString(_infoText, AppState.Arial13Regular, _placeholderBrush, _areas(5).RectangleF, AppState.CenterStringFormat)
                     format1.Alignment = GetTextAlignment()
-                    Using f8 As Font = GetFittingFont((_composedText + "_"))
-                        g1.DrawString((_composedText + "_"), f8, AppState.GetAccentBrush(), _areas(6).RectangleF, format1)
+                    Using textFont As Font = GetFittingFont((_composedText + "_"))
+                        g1.DrawString((_composedText + "_"), textFont, AppState.GetAccentBrush(), _areas(6).RectangleF, format1)
                     End Using
 
                     Dim lineY As Single
@@ -1026,8 +1026,8 @@ Partial Friend NotInheritable Class TextEntryControl
                         Else
                             str1Rec = CType(AppState.ShrinkRectangle(_areas(buttonIndex).Rectangle, 5, 6), RectangleF)
                         End If
-                        Using bm3 As Image = AppState.CreateButtonImage(_areas(buttonIndex).Rectangle, AppState.AppColor.TextControls, 4)
-                            g1.DrawImage(bm3, _areas(buttonIndex).Rectangle.X, _areas(buttonIndex).Rectangle.Y)
+                        Using buttonImage As Image = AppState.CreateButtonImage(_areas(buttonIndex).Rectangle, AppState.AppColor.TextControls, 4)
+                            g1.DrawImage(buttonImage, _areas(buttonIndex).Rectangle.X, _areas(buttonIndex).Rectangle.Y)
                         End Using
                         If buttonIndex = 0 Then
                             If _isChanged Then
@@ -1142,18 +1142,18 @@ Partial Friend NotInheritable Class TextEntryControl
     Private Sub DrawWordEditor()  ' draw the word by word editor
         Dim str1Rec As RectangleF
         Dim str0() As String
-        Using bm33 As New Bitmap(Width, AppState.DisplayHeight - AppState.KeypadHeight)
-            Using g3 As Graphics = Graphics.FromImage(bm33)
+        Using editorImage As New Bitmap(Width, AppState.DisplayHeight - AppState.KeypadHeight)
+            Using g3 As Graphics = Graphics.FromImage(editorImage)
                 Dim recedLNum As Rectangle
                 If AppState.IsOfflineMode Then
                     recedLNum = New Rectangle(0, 0, (AppState.DisplayWidth * AppState.ScaleFactor), (65 * AppState.ScaleFactor))
-                    Using bm55 As Image = AppState.CreateButtonImage(recedLNum, AppState.AppColor.TextArea, 4)
-                        g3.DrawImage(bm55, 0, 0)
+                    Using buttonImage As Image = AppState.CreateButtonImage(recedLNum, AppState.AppColor.TextArea, 4)
+                        g3.DrawImage(buttonImage, 0, 0)
                     End Using
                 Else
                     recedLNum = New Rectangle(0, 0, AppState.DisplayWidth * AppState.ScaleFactor, (43 * AppState.ScaleFactor))
-                    Using bm55 As Image = AppState.CreateButtonImage(recedLNum, AppState.AppColor.TextArea, 4)
-                        g3.DrawImage(bm55, 0, 0)
+                    Using buttonImage As Image = AppState.CreateButtonImage(recedLNum, AppState.AppColor.TextArea, 4)
+                        g3.DrawImage(buttonImage, 0, 0)
                     End Using
                 End If
 
@@ -1179,8 +1179,8 @@ Partial Friend NotInheritable Class TextEntryControl
                     Else
                         str1Rec = CType(AppState.ShrinkRectangle(_areas(buttonIndex).Rectangle, 5, 6), RectangleF)
                     End If
-                    Using bm56 As Image = AppState.CreateButtonImage(_areas(buttonIndex).Rectangle, AppState.AppColor.TextControls, 4)
-                        g3.DrawImage(bm56, _areas(buttonIndex).Rectangle.X, _areas(buttonIndex).Rectangle.Y)
+                    Using buttonImage As Image = AppState.CreateButtonImage(_areas(buttonIndex).Rectangle, AppState.AppColor.TextControls, 4)
+                        g3.DrawImage(buttonImage, _areas(buttonIndex).Rectangle.X, _areas(buttonIndex).Rectangle.Y)
                     End Using
                     If buttonIndex = 0 Then
                         g3.DrawString("Edit  " + vbCrLf + "  Close", AppState.Arial11Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1Rec, AppState.CenterStringFormat)
@@ -1201,8 +1201,8 @@ Partial Friend NotInheritable Class TextEntryControl
                     End If
                 Next
                 For w As Integer = 7 To 9  ' <, Save, >
-                    Using bm58 As Image = AppState.CreateButtonImage(_areas(w).Rectangle, AppState.AppColor.TextEditControls, 4)
-                        g3.DrawImage(bm58, _areas(w).Rectangle.X, _areas(w).Rectangle.Y)
+                    Using buttonImage As Image = AppState.CreateButtonImage(_areas(w).Rectangle, AppState.AppColor.TextEditControls, 4)
+                        g3.DrawImage(buttonImage, _areas(w).Rectangle.X, _areas(w).Rectangle.Y)
                     End Using
                     g3.DrawString(str0((w - 7)), AppState.Arial12Regular, AppState.GetAccentBrush(), _areas(w).RectangleF, AppState.CenterBothStringFormat)
                 Next
@@ -1215,7 +1215,7 @@ Partial Friend NotInheritable Class TextEntryControl
 
             End Using
             Using g5 As Graphics = CreateGraphics()
-                g5.DrawImage(bm33, 0, 0)
+                g5.DrawImage(editorImage, 0, 0)
             End Using
         End Using
 
@@ -1258,8 +1258,8 @@ Partial Friend NotInheritable Class TextEntryControl
 
 
             If ue >= 0 AndAlso ue < 3 Then
-                Using bm54 As Image = AppState.CreateButtonImage(_clickedRectangle.Rectangle, AppState.AppColor.TextControls, 4)
-                    g2.DrawImage(bm54, _clickedRectangle.Rectangle.X, _areas(ue).Rectangle.Y)
+                Using buttonImage As Image = AppState.CreateButtonImage(_clickedRectangle.Rectangle, AppState.AppColor.TextControls, 4)
+                    g2.DrawImage(buttonImage, _clickedRectangle.Rectangle.X, _areas(ue).Rectangle.Y)
                 End Using
                 If ue = RecsNames.edit Then
                     If _isChanged Then
@@ -1294,15 +1294,15 @@ Partial Friend NotInheritable Class TextEntryControl
                         g2.DrawString("Len 2 " + vbCrLf + "   Caps", AppState.Arial11Regular, AppState.GetAccentBrush(), str2Rec, AppState.CenterStringFormat)
                     End If
                     AppState.ButtonStyle = 0
-                    Using bm58 As Image = AppState.CreateButtonImage(_areas(1).Rectangle, AppState.AppColor.TextControls, 4)
-                        g2.DrawImage(bm58, _areas(1).Rectangle.X, _areas(1).Rectangle.Y)
+                    Using buttonImage As Image = AppState.CreateButtonImage(_areas(1).Rectangle, AppState.AppColor.TextControls, 4)
+                        g2.DrawImage(buttonImage, _areas(1).Rectangle.X, _areas(1).Rectangle.Y)
                         g2.DrawString("Numbers", AppState.Arial11Regular, AppState.GetAccentBrush(), _areas(1).RectangleF, AppState.CenterBothStringFormat)
                     End Using
 
                 End If
             ElseIf ue > 6 AndAlso ue < 10 Then
-                Using bm58 As Image = AppState.CreateButtonImage(_areas(ue).Rectangle, AppState.AppColor.TextEditControls, 4)
-                    g2.DrawImage(bm58, _areas(ue).Rectangle.X, _areas(ue).Rectangle.Y)
+                Using buttonImage As Image = AppState.CreateButtonImage(_areas(ue).Rectangle, AppState.AppColor.TextEditControls, 4)
+                    g2.DrawImage(buttonImage, _areas(ue).Rectangle.X, _areas(ue).Rectangle.Y)
                 End Using
                 If ue = RecsNames.edit Then
                     g2.DrawString(str0(ue - 7), AppState.Font_12b, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), _areas(ue).RectangleF, AppState.CenterStringFormat)
@@ -1315,8 +1315,8 @@ Partial Friend NotInheritable Class TextEntryControl
             If _isWordEditMode Then ' <, Save, >
                 For w As Integer = 7 To 9
                     If _areas(w).Rectangle.Contains(_clickPoint) Then
-                        Using bm58 As Image = AppState.CreateButtonImage(_areas(w).Rectangle, AppState.AppColor.TextEditControls, 4)
-                            g2.DrawImage(bm58, _areas(w).Rectangle.X, _areas(w).Rectangle.Y)
+                        Using buttonImage As Image = AppState.CreateButtonImage(_areas(w).Rectangle, AppState.AppColor.TextEditControls, 4)
+                            g2.DrawImage(buttonImage, _areas(w).Rectangle.X, _areas(w).Rectangle.Y)
                         End Using
                         g2.DrawString(str0((w - 7)), AppState.Arial12Regular, AppState.GetAccentBrush(), _areas(w).RectangleF, AppState.CenterBothStringFormat)
                         Exit For
@@ -1340,30 +1340,30 @@ Partial Friend NotInheritable Class TextEntryControl
     ''' for all 12 keys. The caller disposes the returned bitmap.
     ''' </summary>
     Private Shared Function RenderKeyboard() As Image ' draw the keyboard with the labels of each key
-        Dim bm33 As New Bitmap(AppState.DisplayWidth, AppState.KeypadHeight)
-        Using g4 As Graphics = Graphics.FromImage(bm33)
+        Dim keyboardImage As New Bitmap(AppState.DisplayWidth, AppState.KeypadHeight)
+        Using g4 As Graphics = Graphics.FromImage(keyboardImage)
             Using keyImage As Image = AppState.CreateButtonImage(AppState.KeyRectangles(0), AppState.AppColor.MainForm, 5)
                 For keyIndex As Integer = 0 To 11  ' paint keys 0-11 one by one 
-                    Dim rec5 As Rectangle = AppState.KeyRectangles(keyIndex)
-                    rec5.Y = rec5.Y - (AppState.DisplayHeight - AppState.KeypadHeight)
-                    g4.DrawImage(keyImage, rec5.X, rec5.Y)
+                    Dim keyRect As Rectangle = AppState.KeyRectangles(keyIndex)
+                    keyRect.Y = keyRect.Y - (AppState.DisplayHeight - AppState.KeypadHeight)
+                    g4.DrawImage(keyImage, keyRect.X, keyRect.Y)
 
                     Dim str1 As RectangleF
                     If AppState.IsOfflineMode Then
-                        str1 = CType(AppState.ShrinkRectangle(rec5, 12, 6), RectangleF)
+                        str1 = CType(AppState.ShrinkRectangle(keyRect, 12, 6), RectangleF)
                     Else
-                        str1 = CType(AppState.ShrinkRectangle(rec5, 5, 6), RectangleF)
+                        str1 = CType(AppState.ShrinkRectangle(keyRect, 5, 6), RectangleF)
                     End If
                     If keyIndex < 9 Then
                         If AppState.ActiveCharSet = AppState.CharSet.numbers Then
-                            g4.DrawString(AppState.KeyLabels(keyIndex), AppState.DefaultFont, AppState.GetAccentBrush(), CType(rec5, RectangleF), AppState.CenterBothStringFormat)
+                            g4.DrawString(AppState.KeyLabels(keyIndex), AppState.DefaultFont, AppState.GetAccentBrush(), CType(keyRect, RectangleF), AppState.CenterBothStringFormat)
                         Else
-                            g4.DrawString(AppState.KeyLabels(keyIndex), AppState.DefaultFont, AppState.GetAccentBrush(), CType(rec5, RectangleF), AppState.CenterBothStringFormat)
+                            g4.DrawString(AppState.KeyLabels(keyIndex), AppState.DefaultFont, AppState.GetAccentBrush(), CType(keyRect, RectangleF), AppState.CenterBothStringFormat)
                         End If
                     ElseIf keyIndex = 9 Then
                         g4.DrawString(AppState.KeyLabels(keyIndex), AppState.Arial9Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1, AppState.CenterStringFormat)
                     ElseIf keyIndex = 10 Then
-                        g4.DrawString(AppState.KeyLabels(keyIndex), AppState.Arial10Regular, AppState.GetAccentBrush(), CType(rec5, RectangleF), AppState.CenterBothStringFormat)
+                        g4.DrawString(AppState.KeyLabels(keyIndex), AppState.Arial10Regular, AppState.GetAccentBrush(), CType(keyRect, RectangleF), AppState.CenterBothStringFormat)
                     Else
                         ' Key 11 is labelled "Restore" on empty text, matching the paste behaviour
                         ' in GetKeyChar.
@@ -1383,7 +1383,7 @@ Partial Friend NotInheritable Class TextEntryControl
             End If
 
         End Using
-        Return bm33
+        Return keyboardImage
     End Function
 #End Region
 
@@ -1418,8 +1418,7 @@ Partial Friend NotInheritable Class TextEntryControl
 
     Private Sub ConfirmSendEmail()  ' ask before sending the e-mail
         If AppState.ConfirmSendAndDial Then
-            Dim f2 As New AppState.RoutMessage(AddressOf OnEmailConfirmed)
-            AppState.ShowMessageDialog(f2, 21, AppState.HjResult.SendEmail, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName, AppState.SearchNumber)
+            AppState.ShowMessageDialog(AddressOf OnEmailConfirmed, 21, AppState.HjResult.SendEmail, AppState.HjResult.Cancel, MainForm.ContactPanelView.ActiveContact.FullName, AppState.SearchNumber)
         Else
             OnEmailConfirmed(AppState.HjResult.SendEmail)
         End If
@@ -1491,9 +1490,9 @@ Partial Friend NotInheritable Class TextEntryControl
     ''' </summary>
     Private Sub RestoreKey() ' redraw the pressed key in its normal state
         Dim str1Rec As RectangleF
-        Using bm33 As Image = AppState.CreateButtonImage(_pressedKeyRectangle, AppState.AppColor.MainForm, 5)
+        Using keyImage As Image = AppState.CreateButtonImage(_pressedKeyRectangle, AppState.AppColor.MainForm, 5)
             Using g0 As Graphics = CreateGraphics()
-                g0.DrawImage(bm33, _pressedKeyRectangle.X, _pressedKeyRectangle.Y)
+                g0.DrawImage(keyImage, _pressedKeyRectangle.X, _pressedKeyRectangle.Y)
                 If AppState.IsOfflineMode Then
                     str1Rec = CType(AppState.ShrinkRectangle(_pressedKeyRectangle, 12, 6), RectangleF)
                 Else
@@ -1521,10 +1520,10 @@ Partial Friend NotInheritable Class TextEntryControl
                 ' or holds one character ("Space / New line").
                 If AppState.ButtonStyle = 0 Then
                     If _composedText.Length = 0 Then  ' restore button
-                        g0.DrawImage(bm33, AppState.KeyRectangles(11).X, AppState.KeyRectangles(11).Y)
+                        g0.DrawImage(keyImage, AppState.KeyRectangles(11).X, AppState.KeyRectangles(11).Y)
                         g0.DrawString("Restore", AppState.Arial11Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), CType(AppState.KeyRectangles(11), RectangleF), AppState.CenterBothStringFormat)
                     ElseIf _composedText.Length = 1 Then
-                        g0.DrawImage(bm33, AppState.KeyRectangles(11).X, AppState.KeyRectangles(11).Y)
+                        g0.DrawImage(keyImage, AppState.KeyRectangles(11).X, AppState.KeyRectangles(11).Y)
                         If AppState.IsOfflineMode Then
                             str1Rec = CType(AppState.ShrinkRectangle(AppState.KeyRectangles(11), 12, 6), RectangleF)
                         Else
