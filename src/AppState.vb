@@ -102,18 +102,18 @@ Module AppState
     Friend IsDayMode As Boolean
     Friend DialNumber As String
     Friend DialName As String
-    Friend CachedTextA As String
-    Friend CachedTextB As String
-    Friend CachedTextC As String
+    Friend CopiedName As String
+    Friend CopiedMobile As String
+    Friend CopiedWork As String
     Friend SearchNumber As String = String.Empty
     Friend PreviousSearchNumber As String
     Friend PreviousCharSet As CharSet = CharSet.english
     Friend SearchResultIndex As Integer
     Friend HasSearchResults As Boolean
     Friend CurrentResultIndex As Integer
-    Friend IsBusy As Boolean
-    Friend IsReady As Boolean
-    Friend LastInputText As String
+    Friend IsSelectingContactForNumber As Boolean
+    Friend IsNumberFromKeypad As Boolean
+    Friend NumberToAdd As String
     Friend RandomGenerator As New Random()
     Friend HoldLevel As Integer
     Friend MaxHoldLevel As Integer
@@ -190,7 +190,7 @@ Module AppState
     Friend DisplayHeight As Integer = 294
     Friend IsOfflineMode As Boolean
     Friend ScaleFactor As Integer = 1
-    Friend IsAutoDial As Boolean
+    Friend IsNumberAdded As Boolean
     Friend KeypadHeight As Integer
     Friend ButtonStyle As Integer
     Friend PendingCallback As RoutMessage

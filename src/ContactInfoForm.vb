@@ -60,7 +60,7 @@ Partial Friend NotInheritable Class ContactInfoForm
                 _selectedType = CType(I, AppState.ContactDataType)
                 PaintButtons()
 
-                If IsBusy OrElse IsReady Then
+                If IsSelectingContactForNumber OrElse IsNumberFromKeypad Then
                     If I = 1 OrElse I = 2 OrElse I = 3 OrElse I = 8 Then
                         ConfirmReplaceNumber(_selectedType)
                     End If
@@ -237,8 +237,8 @@ Partial Friend NotInheritable Class ContactInfoForm
                     ReplaceNumberResult(AppState.HjResult.Yes)
                 End If
             Case AppState.ContactDataType.Close
-                IsBusy = False
-                IsReady = False
+                IsSelectingContactForNumber = False
+                IsNumberFromKeypad = False
                 _skipMouseUp = False
         End Select
     End Sub
@@ -251,17 +251,17 @@ Partial Friend NotInheritable Class ContactInfoForm
         ElseIf result = AppState.HjResult.Note Then
             ShowTextEntry(TextFor.Memo)
         ElseIf result = AppState.HjResult.Copy Then
-            Dim NumavaleToSms As Boolean
-            CachedTextA = ActiveContact.FullName
+            Dim hasNumberToSms As Boolean
+            CopiedName = ActiveContact.FullName
             If ActiveContact.Mobile <> Nothing AndAlso ActiveContact.Mobile <> String.Empty Then
-                NumavaleToSms = True
-                CachedTextB = ActiveContact.Mobile
+                hasNumberToSms = True
+                CopiedMobile = ActiveContact.Mobile
             End If
             If ActiveContact.Work <> Nothing AndAlso ActiveContact.Work <> String.Empty Then
-                NumavaleToSms = True
-                CachedTextC = ActiveContact.Work
+                hasNumberToSms = True
+                CopiedWork = ActiveContact.Work
             End If
-            If NumavaleToSms = False Then
+            If hasNumberToSms = False Then
                 ShowMessageDialog(AddressOf SetResultOk, 1, AppState.HjResult.Close, "Contact dose not have a work or Mobile phone Number")
             Else
                 ResetSearchResults()
@@ -334,25 +334,25 @@ Partial Friend NotInheritable Class ContactInfoForm
     End Sub
 
     Private Sub ReplaceNumberResult(ByVal result As AppState.HjResult)
-        IsAutoDial = False
+        IsNumberAdded = False
         If result = AppState.HjResult.Yes Then
             Dim contact As StructureContact = ActiveContact
             With contact
                 Select Case _selectedType
                     Case AppState.ContactDataType.Home
-                        .Home = LastInputText
-                        IsAutoDial = True
+                        .Home = NumberToAdd
+                        IsNumberAdded = True
                     Case AppState.ContactDataType.Work
-                        .Work = LastInputText
-                        IsAutoDial = True
+                        .Work = NumberToAdd
+                        IsNumberAdded = True
                     Case AppState.ContactDataType.Mobile
-                        .Mobile = LastInputText
-                        IsAutoDial = True
+                        .Mobile = NumberToAdd
+                        IsNumberAdded = True
                 End Select
-                If IsAutoDial Then
-                    IsBusy = False
-                    IsReady = False
-                    IsAutoDial = False
+                If IsNumberAdded Then
+                    IsSelectingContactForNumber = False
+                    IsNumberFromKeypad = False
+                    IsNumberAdded = False
                     ActiveContact = contact
                     ShowWaitMessage(Me, Color.DarkGreen)
 

@@ -596,10 +596,10 @@ Friend NotInheritable Class MainForm
 
             Case "AddNew"
                 If HoldLevel = 0 Then
-                    If IsBusy Then
-                        ShowMessageDialog(AddressOf OnNewNumberResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
-                    ElseIf IsReady Then
-                        ShowMessageDialog(AddressOf OnAddNewResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
+                    If IsSelectingContactForNumber Then
+                        ShowMessageDialog(AddressOf OnNewNumberResult, 24, HjResult.Ok, HjResult.Cancel, NumberToAdd)
+                    ElseIf IsNumberFromKeypad Then
+                        ShowMessageDialog(AddressOf OnAddNewResult, 24, HjResult.Ok, HjResult.Cancel, NumberToAdd)
                     Else
                         AddContact(SearchNumber, IsPhoneNumber(SearchNumber))
                     End If
@@ -617,8 +617,8 @@ Friend NotInheritable Class MainForm
             Case Else
                 If HoldLevel = 0 Then
 
-                    If IsBusy OrElse IsReady Then
-                        ShowMessageDialog(AddressOf PagingResult, 24, HjResult.Ok, HjResult.Cancel, LastInputText)
+                    If IsSelectingContactForNumber OrElse IsNumberFromKeypad Then
+                        ShowMessageDialog(AddressOf PagingResult, 24, HjResult.Ok, HjResult.Cancel, NumberToAdd)
                     ElseIf _resultIndexes(_pressedButton.NumberOnscreen) <> -1 Then
                         OpenContact(_resultIndexes(_pressedButton.NumberOnscreen))
                     End If
@@ -975,9 +975,9 @@ Friend NotInheritable Class MainForm
         If result = HjResult.Ok Then
             OpenContact(_resultIndexes(_pressedButton.NumberOnscreen))
         Else
-            IsBusy = False
-            IsReady = False
-            LastInputText = Nothing
+            IsSelectingContactForNumber = False
+            IsNumberFromKeypad = False
+            NumberToAdd = Nothing
         End If
     End Sub
 
@@ -1296,7 +1296,7 @@ Friend NotInheritable Class MainForm
             _isUnknownCaller = False
             If AskToAddPhone AndAlso SystemState.PhoneTalkingCallerContact Is Nothing Then
                 If SystemState.PhoneTalkingCallerNumber <> String.Empty Then
-                    LastInputText = SystemState.PhoneTalkingCallerNumber
+                    NumberToAdd = SystemState.PhoneTalkingCallerNumber
                     _isUnknownCaller = True
                 End If
             End If
@@ -1310,7 +1310,7 @@ Friend NotInheritable Class MainForm
                 If _isUnknownCaller Then
                     Me.Activate()
                     Me.BringToFront()
-                    ShowMessageDialog(AddressOf OnAddCallerResult, 23, HjResult.Add, HjResult.Skip, LastInputText)
+                    ShowMessageDialog(AddressOf OnAddCallerResult, 23, HjResult.Add, HjResult.Skip, NumberToAdd)
                 End If
             End If
             _isUnknownCaller = False
@@ -1320,13 +1320,13 @@ Friend NotInheritable Class MainForm
     Private Sub OnAddCallerResult(ByVal R As HjResult)
         If R = HjResult.Add Then
             ResetSearchResults()
-            ShowMessageDialog(AddressOf OnSelectContactResult, 25, HjResult.[Select], HjResult.Cancel, LastInputText)
+            ShowMessageDialog(AddressOf OnSelectContactResult, 25, HjResult.[Select], HjResult.Cancel, NumberToAdd)
         End If
     End Sub
 
     Private Sub OnSelectContactResult(ByVal R As HjResult)
         If R = HjResult.[Select] Then
-            IsBusy = True
+            IsSelectingContactForNumber = True
             SearchNumber = String.Empty
             Using gr As Graphics = Me.CreateGraphics()
                 Using dpc As Image = BuildTopAreaImage()
@@ -1386,16 +1386,16 @@ Friend NotInheritable Class MainForm
         Using Overlay As Graphics = Graphics.FromImage(image)
             Using mi As Image = CreateButtonImage(ButtonRectangles(1).Rectangle, AppColor.MainForm, 4)
                 Using bi As Image = CreateButtonImage(ButtonRectangles(2).Rectangle, AppColor.MainForm, 4)
-                    If IsBusy Then
+                    If IsSelectingContactForNumber Then
                         Using oi As Image = CreateButtonImage(ButtonRectangles(0).Rectangle, AppColor.TpoLineNumberFromCall, 4)
                             Overlay.DrawImage(oi, ButtonRectangles(0).Rectangle.X, ButtonRectangles(0).Rectangle.Y)
-                            Overlay.DrawString("Select contact for: " & LastInputText, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterStringFormat)
+                            Overlay.DrawString("Select contact for: " & NumberToAdd, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterStringFormat)
                         End Using
 
-                    ElseIf IsReady Then
+                    ElseIf IsNumberFromKeypad Then
                         Using oi As Image = CreateButtonImage(ButtonRectangles(0).Rectangle, AppColor.TopLineNumberFromKeboard, 4)
                             Overlay.DrawImage(oi, ButtonRectangles(0).Rectangle.X, ButtonRectangles(0).Rectangle.Y)
-                            Overlay.DrawString("Select contact for: " & LastInputText, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterBothStringFormat)
+                            Overlay.DrawString("Select contact for: " & NumberToAdd, Arial10Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), ButtonRectangles(0).RectangleF, CenterBothStringFormat)
                         End Using
                     Else
                         Using oi As Image = CreateButtonImage(ButtonRectangles(0).Rectangle, AppColor.mainTopLine, 4)
@@ -1507,11 +1507,11 @@ Friend NotInheritable Class MainForm
                 Dim rfNumbersOnscreen As RectangleF = sv.RectangleF
 
                 If i = 0 Then
-                    If IsBusy Then
+                    If IsSelectingContactForNumber Then
                         Using oi As Image = CreateButtonImage(ButtonRectangles(i).Rectangle, AppColor.TpoLineNumberFromCall, 4)
                             gr.DrawImage(oi, ButtonRectangles(i).Rectangle.X, ButtonRectangles(i).Rectangle.Y)
                         End Using
-                    ElseIf IsReady Then
+                    ElseIf IsNumberFromKeypad Then
                         Using oi As Image = CreateButtonImage(ButtonRectangles(i).Rectangle, AppColor.TopLineNumberFromKeboard, 4)
                             gr.DrawImage(oi, ButtonRectangles(i).Rectangle.X, ButtonRectangles(i).Rectangle.Y)
                         End Using
@@ -1832,9 +1832,9 @@ Friend NotInheritable Class MainForm
             ContactPanelView.BringToFront()
 
         Else
-            LastInputText = SearchNumber
-            IsReady = True
-            ShowMessageDialog(AddressOf NewNumberRoutine, 25, HjResult.[Continue], HjResult.Cancel, LastInputText)
+            NumberToAdd = SearchNumber
+            IsNumberFromKeypad = True
+            ShowMessageDialog(AddressOf NewNumberRoutine, 25, HjResult.[Continue], HjResult.Cancel, NumberToAdd)
 
         End If
 
@@ -1888,11 +1888,11 @@ Friend NotInheritable Class MainForm
 
         If R = HjResult.[Continue] Then
             ResetSearchResults()
-            IsReady = True
-            IsBusy = True
+            IsNumberFromKeypad = True
+            IsSelectingContactForNumber = True
         Else
-            IsBusy = False
-            IsReady = False
+            IsSelectingContactForNumber = False
+            IsNumberFromKeypad = False
             ResetSearchResults()
         End If
     End Sub
@@ -1909,9 +1909,9 @@ Friend NotInheritable Class MainForm
                 ShowMessageDialog(AddressOf SetResultOk, 19, HjResult.Ok)
             End If
         Else
-            IsBusy = False
-            IsReady = False
-            LastInputText = Nothing
+            IsSelectingContactForNumber = False
+            IsNumberFromKeypad = False
+            NumberToAdd = Nothing
         End If
     End Sub
 
@@ -1924,9 +1924,9 @@ Friend NotInheritable Class MainForm
                 ShowMessageDialog(AddressOf SetResultOk, 0, HjResult.Ok, "Not a phone number")
             End If
         Else
-            IsBusy = False
-            IsReady = False
-            LastInputText = Nothing
+            IsSelectingContactForNumber = False
+            IsNumberFromKeypad = False
+            NumberToAdd = Nothing
         End If
     End Sub
 

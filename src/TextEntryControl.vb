@@ -276,16 +276,16 @@ Partial Friend NotInheritable Class TextEntryControl
                         If AppState.SearchNumber Is Nothing OrElse AppState.SearchNumber = String.Empty Then
                             str = String.Empty
                             Dim namePartOn As Boolean
-                            If AppState.CachedTextB <> Nothing OrElse AppState.CachedTextB <> String.Empty Then
+                            If AppState.CopiedMobile <> Nothing OrElse AppState.CopiedMobile <> String.Empty Then
                                 namePartOn = True
-                                str = AppState.CachedTextA + vbCrLf + "M: " + AppState.CachedTextB
+                                str = AppState.CopiedName + vbCrLf + "M: " + AppState.CopiedMobile
                             End If
-                            If AppState.CachedTextC <> Nothing OrElse AppState.CachedTextC <> String.Empty Then
+                            If AppState.CopiedWork <> Nothing OrElse AppState.CopiedWork <> String.Empty Then
                                 namePartOn = True
                                 If str <> String.Empty Then
-                                    str = str + vbCrLf + "W: " + AppState.CachedTextC
+                                    str = str + vbCrLf + "W: " + AppState.CopiedWork
                                 Else
-                                    str = AppState.CachedTextA + vbCrLf + "W: " + AppState.CachedTextC
+                                    str = AppState.CopiedName + vbCrLf + "W: " + AppState.CopiedWork
                                 End If
                             End If
                             If namePartOn Then
@@ -302,9 +302,9 @@ Partial Friend NotInheritable Class TextEntryControl
                                 End Using
                                 ' Cleared so the next tap on empty text does not insert them
                                 ' again.
-                                AppState.CachedTextA = String.Empty
-                                AppState.CachedTextB = String.Empty
-                                AppState.CachedTextC = String.Empty
+                                AppState.CopiedName = String.Empty
+                                AppState.CopiedMobile = String.Empty
+                                AppState.CopiedWork = String.Empty
                                 Exit Sub
                             End If
 

@@ -58,7 +58,7 @@ Public Class MainButtonTests
         TypeOnKeypad(TestHost.Form, "0501239876")
         Tap(TestHost.Form, HitRectangles(1).Rectangle)
         Answer(HjResult.Continue)
-        Assert.True(OnUi(Function() IsBusy AndAlso IsReady))
+        Assert.True(OnUi(Function() IsSelectingContactForNumber AndAlso IsNumberFromKeypad))
         OnUi(Sub() LoadCharSet(DefaultCharSet, False))
         TypeOnKeypad(TestHost.Form, "bo")
         Tap(TestHost.Form, HitRectangles(1).Rectangle)
@@ -68,7 +68,7 @@ Public Class MainButtonTests
         Tap(card, CardButton(card, ContactDataType.Home))
         Assert.Equal("0501239876", OnUi(Function() card.ActiveContact.Home))
         Assert.Contains("HomeTelephoneNumber=""0501239876""", PhoneFile("contacts.xml"))
-        Assert.False(OnUi(Function() IsBusy OrElse IsReady))
+        Assert.False(OnUi(Function() IsSelectingContactForNumber OrElse IsNumberFromKeypad))
     End Sub
 
     <Fact>

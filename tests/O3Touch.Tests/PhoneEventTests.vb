@@ -67,7 +67,7 @@ Public Class PhoneEventTests
         Assert.Equal("Add 0541110000 to a contact?", DialogTexts()(1))
         Answer(HjResult.Add)
         Answer(HjResult.Select)
-        Assert.True(OnUi(Function() IsBusy))
+        Assert.True(OnUi(Function() IsSelectingContactForNumber))
         Home()
     End Sub
 

@@ -107,8 +107,8 @@ Friend Module TestHost
     Friend Sub Home()
         OnUi(Sub()
                  RestoreMainScreen()
-                 IsBusy = False
-                 IsReady = False
+                 IsSelectingContactForNumber = False
+                 IsNumberFromKeypad = False
              End Sub)
     End Sub
 
