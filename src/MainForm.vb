@@ -323,7 +323,7 @@ Friend NotInheritable Class MainForm
         If HoldLevel >= MaxHoldLevel Then
             SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
         Else
-            HoldLevel = CByte(HoldLevel + 1)
+            HoldLevel += 1
             ButtonStyle = HoldLevel + 1
             _paintHandler.Invoke()
             O3Touch.Win32.NativeMethods.PlayAppClick(False)
@@ -915,7 +915,7 @@ Friend NotInheritable Class MainForm
             LastKeyChar = GetKeyChar(KeyCharIndex)
             If KeyCharIndex = 0 AndAlso ActiveCharSet = CharSet.numbers Then
                 If PressedKeyIndex > 8 Then
-                    KeyCharIndex = CByte(KeyCharIndex + 1)
+                    KeyCharIndex += 1
                     SetTimerState(TimerAction.TouchTimer, TouchInterval, 0, False)
                 Else
                     SetTimerState(TimerAction.ClockTimer, TimerPeriod, 0, False)
@@ -926,7 +926,7 @@ Friend NotInheritable Class MainForm
                 PaintGreen()
             Else
                 SetTimerState(TimerAction.TouchTimer, TouchInterval + 25 * _touchRepeatCount, 0, False)
-                KeyCharIndex = CByte(KeyCharIndex + 1)
+                KeyCharIndex += 1
             End If
             PlayKeySound()
         End If
@@ -963,7 +963,7 @@ Friend NotInheritable Class MainForm
         If KeyCharIndex + 1 = KeyCharCount Then
             KeyCharIndex = 0
         Else
-            KeyCharIndex = CByte(KeyCharIndex + 1)
+            KeyCharIndex += 1
         End If
     End Sub
 
@@ -1195,7 +1195,7 @@ Friend NotInheritable Class MainForm
                 Exit For
             End If
         Next
-        CurrentResultIndex = CByte(count)
+        CurrentResultIndex = count
         Return found
     End Function
 

@@ -1502,7 +1502,7 @@ Partial Friend NotInheritable Class TextEntryControl
                 If AppState.PressedKeyIndex = 9 Then
                     g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.Arial9Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1Rec, AppState.CenterStringFormat)
                 ElseIf AppState.PressedKeyIndex = 10 Then
-                    g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.Arial10Regular, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
+                    g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.Arial10Regular, AppState.GetAccentBrush(), _pressedKeyRectangle, AppState.CenterBothStringFormat)
                 ElseIf AppState.PressedKeyIndex = 11 Then
                     If _composedText = String.Empty Then
                         g0.DrawString("Restore", AppState.Arial11Regular, AppState.GetThemeBrush(AppState.BrushesColor.DarkRed_Yellow), str1Rec, AppState.CenterBothStringFormat)
@@ -1511,9 +1511,9 @@ Partial Friend NotInheritable Class TextEntryControl
                     End If
                 Else
                     If AppState.ActiveCharSet = AppState.CharSet.numbers AndAlso AppState.PressedKeyIndex < 9 Then
-                        g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex).Substring(0, 1), AppState.DefaultFont, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
+                        g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex).Substring(0, 1), AppState.DefaultFont, AppState.GetAccentBrush(), _pressedKeyRectangle, AppState.CenterBothStringFormat)
                     Else
-                        g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.DefaultFont, AppState.GetAccentBrush(), CType(_pressedKeyRectangle, RectangleF), AppState.CenterBothStringFormat)
+                        g0.DrawString(AppState.KeyLabels(AppState.PressedKeyIndex), AppState.DefaultFont, AppState.GetAccentBrush(), _pressedKeyRectangle, AppState.CenterBothStringFormat)
                     End If
                 End If
                 ' The star key label is refreshed when the text has just become empty ("Restore")
