@@ -118,10 +118,10 @@ Partial Friend NotInheritable Class AddressBookForm
     ''' empty word is a prefix of every name.
     ''' </summary>
     Private Function SearchByName() As Integer
-        Dim MaxToSearchCount As Integer
-        Dim EmptySearchText() As String = Split(Trim(SearchNumber), " ")
+        Dim foundCount As Integer
+        Dim searchWords() As String = Split(Trim(SearchNumber), " ")
         ' This is the word count minus one, so 0 means a single word.
-        Dim EmptySearchTextCount As Integer = EmptySearchText.Length - 1
+        Dim lastWordIndex As Integer = searchWords.Length - 1
 
         For i = 0 To Contacts.Count - 1
             Dim contact = Contacts(i)
@@ -129,7 +129,7 @@ Partial Friend NotInheritable Class AddressBookForm
                 'all text
                 If contact.FullName.IndexOf(SearchNumber, System.StringComparison.CurrentCultureIgnoreCase) <> -1 Then
                     matchIndexes.Add(i)
-                    MaxToSearchCount += 1
+                    foundCount += 1
                 End If
 
             Else
@@ -137,39 +137,39 @@ Partial Friend NotInheritable Class AddressBookForm
                 First = False : Middle = False : Last = False
                 ' Each word sets at most one part, and a part already claimed is skipped, so "jo
                 ' sm" can mark First by John and Last by Smith.
-                For j = 0 To EmptySearchTextCount
+                For j = 0 To lastWordIndex
 
                     If First = False AndAlso _
-                    contact.FirstName.StartsWith(EmptySearchText(j), System.StringComparison.CurrentCultureIgnoreCase) Then
+                    contact.FirstName.StartsWith(searchWords(j), System.StringComparison.CurrentCultureIgnoreCase) Then
                         First = True
                     ElseIf Last = False AndAlso _
-                    contact.LastName.StartsWith(EmptySearchText(j), System.StringComparison.CurrentCultureIgnoreCase) Then
+                    contact.LastName.StartsWith(searchWords(j), System.StringComparison.CurrentCultureIgnoreCase) Then
                         Last = True
                     ElseIf Middle = False AndAlso _
-                    contact.MiddleName.StartsWith(EmptySearchText(j), System.StringComparison.CurrentCultureIgnoreCase) Then
+                    contact.MiddleName.StartsWith(searchWords(j), System.StringComparison.CurrentCultureIgnoreCase) Then
                         Middle = True
                     End If
 
                 Next
 
                 ' One word needs any one part to match.
-                If EmptySearchTextCount = 0 Then
+                If lastWordIndex = 0 Then
                     If First = False AndAlso Last = False AndAlso Middle = False Then
                         Continue For
                     Else
                         matchIndexes.Add(i)
-                        MaxToSearchCount += 1
+                        foundCount += 1
                     End If
-                ElseIf EmptySearchTextCount = 1 Then
+                ElseIf lastWordIndex = 1 Then
                     If First Then
                         If Last OrElse Middle Then
                             matchIndexes.Add(i)
-                            MaxToSearchCount += 1
+                            foundCount += 1
                         End If
                     ElseIf Last Then
                         If Middle Then
                             matchIndexes.Add(i)
-                            MaxToSearchCount += 1
+                            foundCount += 1
                         End If
 
                     End If
@@ -178,7 +178,7 @@ Partial Friend NotInheritable Class AddressBookForm
                     If Last Then
                         If Middle Then
                             matchIndexes.Add(i)
-                            MaxToSearchCount += 1
+                            foundCount += 1
                         End If
 
                     End If
@@ -188,26 +188,26 @@ Partial Friend NotInheritable Class AddressBookForm
 
         Next
         ' The caller checks this against matchIndexes.Count.
-        Return MaxToSearchCount
+        Return foundCount
     End Function
 
     ''' <summary>
     ''' A contact matches if any of its mobile, work or home numbers passes ContainsSearchNumber.
     ''' </summary>
     Private Function SearchByNumber() As Integer
-        Dim MaxToSearchCount As Integer
+        Dim foundCount As Integer
 
         For i = 0 To Contacts.Count - 1
             With Contacts(i)
-                Dim SS() As String = New String(2) {.Mobile, .Work, .Home}
+                Dim phoneNumbers() As String = New String(2) {.Mobile, .Work, .Home}
 
-                If ContainsSearchNumber(SS) Then
+                If ContainsSearchNumber(phoneNumbers) Then
                     matchIndexes.Add(i)
-                    MaxToSearchCount += 1
+                    foundCount += 1
                 End If
             End With
         Next
-        Return MaxToSearchCount
+        Return foundCount
     End Function
 
     Friend Sub RefreshPage()
@@ -305,7 +305,7 @@ Partial Friend NotInheritable Class AddressBookForm
                 Using bottomImage As Image = CreateButtonImage(areas(6), AppColor.ContactBottomLine, 4)
                     Using headerImage As Image = CreateButtonImage(areas(0), AppColor.ContactToopLine, 4)
 
-                        Dim ContactMobile As String = String.Empty
+                        Dim matchedNumbers As String = String.Empty
                         Dim H1 As String
                         If showAll Then
                             H1 = "All " & matchCount.ToString(CultureInfo.CurrentCulture) & " contacts"
@@ -347,30 +347,30 @@ Partial Friend NotInheritable Class AddressBookForm
 
                                         ' Each number is tested on its own, so only the numbers
                                         ' that matched are listed, tagged M:, W: or H:.
-                                        Dim SSS(0) As String
+                                        Dim numberToTest(0) As String
                                         If forNumbers Then
-                                            ContactMobile = String.Empty
+                                            matchedNumbers = String.Empty
                                             If Not contact.Mobile = String.Empty Then
-                                                SSS(0) = contact.Mobile
-                                                If ContainsSearchNumber(SSS) Then ContactMobile = " M:" & contact.Mobile
+                                                numberToTest(0) = contact.Mobile
+                                                If ContainsSearchNumber(numberToTest) Then matchedNumbers = " M:" & contact.Mobile
                                             End If
 
                                             If Not contact.Work = String.Empty Then
-                                                SSS(0) = contact.Work
-                                                If ContainsSearchNumber(SSS) Then ContactMobile = ContactMobile & " W:" & contact.Work
+                                                numberToTest(0) = contact.Work
+                                                If ContainsSearchNumber(numberToTest) Then matchedNumbers = matchedNumbers & " W:" & contact.Work
                                             End If
 
                                             If Not contact.Home = String.Empty Then
-                                                SSS(0) = contact.Home
-                                                If ContainsSearchNumber(SSS) Then ContactMobile = ContactMobile & " H:" & contact.Home
+                                                numberToTest(0) = contact.Home
+                                                If ContainsSearchNumber(numberToTest) Then matchedNumbers = matchedNumbers & " H:" & contact.Home
                                             End If
 
 
                                             'Draw Full Name
                                             grp.DrawString(contact.FullName, Arial12Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), New Rectangle(areas(x).X, areas(x).Y + 5 * ScaleFactor, areas(x).Width, 15 * ScaleFactor), CenterStringFormat)
-                                            grp.DrawString(ContactMobile, Arial11Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), New Rectangle(areas(x).X, areas(x).Y + 22 * ScaleFactor, areas(x).Width, areas(x).Height - 30 * ScaleFactor), CenterStringFormat)
+                                            grp.DrawString(matchedNumbers, Arial11Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), New Rectangle(areas(x).X, areas(x).Y + 22 * ScaleFactor, areas(x).Width, areas(x).Height - 30 * ScaleFactor), CenterStringFormat)
                                         Else
-                                            ContactMobile = contact.FullName
+                                            matchedNumbers = contact.FullName
                                             grp.DrawString(contact.FullName, Arial14Regular, GetThemeBrush(BrushesColor.DarkBlue_LightSteelBlue), CType(areas(x), RectangleF), CenterBothStringFormat)
                                         End If
 
